@@ -1,0 +1,210 @@
+Imports HomeSeerAPI
+Imports System.Text
+
+Namespace Classes
+    ''' <summary>
+    ''' Action that creates a notification from a category, title and message. Only the title
+    ''' decides whether the action counts as configured, so an empty message is allowed.
+    ''' </summary>
+    <Serializable()> _
+    Public Class EvACT_NOTIFICATION
+        Implements EvAct_BASE
+
+        'STANDARDS FOR ADDING NEW ACTION MODULE
+        'Enum is in evActType.vb
+        'Set Flags to keep track of if it has been added (base class corresponds with array position on web page)
+        'Don't forget to follow braking system in base for adding modules/base functionality
+        '       Including Decode_Specifics and base Decode function
+
+        Private mvarevref As Integer
+        Private mvaraction_order As Integer
+        Private mvarTriggerGroupID As Short
+
+#Region "Base Class Vars"
+        Public mvarNotificationCategory As Integer
+        Public mvarNotificationTitle As String = ""
+        Public mvarNotificationMessage As String = ""
+
+        Dim mvarMessage As String = ""   'varible to collect error text for UI
+
+        Private mvar_aMisc As UInt32
+        Private mvarActionAdvanced As Boolean
+#End Region
+
+#Region "Base Class Properties"
+
+        <Newtonsoft.Json.JsonIgnoreAttribute> _
+        Public ReadOnly Property NotificationCategoryList() As String()
+            Get
+                ' Names are read from the enum on each call, so a category added there appears
+                ' here too. The property is derived, so it is excluded from JSON.
+                Return [Enum].GetNames(GetType(HomeSeerUtil.NotificationManager.NotificationCategory))
+            End Get
+        End Property
+
+        <Newtonsoft.Json.JsonIgnoreAttribute> _
+        Public Property UIMessage() As String Implements EvAct_BASE.UIMessage
+            Get
+                ' Never returns Nothing. A null set, or a null restored from storage, reads back
+                ' as an empty string.
+                If mvarMessage Is Nothing Then mvarMessage = ""
+                Return mvarMessage
+            End Get
+            Set(value As String)
+                If value Is Nothing Then
+                    mvarMessage = ""
+                Else
+                    mvarMessage = value
+                End If
+            End Set
+        End Property
+        Public ReadOnly Property ActionName() As String Implements EvAct_BASE.ActionName
+            Get
+                Return "Create Notification"
+            End Get
+        End Property
+
+        Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
+            ' True when any bit of CheckMisc is set, not only when all of them are. For example,
+            ' flags 1 checked against 3 gives True.
+            If CBool(mvar_aMisc And CheckMisc) Then
+                Return True
+            Else
+                Return False
+            End If
+        End Function
+
+        Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
+            mvar_aMisc = (mvar_aMisc Or CUInt(Misc))
+        End Sub
+
+        Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
+            ' Clears only the given bits and leaves the rest. For example, flags 5 cleared with 4
+            ' leaves 1.
+            mvar_aMisc = CUInt(mvar_aMisc And Not Misc)
+        End Sub
+
+        Public Property Misc() As UInt32 Implements EvAct_BASE.Misc
+            Get
+                Misc = mvar_aMisc
+            End Get
+            Set(ByVal Val As UInt32)
+                mvar_aMisc = Val
+            End Set
+        End Property
+
+
+        Public Property evRef() As Integer Implements EvAct_BASE.evRef
+            Get
+                evRef = mvarevref
+            End Get
+            Set(ByVal Value As Integer)
+                mvarevref = Value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Action_Order 0 is left out when writing JSON, and a missing value is read back as 0.
+        ''' </summary>
+        <System.ComponentModel.DefaultValue(0)> _
+        <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)> _
+        Public Property Action_Order() As Integer Implements EvAct_BASE.Action_Order
+            Get
+                Action_Order = mvaraction_order
+            End Get
+            Set(ByVal Value As Integer)
+                mvaraction_order = Value
+            End Set
+        End Property
+
+
+        Public ReadOnly Property Action_Type() As ACTION_TYPE Implements EvAct_BASE.Action_Type
+            Get
+                Return ACTION_TYPE.ACTION_NOTIFICATION
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Always reads False. Any value set is discarded.
+        ''' </summary>
+        Public Property ActionAdvancedMode() As Boolean Implements EvAct_BASE.ActionAdvancedMode
+            Get
+                Return False
+            End Get
+            Set(ByVal value As Boolean)
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Reading this property has a side effect: it sets or clears ACTION_CONFIGURED in Misc to
+        ''' match the result.
+        ''' </summary>
+        Public ReadOnly Property ActionConfigured() As Boolean Implements EvAct_BASE.ActionConfigured
+            Get
+                Dim repl As Boolean = False
+                repl = True
+                If mvarNotificationTitle = "" Then repl = False
+                If repl = True Then
+                    Misc_Set(evActMISC.ACTION_CONFIGURED)
+                Else
+                    Misc_Clear(evActMISC.ACTION_CONFIGURED)
+                End If
+                Return repl
+            End Get
+        End Property
+
+#End Region
+
+        Friend Function BuildUI(ByVal sUnique As String) As String
+            Dim stb As New StringBuilder
+            Try
+
+            Catch ex As Exception
+
+            End Try
+            Return stb.ToString
+        End Function
+
+        ''' <summary>
+        ''' Interface members forward to the Friend versions, so callers inside the assembly and
+        ''' callers through EvAct_BASE get the same result.
+        ''' </summary>
+        Private Function BuildUI1(ByVal sUnique As String) As String Implements EvAct_BASE.BuildUI
+            Return BuildUI(sUnique)
+        End Function
+
+        Friend Function ProcessPostUI(ByVal Data As String, ByVal ActionID As Integer) As String
+            Return ""
+        End Function
+
+        Private Function ProcessPostUI1(Data As String, ActionID As Integer) As String Implements EvAct_BASE.ProcessPostUI
+            Return ProcessPostUI(Data, ActionID)
+        End Function
+
+        Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
+            Try
+                ' Title and message go on separate lines through <br>, so this text is HTML rather
+                ' than plain text.
+                Return " " & ActionName & "<br>Title: " & mvarNotificationTitle & "<br>Message: " & mvarNotificationMessage
+            Catch ex As Exception
+
+            End Try
+
+            Return ""
+        End Function
+
+        Friend Function FormatUI() As String
+            Dim stb As New StringBuilder
+            Try
+            Catch ex As Exception
+
+            End Try
+            Return stb.ToString
+        End Function
+
+        Private Function FormatUI1() As String Implements EvAct_BASE.FormatUI
+            Return FormatUI()
+        End Function
+
+    End Class
+End Namespace
