@@ -1,0 +1,3 @@
+' Stands in for the maker's HSCF library, which cannot be had here.
+Namespace Global.HSCF.Communication.ScsServices.Client
+End Namespace
