@@ -225,7 +225,7 @@ Public Module Global_Utils
                     SyncLock DeviceListSync.SyncRoot
                         DeviceListSync.Clear()
                     End SyncLock
-                    TechAddress_Real.Clear()
+                    TechAddress.Clear()
                     Return False
                 Case Else
             End Select
@@ -2832,6 +2832,7 @@ Public Module Global_Utils
 #Region "Device Classes & functions"
 
 
+    <Runtime.CompilerServices.Extension>
     Public Function StripHTML(ByRef retbuf As String, Optional LeaveVBCrLF As Boolean = False) As String
         If StringIsNullOrEmpty(retbuf) Then Return ""
         Dim sOut As String = ""

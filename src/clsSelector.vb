@@ -1039,7 +1039,7 @@ ResetFor1:
                         For Each evt As Classes.EvTrig_BASE In ev.Triggers.GetAll()
                             ' Only the first global-conditions trigger checks the group's global
                             ' conditions. Any later ones go through the per-trigger check.
-                            If evt.TriggerType = Classes.TRIGGER_TYPE.TYPE_GLOBAL_CONDITIONS And Not bFound Then
+                            If evt.TriggerType = TRIGGER_TYPE.TYPE_GLOBAL_CONDITIONS And Not bFound Then
                                 bFound = True
                                 If EventManager.CheckGroupGlobalConditionsForDevice(ev.EvGroup, DeviceRef) Then Return True
                             Else

@@ -73,6 +73,11 @@ Public Module mdlComm
         <Description("This license/password combination is incorrect.")> BadPassword = 300
     End Enum
 
+    Public Enum eHSJSON_ResultType
+        hs3_license_needed = 1
+        hs4_license_needed = 2
+    End Enum
+
     Public Enum eHSJSON_Result
         Successful = 0 ' all good
         Unsuccessful = 1 'HS or myHS Unable to process request

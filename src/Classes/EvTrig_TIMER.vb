@@ -612,17 +612,17 @@ Namespace Classes
                     ' Both sides are rounded to whole seconds by Convert.ToInt32, so a value of
                     ' 89.6 s matches a trigger of 90 s. The match lasts only that one second, so
                     ' it fires only if checked within it.
-                    If Convert.ToInt32(mvarTIMER.Item(TimeVal).TotalSeconds) = Convert.ToInt32(mvarTrigger.TotalSeconds) Then Return True
+                    If Convert.ToInt32(mvarTIMER.T_Elapsed(TimeVal).TotalSeconds) = Convert.ToInt32(mvarTrigger.TotalSeconds) Then Return True
                     Return False
 
                 Case 2
                     '--- If less than
-                    If Convert.ToInt32(mvarTIMER.Item(TimeVal).TotalSeconds) < Convert.ToInt32(mvarTrigger.TotalSeconds) Then Return True
+                    If Convert.ToInt32(mvarTIMER.T_Elapsed(TimeVal).TotalSeconds) < Convert.ToInt32(mvarTrigger.TotalSeconds) Then Return True
                     Return False
 
                 Case 3
                     '--- If more than
-                    If Convert.ToInt32(mvarTIMER.Item(TimeVal).TotalSeconds) > Convert.ToInt32(mvarTrigger.TotalSeconds) Then Return True
+                    If Convert.ToInt32(mvarTIMER.T_Elapsed(TimeVal).TotalSeconds) > Convert.ToInt32(mvarTrigger.TotalSeconds) Then Return True
                     Return False
             End Select
             Return False   'to be safe

@@ -1,0 +1,21 @@
+Namespace Classes
+    Public Enum ACTION_TYPE
+        ACTION_DEVICE = 1
+        ACTION_RUN_EVENT = 2
+        ACTION_CANCEL_EVENT = 3
+        ACTION_END_EVENT = 4
+        ACTION_WAIT = 5
+        ACTION_COUNTER = 6
+        ACTION_TIMER = 7
+        ACTION_REMOVE_DELAYED_DV = 8
+        ACTION_REMOVE_DELAYED_EV = 9
+        ACTION_SCRIPT = 10
+        ACTION_SPEAK = 11
+        ACTION_CHANGE_AUDIO = 12
+        ACTION_RECORD_VIDEO = 13
+        ACTION_NOTIFICATION = 14
+        ACTION_PLUGIN = 15
+        ACTION_GLOBAL_ACTIONS = 16
+        ACTION_EMAIL_COMMAND = 17
+    End Enum
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Classes
+    Public Enum DBDoWhat
+        SaveDevice = 1
+    End Enum
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Classes.Model.Devices
+    Public Enum PriorityDisplayType
+        DISPLAY_NORMAL = 0
+    End Enum
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Classes
+    <Flags()> Public Enum evActMISC As UInteger
+        ACTION_CONFIGURED = 1
+    End Enum
+End Namespace

@@ -1,0 +1,3 @@
+Public Class LogType
+    Public Const LOG_TYPE_WARNING As String = "Warning"
+End Class

@@ -1,0 +1,3 @@
+Public Class clsHSTServer
+    Public FoscamAccess As New clsFoscamAccess
+End Class

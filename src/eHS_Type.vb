@@ -1,0 +1,3 @@
+Public Enum eHS_Type
+    Normal = 0
+End Enum
