@@ -409,6 +409,8 @@ Public Module Global_Utils
         dv.NewDevString = str
         If ChangeValue = False Or OldDevSTR <> str Then dv.ChangedValueORString = True
     End Sub
+    Public Sub SetDevValue(dvRef As Integer, Value As Double, trigger As Boolean)
+    End Sub
     Public Sub UpdateValueMarkChange(ByRef dvIN As DeviceClass, Value As Double, Optional MarkChanged As Boolean = True)
         If dvIN Is Nothing Then Exit Sub
         If DeviceIsIO(dvIN) Then Exit Sub
@@ -427,8 +429,8 @@ Public Module Global_Utils
         Return True
     End Function
 
-    Friend Sub ControlDevice(inCC As Object, LogIt As Boolean)
-        Call HSCoreEvents.ControlDevice(inCC, LogIt, "")
+    Friend Sub ControlDevice(inCC As Object, LogIt As Boolean, Optional source As String = "")
+        Call HSCoreEvents.ControlDevice(inCC, LogIt, source)
     End Sub
 
     Function CheckUserHasAccess(user As String, userlist As String) As Boolean
