@@ -284,10 +284,16 @@ Namespace Classes
         ''' <summary>
         ''' Always returns False.
         ''' </summary>
-        Public Function Handle() As Boolean
+        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
 
             Return False
 
+        End Function
+        Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+            Return Handle()
+        End Function
+        Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+            Return False
         End Function
 
         Private Structure Email_Command
@@ -371,6 +377,7 @@ Namespace Classes
         End Property
 
         Dim mvarActionAdvanced As Boolean
+        Dim mvarEnabled As Boolean
         Private mvarCName As String = ""
 
         ''' <summary>
@@ -455,6 +462,14 @@ Namespace Classes
             Set(value As Boolean)
             End Set
 
+        End Property
+        Public Property Enabled As Object Implements EvAct_BASE.Enabled
+            Get
+                Return mvarEnabled
+            End Get
+            Set(value As Object)
+                mvarEnabled = CBool(value)
+            End Set
         End Property
 
         ''' <summary>
@@ -846,6 +861,15 @@ Namespace Classes
 
             Return stb.ToString
 
+        End Function
+        Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+            Return False
+        End Function
+        Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+            Return Handle()
+        End Function
+        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+            Return False
         End Function
 
         Friend Function BuildCounterNameSelect(ByVal sUnique As String) As String

@@ -43,6 +43,7 @@ Namespace Classes
         Dim mvarMessage As String
         Dim mvar_aMisc As UInt32
         Dim mvarActionAdvanced As Boolean
+        Dim mvarEnabled As Boolean
         ''' <summary>
         ''' Runs only for new instances, not for deserialized ones.
         ''' </summary>
@@ -146,10 +147,10 @@ Namespace Classes
             Return False
         End Function
 
-        Public Sub Misc_Set(ByVal Misc As evActMISC)
+        Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
             mvar_aMisc = mvar_aMisc Or Misc
         End Sub
-        Public Sub Misc_Clear(ByVal Misc As evActMISC)
+        Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
             mvar_aMisc = mvar_aMisc And Not Misc
         End Sub
 
@@ -210,6 +211,14 @@ Namespace Classes
                 Catch ex As Exception
 
                 End Try
+            End Set
+        End Property
+        Public Property Enabled As Object Implements EvAct_BASE.Enabled
+            Get
+                Return mvarEnabled
+            End Get
+            Set(value As Object)
+                mvarEnabled = CBool(value)
             End Set
         End Property
 
@@ -508,7 +517,7 @@ Namespace Classes
         End Function
 
 
-        Function FormatUIBS() As String
+        Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
             Return FormatUI()
         End Function
 
@@ -566,6 +575,9 @@ Namespace Classes
                 Return False
             End Try
         End Function
+        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+            Return Handle("", 0)
+        End Function
 
     End Class
 
@@ -593,6 +605,7 @@ Namespace Classes
         Public WaitPeriod As TimeSpan
         Dim mvar_aMisc As UInt32
         Dim mvarActionAdvanced As Boolean
+        Dim mvarEnabled As Boolean
 
 
         <Newtonsoft.Json.JsonIgnore()>
@@ -621,10 +634,10 @@ Namespace Classes
             Return False
         End Function
 
-        Public Sub Misc_Set(ByVal Misc As evActMISC)
+        Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
             mvar_aMisc = mvar_aMisc Or Misc
         End Sub
-        Public Sub Misc_Clear(ByVal Misc As evActMISC)
+        Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
             mvar_aMisc = mvar_aMisc And Not Misc
         End Sub
 
@@ -672,6 +685,14 @@ Namespace Classes
             End Get
             Set(ByVal Value As Boolean)
                 'Nothing to do
+            End Set
+        End Property
+        Public Property Enabled As Object Implements EvAct_BASE.Enabled
+            Get
+                Return mvarEnabled
+            End Get
+            Set(value As Object)
+                mvarEnabled = CBool(value)
             End Set
         End Property
         ''' <summary>
@@ -776,7 +797,7 @@ Namespace Classes
         ''' <summary>
         ''' Plain-text form of the wait. Any exception gives an empty string.
         ''' </summary>
-        Function FormatUIBS() As String
+        Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
             Try
                 Return " Wait " & FormatTimeSpan(WaitPeriod, True, True, True)
             Catch ex As Exception
@@ -796,6 +817,15 @@ Namespace Classes
                 stb.Append("Exception in (WAIT)/Format UI: " & ex.Message)
             End Try
             Return stb.ToString
+        End Function
+        Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+            Return False
+        End Function
+        Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+            Return Handle()
+        End Function
+        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+            Return False
         End Function
 
     End Class

@@ -1567,7 +1567,7 @@ Namespace Classes
                             tStatus.RangeEnd = tEnd
                             tStatus.RangeStatusDecimals = 0
                         Else
-                            tStatus.PairType = VSVGPairs.VSVGPairType.Single
+                            tStatus.PairType = VSVGPairs.VSVGPairType.SingleValue
                             tStatus.Status = tsts.Trim
                             tStatus.Value = Val(tval.Trim)
                         End If

@@ -34,6 +34,7 @@ Namespace Classes
 
     Dim mvar_aMisc As UInt32                                                'REM this is the long version of the action's misc property.
     Dim mvarActionAdvanced As Boolean
+    Dim mvarEnabled As Boolean
     Dim mvarMessage As String = ""
 
 #End Region
@@ -112,6 +113,14 @@ Namespace Classes
             Return True
         End Get
         Set(ByVal value As Boolean)
+        End Set
+    End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
         End Set
     End Property
     ''' <summary>
@@ -422,6 +431,12 @@ Namespace Classes
             stb.Append("Exception in (Action Name)/Format UI: " & ex.Message)
         End Try
         Return stb.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return False
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
     End Function
     ''' <summary>
     ''' Aborts the target threads. Returns False without any lookup when no target is set, meaning

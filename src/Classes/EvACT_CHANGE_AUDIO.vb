@@ -22,6 +22,7 @@ Public Class EvACT_CHANGE_AUDIO
     <OptionalField(VersionAdded:=2)> Public SCList As List(Of clsSpeakerClientInfo)
     Private mvar_aMisc As UInt32
     Private mvarActionAdvanced As Boolean
+    Private mvarEnabled As Boolean
     Public Enum CHANGE_AUDIO_EVENT
         PAUSE_AUDIO = 1
         RESUME_AUDIO = 2
@@ -152,6 +153,14 @@ Public Class EvACT_CHANGE_AUDIO
             Return True
         End Get
         Set(value As Boolean)
+        End Set
+    End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
         End Set
     End Property
     ''' <summary>
@@ -349,6 +358,15 @@ Public Class EvACT_CHANGE_AUDIO
             sb.Append("Exception in (Change Audio Action)/Format UI: " & ex.Message)
         End Try
         Return sb.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return False
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
     ''' <summary>
     ''' Integer view of the same field. Unlike AudioEvent, the setter accepts any number and never

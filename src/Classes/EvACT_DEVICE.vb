@@ -20,6 +20,7 @@ Public Class EvACT_DEVICE
     Private mvar_aMisc As UInteger
     Private mvarMessage As String = ""
     Private mvarActionAdvanced As Boolean
+    Private mvarEnabled As Boolean
     ''' <summary>
     ''' The dictionary is keyed "K" &amp; dvRef and holds clsDevAction entries, one per device.
     ''' OptionalField lets data serialized without this field load. That is why the methods rebuild
@@ -164,7 +165,7 @@ Public Class EvACT_DEVICE
     Public Sub New()
     End Sub
 
-    <JsonIgnore()> Public Property UIMessage() As String
+    <JsonIgnore()> Public Property UIMessage() As String Implements EvAct_BASE.UIMessage
         Get
             If mvarMessage Is Nothing Then mvarMessage = ""
             Return mvarMessage
@@ -178,7 +179,7 @@ Public Class EvACT_DEVICE
         End Set
     End Property
 
-    Public ReadOnly Property ActionName() As String
+    Public ReadOnly Property ActionName() As String Implements EvAct_BASE.ActionName
         Get
             Return "Control a Device"
         End Get
@@ -186,21 +187,21 @@ Public Class EvACT_DEVICE
     ''' <summary>
     ''' This is True when any bit of CheckMisc is set, not only when all of them are.
     ''' </summary>
-    Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean
+    Public Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
 
         If (Me.mvar_aMisc And CheckMisc) Then Return True
         Return False
     End Function
-    Public Sub Misc_Set(ByVal Misc As evActMISC)
+    Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
         ' This ORs the bits in, leaving the other flags unchanged.
         Me.mvar_aMisc = Me.mvar_aMisc Or Misc
     End Sub
-    Public Sub Misc_Clear(ByVal Misc As evActMISC)
+    Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
         ' This clears only the given bits.
         Me.mvar_aMisc = Me.mvar_aMisc And Not (Misc)
     End Sub
 
-    Public Property Misc() As UInteger
+    Public Property Misc() As UInteger Implements EvAct_BASE.Misc
         Get
             Return Me.mvar_aMisc
         End Get
@@ -208,7 +209,7 @@ Public Class EvACT_DEVICE
             Me.mvar_aMisc = Value
         End Set
     End Property
-    Public Property evRef() As Integer
+    Public Property evRef() As Integer Implements EvAct_BASE.evRef
         Get
             Return mvarevref
         End Get
@@ -219,7 +220,7 @@ Public Class EvACT_DEVICE
 
     <DefaultValue(0)>
     <JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)>
-    Public Property Action_Order() As Integer
+    Public Property Action_Order() As Integer Implements EvAct_BASE.Action_Order
         Get
             Return Me.mvaraction_order
         End Get
@@ -228,7 +229,7 @@ Public Class EvACT_DEVICE
         End Set
     End Property
 
-    Public ReadOnly Property Action_Type() As ACTION_TYPE
+    Public ReadOnly Property Action_Type() As ACTION_TYPE Implements EvAct_BASE.Action_Type
         Get
             Return ACTION_TYPE.ACTION_DEVICE
         End Get
@@ -243,6 +244,14 @@ Public Class EvACT_DEVICE
             Return True
         End Get
         Set(value As Boolean)
+        End Set
+    End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
         End Set
     End Property
     ''' <summary>
@@ -723,7 +732,7 @@ proc_next_get:
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function FormatUIBS() As String
+    Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         ' The output uses div row and col markup. Entries with a ref below 1 are skipped, but the
         ' singular or plural heading still counts every entry in Me.devices.
         Dim sb As New System.Text.StringBuilder
@@ -995,6 +1004,15 @@ proc_next_get:
             sb.Append("<br>" & vbCrLf & "Exception in (Action Name)/Format UI: " & ex.Message & "<br>" & vbCrLf)
         End Try
         Return sb.ToString 'html formatted string
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return devices IsNot Nothing AndAlso DVRefsContain(dvRef)
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
 
 #End Region

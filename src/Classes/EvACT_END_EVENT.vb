@@ -36,6 +36,7 @@ Public Class EvACT_END_EVENT
     End Property
     Private mvar_aMisc As UInt32
     Private mvarActionAdvanced As Boolean
+    Private mvarEnabled As Boolean
     Public Overloads Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
         If (mvar_aMisc And CheckMisc) <> 0 Then Return True Else Return False
     End Function
@@ -94,6 +95,14 @@ Public Class EvACT_END_EVENT
         Set(value As Boolean)
         End Set
     End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
+        End Set
+    End Property
 
     Friend Function BuildUI(ByVal sUnique As String) As String Implements EvAct_BASE.BuildUI
         Dim sb As New StringBuilder
@@ -128,6 +137,15 @@ Public Class EvACT_END_EVENT
             sb.Append("Exception in (Action Name)/Format UI: " & ex.Message)
         End Try
         Return sb.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return False
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
 
 End Class

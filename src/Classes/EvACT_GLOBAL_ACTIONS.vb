@@ -18,6 +18,7 @@ Namespace Classes
     ''' </summary>
     Dim mvar_aMisc As UInt32                                                'REM this is the long version of the action's misc property.
     Dim mvarActionAdvanced As Boolean
+    Dim mvarEnabled As Boolean
     Dim mvarMessage As String = ""
 
 #Region "Common Methods Required for Action Plugin"
@@ -106,6 +107,14 @@ Namespace Classes
         Set(ByVal value As Boolean)
         End Set
     End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
+        End Set
+    End Property
     ''' <summary>
     ''' Returns an empty string, since there is nothing for the user to pick.
     ''' </summary>
@@ -150,6 +159,15 @@ Namespace Classes
             stb.Append("Exception in (Action Name)/Format UI: " & ex.Message)
         End Try
         Return stb.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return False
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
 #End Region
 

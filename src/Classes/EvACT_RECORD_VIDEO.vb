@@ -55,6 +55,7 @@ Public Class EvACT_RECORD_VIDEO
 
     Private mvar_aMisc As UInt32
     Private mvarActionAdvanced As Boolean
+    Private mvarEnabled As Boolean
     Public Overloads Function MiscCheck(ByVal CheckMisc As evActMISC) As Boolean Implements EvAct_BASE.MiscCheck
         If (mvar_aMisc And CheckMisc) <> 0 Then Return True Else Return False
     End Function
@@ -101,6 +102,14 @@ Public Class EvACT_RECORD_VIDEO
             Return True
         End Get
         Set(value As Boolean)
+        End Set
+    End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
         End Set
     End Property
     ''' <summary>
@@ -207,6 +216,15 @@ Public Class EvACT_RECORD_VIDEO
 
         End Try
         Return sb.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return False
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
 
 End Class

@@ -31,6 +31,7 @@ Public Class EvACT_REM_DEL_DEVICE
     Private mvar_aMisc As UInt32
 
     Private mvarActionAdvanced As Boolean
+    Private mvarEnabled As Boolean
     'API 2.4.2.5 added
     Private mvarMessage As String = ""
 
@@ -47,7 +48,7 @@ Public Class EvACT_REM_DEL_DEVICE
     End Property
 
     <JsonIgnore>
-    Public Property UIMessage As String
+    Public Property UIMessage As String Implements EvAct_BASE.UIMessage
         Get
             ' Never returns Nothing, even if the backing field was left unset.
             If mvarMessage Is Nothing Then mvarMessage = ""
@@ -128,6 +129,14 @@ Public Class EvACT_REM_DEL_DEVICE
         End Get
         Set(ByVal value As Boolean)
             'do nothing
+        End Set
+    End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
         End Set
     End Property
     Public Function ReferencesDevice(ByVal dvRef As Integer) As Boolean
@@ -387,6 +396,15 @@ Public Class EvACT_REM_DEL_DEVICE
             ret.Append("Exception in Remove Delayed Device Actions/Format UI: " & ex.Message)
         End Try
         Return ret.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return ReferencesDevice(dvRef)
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
 
     ''' <summary>

@@ -31,10 +31,11 @@ Public Class EvACT_REM_DEL_EVENT
     Public evRef_Remove As Integer
 
     Private mvarActionAdvanced As Boolean
+    Private mvarEnabled As Boolean
     'API 2.4.2.5 added
     Private mvarMessage As String = ""
     <JsonIgnore>
-    Public Property UIMessage As String
+    Public Property UIMessage As String Implements EvAct_BASE.UIMessage
         Get
             ' Never returns Nothing, even if the backing field was left unset.
             If mvarMessage Is Nothing Then mvarMessage = ""
@@ -114,6 +115,14 @@ Public Class EvACT_REM_DEL_EVENT
         End Get
         Set(ByVal value As Boolean)
             'do nothing
+        End Set
+    End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
         End Set
     End Property
     Public ReadOnly Property ActionConfigured() As Boolean Implements EvAct_BASE.ActionConfigured
@@ -425,6 +434,15 @@ Public Class EvACT_REM_DEL_EVENT
             ret.Append("Exception in Remove Delayed EVENT Action/Format UI: " & ex.Message)
         End Try
         Return ret.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return False
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
 
 End Class

@@ -19,6 +19,7 @@ Namespace Classes
     Dim mvarTriggerGroupID As Short
     Dim mvar_aMisc As UInt32
     Dim mvarActionAdvanced As Boolean
+    Dim mvarEnabled As Boolean
 
     ''' <summary>
     ''' OptionalField lets binary-serialized data without this field deserialize; the field then
@@ -117,6 +118,14 @@ Namespace Classes
             Return True
         End Get
         Set(ByVal value As Boolean)
+        End Set
+    End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
         End Set
     End Property
     ''' <summary>
@@ -509,6 +518,15 @@ Namespace Classes
             stb.Append("Exception in Run Event Action/Format UI: " & ex.Message)
         End Try
         Return stb.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return False
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
 End Class
 End Namespace

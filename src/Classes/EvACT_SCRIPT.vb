@@ -11,6 +11,7 @@ Namespace Classes
     Private mvarTriggerGroupID As Int16
     Private mvar_aMisc As UInt32
     Private mvarActionAdvanced As Boolean
+    Private mvarEnabled As Boolean
 
     ''' <summary>A script file on the system.</summary>
     <OptionalField(VersionAdded:=2)> Public mvarScript As String = ""
@@ -102,6 +103,14 @@ Namespace Classes
         End Get
         Set(value As Boolean)
 
+        End Set
+    End Property
+    Public Property Enabled As Object Implements EvAct_BASE.Enabled
+        Get
+            Return mvarEnabled
+        End Get
+        Set(value As Object)
+            mvarEnabled = CBool(value)
         End Set
     End Property
 
@@ -463,7 +472,7 @@ Namespace Classes
     End Function
 
 
-    Public Function FormatUIBS() As String
+    Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
         Return FormatUI()
     End Function
 
@@ -542,6 +551,15 @@ Namespace Classes
             stb.Append("Exception in (Action Name)/Format UI: " & ex.Message)
         End Try
         Return stb.ToString
+    End Function
+    Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+        Return False
+    End Function
+    Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+        Return Handle()
+    End Function
+    Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+        Return False
     End Function
 
     Public ReadOnly Property Script As String

@@ -16,6 +16,7 @@ Namespace Classes
         Private mvarMessage As String = ""
         Private mvar_aMisc As UInteger
         Private mvarActionAdvanced As Boolean
+        Private mvarEnabled As Boolean
         Public mvarTName As String = ""
         Private mvarTA As evACT_TIMER.TIMER_ACTION_TYPE
         Private mvarTASet As Boolean = False
@@ -44,7 +45,7 @@ Namespace Classes
                 End If
             End Set
         End Property
-        Public ReadOnly Property ActionName As String
+        Public ReadOnly Property ActionName As String Implements EvAct_BASE.ActionName
             Get
                 Return "Control a Timer"
             End Get
@@ -115,6 +116,14 @@ Namespace Classes
             End Get
             Set(value As Boolean)
                 Return
+            End Set
+        End Property
+        Public Property Enabled As Object Implements EvAct_BASE.Enabled
+            Get
+                Return mvarEnabled
+            End Get
+            Set(value As Object)
+                mvarEnabled = CBool(value)
             End Set
         End Property
         Public ReadOnly Property ActionConfigured As Boolean Implements EvAct_BASE.ActionConfigured
@@ -429,7 +438,7 @@ Namespace Classes
         Private Function EvAct_BASE_ProcessPostUI(Data As String, ActionID As Integer) As String Implements EvAct_BASE.ProcessPostUI
             Return ProcessPostUI(Data, ActionID)
         End Function
-        Public Function FormatUIBS() As String
+        Public Function FormatUIBS() As String Implements EvAct_BASE.FormatUIBS
             Return FormatUI()
         End Function
         Friend Function FormatUI() As String
@@ -455,6 +464,15 @@ Namespace Classes
         End Function
         Private Function EvAct_BASE_FormatUI() As String Implements EvAct_BASE.FormatUI
             Return FormatUI()
+        End Function
+        Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+            Return False
+        End Function
+        Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+            Return Handle()
+        End Function
+        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+            Return False
         End Function
         Public Property TimerName() As String
             Get

@@ -31,6 +31,7 @@ Namespace Classes
 
         Private mvar_aMisc As UInt32
         Private mvarActionAdvanced As Boolean
+        Private mvarEnabled As Boolean
 
 
         Dim mvarMessage As String = ""   'varible to collect error text for UI
@@ -134,6 +135,14 @@ Namespace Classes
                 mvarActionAdvanced = value
             End Set
         End Property
+        Public Property Enabled As Object Implements EvAct_BASE.Enabled
+            Get
+                Return mvarEnabled
+            End Get
+            Set(value As Object)
+                mvarEnabled = CBool(value)
+            End Set
+        End Property
 
         Friend Function BuildUI(ByVal sUnique As String) As String
 
@@ -231,6 +240,15 @@ Namespace Classes
 
         Private Function FormatUI1() As String Implements EvAct_BASE.FormatUI
             Return FormatUI()
+        End Function
+        Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+            Return False
+        End Function
+        Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+            Return Handle()
+        End Function
+        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+            Return False
         End Function
 
     End Class

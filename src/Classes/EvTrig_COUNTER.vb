@@ -199,7 +199,7 @@ Namespace Classes
             End Get
         End Property 'TriggerName
 
-        ReadOnly Property Version As Double
+        ReadOnly Property Version As Double Implements EvTrig_BASE.Version
             Get
                 Return 2.0 ' Version 2 = Scheduler Version 3.0.0.0 + b/c of EvTrig_BASE changes
             End Get
@@ -776,6 +776,9 @@ skip1:
         ''' <remarks></remarks>
         Function TriggerTrue() As Boolean
             Return CheckTrigger()
+        End Function
+        Function TriggerTrue(ByVal TimeVal As Date) As Boolean Implements EvTrig_BASE.TriggerTrue
+            Return TriggerTrue()
         End Function
 
     End Class 'EvTrig_COUNTER

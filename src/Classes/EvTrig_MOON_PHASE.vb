@@ -11,7 +11,7 @@ Namespace Classes
       ''' <summary>
       ''' The getter never returns Nothing; a Nothing assigned here is stored as an empty string.
       ''' </summary>
-      <JsonIgnore()> Public Property UIMessage() As String
+      <JsonIgnore()> Public Property UIMessage() As String Implements EvTrig_BASE.UIMessage
       Get
          If mvarMessage Is Nothing Then mvarMessage = ""
          Return mvarMessage
@@ -25,18 +25,18 @@ Namespace Classes
       End Set
       End Property
 
-      Public ReadOnly Property HasConditions(TriggerNumber As Integer) As Boolean
+      Public ReadOnly Property HasConditions(TriggerNumber As Integer) As Boolean Implements EvTrig_BASE.HasConditions
          Get
             Return True
          End Get
       End Property
-      Public ReadOnly Property HasTriggers() As Boolean
+      Public ReadOnly Property HasTriggers() As Boolean Implements EvTrig_BASE.HasTriggers
          Get
             Return False
          End Get
       End Property
       Private mvarTriggerSubType As Integer
-      Public Property TriggerSubType() As Integer
+      Public Property TriggerSubType() As Integer Implements EvTrig_BASE.TriggerSubType
          Get
             Return mvarTriggerSubType
          End Get
@@ -44,12 +44,12 @@ Namespace Classes
             mvarTriggerSubType = value
          End Set
       End Property
-      Public ReadOnly Property SubTriggerCount() As Integer
+      Public ReadOnly Property SubTriggerCount() As Integer Implements EvTrig_BASE.SubTriggerCount
          Get
             Return 8
          End Get
       End Property
-      Public ReadOnly Property SubTriggerName() As String
+      Public ReadOnly Property SubTriggerName() As String Implements EvTrig_BASE.SubTriggerName
          Get
             Return SubTriggerName(-1)
          End Get
@@ -58,7 +58,7 @@ Namespace Classes
       ''' A negative index falls back to the stored subtype. Any value outside 1 to 8 gives an empty
       ''' string.
       ''' </summary>
-      Public ReadOnly Property SubTriggerName(iSubTrig As Integer) As String
+      Public ReadOnly Property SubTriggerName(iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
          Get
             Dim Num As Integer
             If iSubTrig < 0 Then
@@ -94,7 +94,7 @@ Namespace Classes
       ''' Reading this property also sets or clears the TRIGGER_CONFIGURED flag, so the flag only
       ''' matches the subtype after a read. Only values 1 to 8 count as configured.
       ''' </summary>
-      Public ReadOnly Property TriggerConfigured() As Boolean
+      Public ReadOnly Property TriggerConfigured() As Boolean Implements EvTrig_BASE.TriggerConfigured
          Get
             Dim NewVal As Boolean = True
 
@@ -114,9 +114,24 @@ Namespace Classes
          End Get
       End Property
 
-      Public ReadOnly Property TriggerName() As String
+      Public ReadOnly Property TriggerName() As String Implements EvTrig_BASE.TriggerName
          Get
             Return "The Moon phase is..."
+         End Get
+      End Property
+      Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+         Get
+            Return ""
+         End Get
+      End Property
+      Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+         Get
+            Return False
+         End Get
+      End Property
+      Public ReadOnly Property Version As Double Implements EvTrig_BASE.Version
+         Get
+            Return 1
          End Get
       End Property
 
@@ -126,7 +141,7 @@ Namespace Classes
       ''' the field is absent on load.
       ''' </summary>
       <DefaultValue(0), JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)>
-      Public Property TriggerGroupID() As Short
+      Public Property TriggerGroupID() As Short Implements EvTrig_BASE.TriggerGroupID
          Get
             Return mvarTriggerGroupID
          End Get
@@ -135,7 +150,7 @@ Namespace Classes
          End Set
       End Property
       Private mvarRef As Integer
-      Public Property evRef() As Integer
+      Public Property evRef() As Integer Implements EvTrig_BASE.evRef
          Get
             Return mvarRef
          End Get
@@ -143,7 +158,7 @@ Namespace Classes
             mvarRef = value
          End Set
       End Property
-      Public ReadOnly Property TriggerType As TRIGGER_TYPE
+      Public ReadOnly Property TriggerType As TRIGGER_TYPE Implements EvTrig_BASE.TriggerType
          Get
             Return TRIGGER_TYPE.TYPE_MOON_PHASE
          End Get
@@ -155,7 +170,7 @@ Namespace Classes
       ''' The flags are not written to JSON, so after loading, TRIGGER_CONFIGURED is only set again
       ''' once TriggerConfigured is read.
       ''' </summary>
-      <JsonIgnore()> Public Property iTrigMisc() As UInteger
+      <JsonIgnore()> Public Property iTrigMisc() As UInteger Implements EvTrig_BASE.iTrigMisc
          Get
             Return mvarTrigMISC
          End Get
@@ -166,14 +181,14 @@ Namespace Classes
       ''' <summary>
       ''' This is true when any bit of CheckMisc is set, not only when all of them are.
       ''' </summary>
-      Public Function Misc(CheckMisc As evTrigMISC) As Boolean
+      Public Function Misc(CheckMisc As evTrigMISC) As Boolean Implements EvTrig_BASE.Misc
          If (mvarTrigMISC And CheckMisc) <> 0 Then Return True
          Return False
       End Function
-      Public Sub Misc_Set(ByVal Misc As evTrigMISC)
+      Public Sub Misc_Set(ByVal Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Set
          mvarTrigMISC = mvarTrigMISC Or Misc
       End Sub
-      Public Sub Misc_Clear(ByVal Misc As evTrigMISC)
+      Public Sub Misc_Clear(ByVal Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Clear
          ' This clears only the bits in Misc and leaves the other flags as they were.
          mvarTrigMISC = mvarTrigMISC And Not (Misc)
       End Sub
@@ -237,7 +252,7 @@ Namespace Classes
 
       Private mvarCondition As Boolean
       <DefaultValue(False), JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)>
-      Public Property Condition() As Boolean
+      Public Property Condition() As Boolean Implements EvTrig_BASE.Condition
          Get
             Return mvarCondition
          End Get
@@ -246,7 +261,7 @@ Namespace Classes
          End Set
       End Property
 
-      Public Function TriggerTrue(TrigDate As Date) As Boolean
+      Public Function TriggerTrue(TrigDate As Date) As Boolean Implements EvTrig_BASE.TriggerTrue
          ' The stored subtype is cast straight to the enum, so any integer is accepted here and
          ' has to be screened before use.
          Dim MoonPhase As enumMOON_PHASE = mvarTriggerSubType

@@ -104,6 +104,21 @@ Namespace Classes
                 Return "A New Notification is Available"
             End Get
         End Property
+        Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+            Get
+                Return ""
+            End Get
+        End Property
+        Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property Version As Double Implements EvTrig_BASE.Version
+            Get
+                Return 1
+            End Get
+        End Property
 
         '=====================================================================================
         Private mvarTriggerGroupID As Short
@@ -283,6 +298,9 @@ Namespace Classes
 
             End If
 
+        End Function
+        Public Function TriggerTrue(ByVal TimeVal As Date) As Boolean Implements EvTrig_BASE.TriggerTrue
+            Return False
         End Function
 
     End Class

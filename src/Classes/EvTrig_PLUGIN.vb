@@ -47,7 +47,7 @@ Namespace Classes
         ''' The UI message is not written to JSON.
         ''' </summary>
         <Newtonsoft.Json.JsonIgnore()>
-        Public Property UIMessage As String
+        Public Property UIMessage As String Implements EvTrig_BASE.UIMessage
             Get
                 If (mvarMessage Is Nothing) Then mvarMessage = ""
                 UIMessage = mvarMessage
@@ -88,7 +88,7 @@ Namespace Classes
 
         <System.ComponentModel.Browsable(True)>
         <System.ComponentModel.EditorBrowsable(ComponentModel.EditorBrowsableState.Always)>
-        Public ReadOnly Property HasConditions(ByVal TriggerNumber As Integer) As Boolean
+        Public ReadOnly Property HasConditions(ByVal TriggerNumber As Integer) As Boolean Implements EvTrig_BASE.HasConditions
             Get
                 Try
                     ' When no plug-in is found, Plug returns Nothing. The call then throws, and
@@ -100,7 +100,7 @@ Namespace Classes
             End Get
         End Property
 
-        Public ReadOnly Property HasTriggers() As Boolean
+        Public ReadOnly Property HasTriggers() As Boolean Implements EvTrig_BASE.HasTriggers
             Get
                 Try
                     Dim pi As AbstractPluginHolder = Plug()
@@ -173,7 +173,7 @@ Namespace Classes
             End Get
         End Property
 
-        Public Overloads ReadOnly Property TriggerConfigured() As Boolean
+        Public Overloads ReadOnly Property TriggerConfigured() As Boolean Implements EvTrig_BASE.TriggerConfigured
             Get
                 Dim ret As Boolean = False
                 Try
@@ -212,7 +212,7 @@ Namespace Classes
         ''' </summary>
         <DefaultValue(0)>
         <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
-        Public Property TriggerGroupID As Short
+        Public Property TriggerGroupID As Short Implements EvTrig_BASE.TriggerGroupID
             Get
                 TriggerGroupID = mvarTriggerGroupID
             End Get
@@ -221,7 +221,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property evRef() As Integer
+        Public Property evRef() As Integer Implements EvTrig_BASE.evRef
             Get
                 evRef = mvarTI.evRef
             End Get
@@ -230,13 +230,13 @@ Namespace Classes
             End Set
         End Property
 
-        Public ReadOnly Property TriggerType() As TRIGGER_TYPE
+        Public ReadOnly Property TriggerType() As TRIGGER_TYPE Implements EvTrig_BASE.TriggerType
             Get
                 Return TRIGGER_TYPE.TYPE_PLUGIN
             End Get
         End Property
 
-        Public ReadOnly Property TriggerName() As String
+        Public ReadOnly Property TriggerName() As String Implements EvTrig_BASE.TriggerName
             Get
                 Try
                     ' The stored name is trimmed here before it is used, and a blank name falls
@@ -249,6 +249,21 @@ Namespace Classes
                 Catch ex As Exception
                 End Try
                 Return "A Plug-In Event Occurs"
+            End Get
+        End Property
+        Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+            Get
+                Return ""
+            End Get
+        End Property
+        Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property Version As Double Implements EvTrig_BASE.Version
+            Get
+                Return 1
             End Get
         End Property
 
@@ -275,7 +290,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property TriggerSubType() As Integer
+        Public Property TriggerSubType() As Integer Implements EvTrig_BASE.TriggerSubType
             Get
                 TriggerSubType = mvarTI.SubTANumber
             End Get
@@ -291,7 +306,7 @@ Namespace Classes
         ''' The flag bits are not written to JSON.
         ''' </summary>
         <Newtonsoft.Json.JsonIgnore>
-        Public Property iTrigMisc() As UInteger
+        Public Property iTrigMisc() As UInteger Implements EvTrig_BASE.iTrigMisc
             Get
                 iTrigMisc = mvarTrigMISC
             End Get
@@ -300,17 +315,17 @@ Namespace Classes
             End Set
         End Property
 
-        Public Function Misc(ByVal CheckMisc As evTrigMISC) As Boolean
+        Public Function Misc(ByVal CheckMisc As evTrigMISC) As Boolean Implements EvTrig_BASE.Misc
             ' This tests whether any of the given bits are set. For example, flags 5 checked
             ' against 4 gives True, and against 2 gives False.
             Misc = (mvarTrigMISC And CheckMisc) <> 0
         End Function
 
-        Public Sub Misc_Set(ByVal Misc As evTrigMISC)
+        Public Sub Misc_Set(ByVal Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Set
             mvarTrigMISC = mvarTrigMISC Or Misc
         End Sub
 
-        Public Sub Misc_Clear(ByVal Misc As evTrigMISC)
+        Public Sub Misc_Clear(ByVal Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Clear
             ' Only the given bits are cleared and the other flags are kept. For example, 7 with 2
             ' cleared gives 5.
             mvarTrigMISC = mvarTrigMISC And Not Misc
@@ -421,7 +436,7 @@ Namespace Classes
             Return Me.BuildUI(sUnique)
         End Function
 
-        Public Function ProcessPostUI(ByVal Data As String, ByVal TriggerID As Integer) As String
+        Public Function ProcessPostUI(ByVal Data As String, ByVal TriggerID As Integer) As String Implements EvTrig_BASE.ProcessPostUI
             ' Empty post data changes nothing and returns an empty string.
             If StringIsNullOrEmpty(Data) Then Return ""
             Dim nvc As System.Collections.Specialized.NameValueCollection
@@ -571,7 +586,7 @@ Namespace Classes
         ''' </summary>
         <DefaultValue(False)>
         <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.IgnoreAndPopulate)>
-        Public Property Condition() As Boolean
+        Public Property Condition() As Boolean Implements EvTrig_BASE.Condition
             Get
                 Condition = False
                 Try
@@ -660,6 +675,9 @@ Namespace Classes
                 TriggerTrue = False
             End Try
 
+        End Function
+        Public Function TriggerTrue(ByVal TimeVal As Date) As Boolean Implements EvTrig_BASE.TriggerTrue
+            Return TriggerTrue(mvarTI)
         End Function
 
     End Class

@@ -125,7 +125,7 @@ Namespace Classes
         ''' A negative index means the current subtype. Condition-only subtypes fall through to
         ''' empty text when mvarCondition is false.
         ''' </summary>
-        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String
+        Public ReadOnly Property SubTriggerName(ByVal iSubTrig As Integer) As String Implements EvTrig_BASE.SubTriggerName
             Get
                 Dim subTypeTest As Integer
 
@@ -243,6 +243,21 @@ Namespace Classes
                 Return "The Time Is..."
             End Get
         End Property
+        Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+            Get
+                Return ""
+            End Get
+        End Property
+        Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property Version As Double Implements EvTrig_BASE.Version
+            Get
+                Return 1
+            End Get
+        End Property
 
         ''' <summary>The grouping for or/or clauses.</summary>
         <System.ComponentModel.DefaultValue(0)>
@@ -284,15 +299,15 @@ Namespace Classes
         ''' <summary>
         ''' True when any bit of CheckMisc is set in mvarTrigMISC.
         ''' </summary>
-        Public Function Misc(ByVal CheckMisc As evTrigMISC) As Boolean
+        Public Function Misc(ByVal CheckMisc As evTrigMISC) As Boolean Implements EvTrig_BASE.Misc
             If (Me.mvarTrigMISC And CheckMisc) <> 0 Then Return True Else Return False
         End Function
 
-        Public Sub Misc_Set(ByVal Misc As evTrigMISC)
+        Public Sub Misc_Set(ByVal Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Set
             Me.mvarTrigMISC = Me.mvarTrigMISC Or Misc
         End Sub
 
-        Public Sub Misc_Clear(ByVal Misc As evTrigMISC)
+        Public Sub Misc_Clear(ByVal Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Clear
             ' Clears only the bits in Misc and leaves the others unchanged.
             Me.mvarTrigMISC = Me.mvarTrigMISC And Not Misc
         End Sub
@@ -775,7 +790,7 @@ Namespace Classes
         ''' <param name="TimeVal"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function TriggerTrue(ByVal TimeVal As DateTime) As Boolean
+        Public Function TriggerTrue(ByVal TimeVal As DateTime) As Boolean Implements EvTrig_BASE.TriggerTrue
 
             'limited amount of time to evaluate conditions (HOLD THE LINE!!)
             If TriggerTrueTimeLock Is Nothing Then TriggerTrueTimeLock = New Object()

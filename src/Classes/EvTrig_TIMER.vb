@@ -118,6 +118,16 @@ Namespace Classes
                 Return 2.0
             End Get
         End Property
+        Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+            Get
+                Return ""
+            End Get
+        End Property
+        Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+            Get
+                Return False
+            End Get
+        End Property
 
         '=====================================================================================
         Private mvarTriggerGroupID As Short
@@ -586,7 +596,7 @@ Namespace Classes
         End Property
 
         '==============================================================================================
-        Public Function TriggerTrue(ByVal TimeVal As Date) As Boolean
+        Public Function TriggerTrue(ByVal TimeVal As Date) As Boolean Implements EvTrig_BASE.TriggerTrue
             ' An event that cannot be found, or a timer that no longer resolves, never fires. The
             ' timer's value is read at TimeVal.
             Dim Ev As EventClass = Nothing

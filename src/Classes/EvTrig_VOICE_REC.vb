@@ -38,7 +38,7 @@ Public Class EvTrig_VOICE_REC
     ''' <summary>
     ''' Never returns Nothing, because a Nothing value is stored as an empty string. Not serialized.
     ''' </summary>
-    <JsonIgnore()> Public Property UIMessage() As String
+    <JsonIgnore()> Public Property UIMessage() As String Implements EvTrig_BASE.UIMessage
         Get
             If mvarMessage Is Nothing Then mvarMessage = ""
             Return mvarMessage
@@ -175,6 +175,21 @@ Public Class EvTrig_VOICE_REC
             Return "A Phrase Was Recognized"
         End Get
     End Property
+    Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+        Get
+            Return ""
+        End Get
+    End Property
+    Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+        Get
+            Return False
+        End Get
+    End Property
+    Public ReadOnly Property Version As Double Implements EvTrig_BASE.Version
+        Get
+            Return 1
+        End Get
+    End Property
     <DefaultValue(0)> <JsonProperty(DefaultValueHandling:=DefaultValueHandling.IgnoreAndPopulate)> Public Property TriggerGroupID() As Short Implements EvTrig_BASE.TriggerGroupID
         Get
             Return mvarTriggerGroupID
@@ -207,13 +222,13 @@ Public Class EvTrig_VOICE_REC
     ''' <summary>
     ''' True when any bit of CheckMisc is set, not only when all of them are.
     ''' </summary>
-    Public Function Misc(ByVal CheckMisc As evTrigMISC) As Boolean
+    Public Function Misc(ByVal CheckMisc As evTrigMISC) As Boolean Implements EvTrig_BASE.Misc
         If (mvarTrigMISC And CheckMisc) Then Return True Else Return False
     End Function
-    Public Sub Misc_Set(ByVal Misc As evTrigMISC)
+    Public Sub Misc_Set(ByVal Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Set
         mvarTrigMISC = mvarTrigMISC Or Misc
     End Sub
-    Public Sub Misc_Clear(ByVal Misc As evTrigMISC)
+    Public Sub Misc_Clear(ByVal Misc As evTrigMISC) Implements EvTrig_BASE.Misc_Clear
         mvarTrigMISC = mvarTrigMISC And Not Misc
     End Sub
     Friend Function BuildUI(sUnique As String) As String Implements EvTrig_BASE.BuildUI
@@ -460,6 +475,9 @@ Public Class EvTrig_VOICE_REC
                     If FromDevice = clsEventTriggerEval_VOICEREC.enumFrom.Microphone Then Return True
             End Select
         End If
+        Return False
+    End Function
+    Public Function TriggerTrue(ByVal TimeVal As Date) As Boolean Implements EvTrig_BASE.TriggerTrue
         Return False
     End Function
 

@@ -176,6 +176,21 @@ Namespace Classes
                 Return "A Recurring Trigger Happens"
             End Get
         End Property
+        Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+            Get
+                Return ""
+            End Get
+        End Property
+        Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property Version As Double Implements EvTrig_BASE.Version
+            Get
+                Return 1
+            End Get
+        End Property
 
         ''' <summary>
         ''' This determines the grouping of triggers/conditions.  
@@ -722,6 +737,21 @@ Namespace Classes
                 Return "This Event Is Manually Triggered"
             End Get
         End Property
+        Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+            Get
+                Return ""
+            End Get
+        End Property
+        Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property Version As Double Implements EvTrig_BASE.Version
+            Get
+                Return 1
+            End Get
+        End Property
 
         ''' <summary>
         ''' This determines the grouping of triggers/conditions.  
@@ -964,6 +994,21 @@ Namespace Classes
         Public ReadOnly Property TriggerName() As String Implements EvTrig_BASE.TriggerName
             Get
                 Return "The Group Conditions Are..."
+            End Get
+        End Property
+        Public ReadOnly Property CounterName As String Implements EvTrig_BASE.CounterName
+            Get
+                Return ""
+            End Get
+        End Property
+        Public ReadOnly Property Value_Trigger_Set As Boolean Implements EvTrig_BASE.Value_Trigger_Set
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property Version As Double Implements EvTrig_BASE.Version
+            Get
+                Return 1
             End Get
         End Property
 

@@ -1,7 +1,7 @@
 Namespace Classes
     <Serializable>
     Public Class clsEventTriggerEval_VOICEREC
-        Inherits clsEventTriggerEval_BASE
+        Implements clsEventTriggerEval_BASE
 
         Private mvarTV As Date
         Private mvarPhrase As String = ""
@@ -15,13 +15,13 @@ Namespace Classes
         Private mvarVoice_CMD As String = ""
         Private mvarPhone_Line As Integer
 
-        Public ReadOnly Property EventTriggerEvalType As TRIGGER_TYPE
+        Public ReadOnly Property EventTriggerEvalType As TRIGGER_TYPE Implements clsEventTriggerEval_BASE.EventTriggerEvalType
             Get
                 Return TRIGGER_TYPE.TYPE_VOICE_REC
             End Get
         End Property
 
-        Public Property TimeVal As Date
+        Public Property TimeVal As Date Implements clsEventTriggerEval_BASE.TimeVal
             Get
                 Return mvarTV
             End Get
@@ -51,7 +51,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property Host As String
+        Public Property Host As String Implements clsEventTriggerEval_BASE.Host
             Get
                 If Global_Utils.StringIsNullOrEmpty(mvarHost) Then
                     Return ""
@@ -68,7 +68,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property Voice_CMD As String
+        Public Property Voice_CMD As String Implements clsEventTriggerEval_BASE.Voice_CMD
             Get
                 Return mvarVoice_CMD
             End Get
@@ -81,7 +81,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property Phone_Line As Integer
+        Public Property Phone_Line As Integer Implements clsEventTriggerEval_BASE.Phone_Line
             Get
                 Return mvarPhone_Line
             End Get

@@ -29,6 +29,7 @@ Namespace Classes
 
         Private mvar_aMisc As UInt32
         Private mvarActionAdvanced As Boolean
+        Private mvarEnabled As Boolean
 #End Region
 
 #Region "Base Class Properties"
@@ -134,6 +135,14 @@ Namespace Classes
             Set(ByVal value As Boolean)
             End Set
         End Property
+        Public Property Enabled As Object Implements EvAct_BASE.Enabled
+            Get
+                Return mvarEnabled
+            End Get
+            Set(value As Object)
+                mvarEnabled = CBool(value)
+            End Set
+        End Property
 
         ''' <summary>
         ''' Reading this property has a side effect: it sets or clears ACTION_CONFIGURED in Misc to
@@ -204,6 +213,15 @@ Namespace Classes
 
         Private Function FormatUI1() As String Implements EvAct_BASE.FormatUI
             Return FormatUI()
+        End Function
+        Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
+            Return False
+        End Function
+        Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
+            Return Handle()
+        End Function
+        Public Function Handle() As Boolean Implements EvAct_BASE.Handle
+            Return False
         End Function
 
     End Class

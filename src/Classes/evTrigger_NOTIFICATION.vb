@@ -1,7 +1,7 @@
 Namespace Classes
     <Serializable>
     Public Class clsEventTriggerEval_NOTIFICATION
-        Inherits clsEventTriggerEval_BASE
+        Implements clsEventTriggerEval_BASE
 
         ''' <summary>
         ''' Public fields are set with no normalization.
@@ -13,13 +13,13 @@ Namespace Classes
         Private mvarVoice_CMD As String = ""
         Private mvarPhone_Line As Integer
 
-        Public ReadOnly Property EventTriggerEvalType As TRIGGER_TYPE
+        Public ReadOnly Property EventTriggerEvalType As TRIGGER_TYPE Implements clsEventTriggerEval_BASE.EventTriggerEvalType
             Get
                 Return TRIGGER_TYPE.TYPE_NOTIFICATION
             End Get
         End Property
 
-        Public Property TimeVal As Date
+        Public Property TimeVal As Date Implements clsEventTriggerEval_BASE.TimeVal
             Get
                 Return mvarTV
             End Get
@@ -28,7 +28,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property Host As String
+        Public Property Host As String Implements clsEventTriggerEval_BASE.Host
             Get
                 ' The field is returned unchecked; Nothing becomes "" only in the setter.
                 Return mvarHost
@@ -41,7 +41,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property Voice_CMD As String
+        Public Property Voice_CMD As String Implements clsEventTriggerEval_BASE.Voice_CMD
             Get
                 Return mvarVoice_CMD
             End Get
@@ -53,7 +53,7 @@ Namespace Classes
             End Set
         End Property
 
-        Public Property Phone_Line As Integer
+        Public Property Phone_Line As Integer Implements clsEventTriggerEval_BASE.Phone_Line
             Get
                 Return mvarPhone_Line
             End Get

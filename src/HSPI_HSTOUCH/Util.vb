@@ -112,7 +112,7 @@ Module Util
       While True
          i = InStr(iFirst, sEncoded, "%")
          If i = 0 Then Exit While
-         Mid$(sEncoded, i, 1) = Chr$(CInt("&H" & Mid$(sEncoded, i + 1, 2)))
+         Mid$(sEncoded, i, 1) = Chr(CInt("&H" & Mid$(sEncoded, i + 1, 2)))
          sEncoded = Left(sEncoded, i) & Mid(sEncoded, i + 3)
          iFirst = i + 1
       End While
