@@ -9,7 +9,7 @@ Public Class clsHSCoreEvents
     Private mvarSaveLock As New Object
 
     Public Sub WriteMon(mtype As String, msg As String, color As String, Pri As Integer, sFrom As String, ErrorCode As Integer, DoSetEvent As Boolean)
-        Dim line As String = Now.ToString("yyyy-MM-dd HH:mm:ss") & " ~!~" & mtype & "~!~" & sFrom & "~!~" & msg
+        Dim line As String = Now.ToString("yyyy-MM-dd HH:mm:ss") & " | " & mtype & " | " & sFrom & " | " & msg
         SyncLock mvarLogLock
             Console.WriteLine(line)
             Try

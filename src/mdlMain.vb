@@ -1,0 +1,62 @@
+Imports System.IO
+Imports System.Threading
+Imports Scheduler.Classes
+
+Public Module mdlMain
+    Private mvarStop As New ManualResetEvent(False)
+
+    Sub Main()
+        Start()
+        AddHandler Console.CancelKeyPress, Sub(sender, e)
+                                               e.Cancel = True
+                                               mvarStop.Set()
+                                           End Sub
+        Dim signals As New Thread(Sub()
+                                      Mono.Unix.UnixSignal.WaitAny({New Mono.Unix.UnixSignal(Mono.Unix.Native.Signum.SIGTERM), New Mono.Unix.UnixSignal(Mono.Unix.Native.Signum.SIGINT)})
+                                      mvarStop.Set()
+                                  End Sub) With {.IsBackground = True}
+        signals.Start()
+        WriteMon("Startup", "Running; Ctrl+C stops")
+        mvarStop.WaitOne()
+        Shutdown()
+    End Sub
+
+    Friend Sub Start()
+        gExePath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)
+        Directory.CreateDirectory(Path.Combine(gExePath, "Config"))
+        HSCoreEvents = New clsHSCoreEvents
+        gInHomeSeer.Add("Scheduler")
+        gStartingUp = True
+
+        gSettingsINI = New CiniFile
+        gSettingsINI.INIFile = Path.Combine(gExePath, "Config", "settings.ini")
+        gWebSvrPort = CInt(Val(GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "80")))
+        gRemoteTimeout = CInt(Val(GetConfigSetting("HomeSeer", "Settings", "gRemoteTimeout", "30")))
+        gTimeVarUS_EN = CBool(GetConfigSetting("HomeSeer", "Settings", "gTimeVarUS_EN", "True"))
+        gDateVarUS_EN = CBool(GetConfigSetting("HomeSeer", "Settings", "gDateVarUS_EN", "True"))
+        gSecurityOffset = CInt(Val(GetConfigSetting("HomeSeer", "Settings", "gSecurityOffset", "30")))
+        bUseLocation2 = CBool(GetConfigSetting("HomeSeer", "Settings", "bUseLocation2", "False"))
+        bLocationFirst = CBool(GetConfigSetting("HomeSeer", "Settings", "bLocationFirst", "True"))
+        gUserListScriptAccess = CBool(GetConfigSetting("HomeSeer", "Settings", "gUserListScriptAccess", "False"))
+        WriteMon("Startup", "Settings read from " & gSettingsINI.INIFile & ", web server port " & gWebSvrPort.ToString)
+
+        Dim webTable As New HSCompWebTable
+        EventManager = New clsEventManager
+        pluginSetting = New PluginUtil.clsPluginSetting With {.iniEntry = "gPlugins"}
+
+        clsRegister.InitLicenses()
+        WriteMon("Startup", "Registration status: " & clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE).ToString &
+                 ", " & clsRegister.GetHSEditionString & ", days left on trial: " & clsRegister.DaysLeftOnTrial(clsRegister.HS_LIC_FILE).ToString)
+
+        HSCoreEvents.LoadDevices()
+        HSCoreEvents.LoadEvents()
+        WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
+        gStartingUp = False
+    End Sub
+
+    Friend Sub Shutdown()
+        HSCoreEvents.SaveDevices()
+        HSCoreEvents.SaveEvents()
+        WriteMon("Shutdown", "State saved, stopped")
+    End Sub
+End Module
