@@ -193,6 +193,20 @@ Public Class clsEventManager
         End SyncLock
     End Function
 
+    Public Function AddEvent(ev As EventClass) As Integer
+        SyncLock mvarLock
+            If ev.evRef < 1 OrElse mvarEvents.ContainsKey(ev.evRef) Then ev.evRef = If(mvarEvents.Count = 0, 1, mvarEvents.Keys.Max + 1)
+            mvarEvents.Add(ev.evRef, ev)
+        End SyncLock
+        Return ev.evRef
+    End Function
+
+    Public Function DeleteEvent(evRef As Integer) As Boolean
+        SyncLock mvarLock
+            Return mvarEvents.Remove(evRef)
+        End SyncLock
+    End Function
+
     Public Function GetEvent(evRef As Integer) As EventClass
         Dim ev As EventClass = Nothing
         SyncLock mvarLock

@@ -51,8 +51,29 @@ Public Class clsHSCoreEvents
     ''' </summary>
     Friend Shared Function JsonSettings(byFields As Boolean) As JsonSerializerSettings
         Return New JsonSerializerSettings With {.TypeNameHandling = TypeNameHandling.Auto, .Formatting = Formatting.Indented,
-            .ContractResolver = New DefaultContractResolver With {.IgnoreSerializableAttribute = Not byFields}}
+            .ContractResolver = New DefaultContractResolver With {.IgnoreSerializableAttribute = Not byFields},
+            .Converters = {New QueueConverter}}
     End Function
+
+    ''' <summary>
+    ''' Json.NET cannot fill a non-generic Queue (DeviceClass keeps its pending change names in one); it is stored as an array.
+    ''' </summary>
+    Private Class QueueConverter
+        Inherits JsonConverter
+
+        Public Overrides Function CanConvert(objectType As Type) As Boolean
+            Return objectType Is GetType(Queue)
+        End Function
+
+        Public Overrides Sub WriteJson(writer As JsonWriter, value As Object, serializer As JsonSerializer)
+            serializer.Serialize(writer, CType(value, Queue).ToArray)
+        End Sub
+
+        Public Overrides Function ReadJson(reader As JsonReader, objectType As Type, existingValue As Object, serializer As JsonSerializer) As Object
+            If reader.TokenType = JsonToken.Null Then Return Nothing
+            Return New Queue(serializer.Deserialize(Of Object())(reader))
+        End Function
+    End Class
 
     Public Sub SaveDevices()
         Try

@@ -15,4 +15,27 @@ Public Class SettingsTests
         again.INIFile = path
         Assert.Equal("", again.GetFile("Settings", "Colour"))
     End Sub
+
+    <Fact>
+    Public Sub SavedConfigSettingIsReadBackFromAFreshReadOfTheFile()
+        TestServer.EnsureStarted()
+        SaveConfigSetting("HomeSeer", "Settings", "TestKey", "42")
+        Dim fresh As New CiniFile
+        fresh.INIFile = Path.Combine(gExePath, "Config", "settings.ini")
+        Assert.Equal("42", fresh.GetFile("Settings", "TestKey"))
+        Assert.Equal("42", GetConfigSetting("HomeSeer", "Settings", "TestKey", ""))
+        DeleteSettingWithFile("Settings", "TestKey", "")
+        Assert.Equal("none", GetConfigSetting("HomeSeer", "Settings", "TestKey", "none"))
+    End Sub
+
+    <Fact>
+    Public Sub WriteMonLineReachesTheLogFile()
+        TestServer.EnsureStarted()
+        Dim marker As String = "marker " & Guid.NewGuid.ToString("N")
+        WriteMon("Info", marker, sFrom:="Tests")
+        Dim line As String = File.ReadAllLines(Path.Combine(gExePath, "Logs", "Scheduler.log")).Last
+        Assert.Contains("Info", line)
+        Assert.Contains("Tests", line)
+        Assert.EndsWith(marker, line)
+    End Sub
 End Class
