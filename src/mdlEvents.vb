@@ -15,4 +15,10 @@ Public Module mdlEvents
     Public Function ConditionsTrue(ev As EventClass, TimeVal As Date) As Boolean
         Return True
     End Function
+
+    ''' <summary>
+    ''' Asks the device value triggers after a device's value changed (called where a value is set: ControlDevice, SetDevValue).
+    ''' </summary>
+    Public Sub DeviceValueChanged(dvRef As Integer, OldValue As Double, NewValue As Double, OldInvalid As Boolean, NewInvalid As Boolean)
+    End Sub
 End Module
