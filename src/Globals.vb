@@ -8,8 +8,8 @@ Imports System.Web
 Imports HomeSeerAPI
 
 ''' <summary>
-''' Holds constants shared by the web server code. BufferSize sets the length of each request's
-''' receive buffer.
+''' The web server: constants shared by the web server code (BufferSize sets the length of each
+''' request's receive buffer), and the listener that serves the registered pages and html/.
 ''' </summary>
 Public Class Web_Server
 
@@ -20,6 +20,117 @@ Public Class Web_Server
 
     Public Const BufferSize As Integer = 8192
 #End Region
+
+    Private Shared mvarListener As HttpListener
+
+    ''' <summary>
+    ''' Listens on gWebSvrPort. Requests are served one at a time, so gCurrentUserObj is the user
+    ''' of the request being served.
+    ''' </summary>
+    Public Shared Sub Start()
+        Try
+            mvarListener = New HttpListener
+            mvarListener.Prefixes.Add("http://*:" & gWebSvrPort.ToString & "/")
+            mvarListener.Start()
+            Dim t As New Threading.Thread(AddressOf Listen) With {.IsBackground = True, .Name = "WebServer"}
+            t.Start()
+            WriteMon("Web Server", "Listening on port " & gWebSvrPort.ToString)
+        Catch ex As Exception
+            WriteMon("Error", "Starting the web server on port " & gWebSvrPort.ToString & ": " & ex.Message)
+        End Try
+    End Sub
+
+    Public Shared Sub [Stop]()
+        Try
+            If mvarListener IsNot Nothing Then mvarListener.Stop()
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Shared Sub Listen()
+        Do While mvarListener.IsListening
+            Try
+                HandleRequest(mvarListener.GetContext)
+            Catch ex As Exception
+                If mvarListener.IsListening Then WriteMon("Error", "In web server: " & ex.Message)
+            End Try
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Checks HTTP Basic credentials against UserList: the name in any case, the password exactly.
+    ''' Returns Nothing when they match no user.
+    ''' </summary>
+    Friend Shared Function CheckHTTPAuth(authorization As String) As Users
+        If authorization Is Nothing OrElse Not authorization.StartsWith("Basic ") Then Return Nothing
+        Dim parts() As String
+        Try
+            parts = Encoding.UTF8.GetString(Convert.FromBase64String(authorization.Substring(6).Trim)).Split(New Char() {":"c}, 2)
+        Catch ex As Exception
+            Return Nothing
+        End Try
+        If parts.Length < 2 Then Return Nothing
+        For Each kvp As DictionaryEntry In UserList
+            Dim u As Users = kvp.Value
+            If u.username.ToUpper = parts(0).ToUpper AndAlso u.password = parts(1) Then Return u
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' GET /page returns the registered page, POST /page its postBackProc answer; any other path
+    ''' is a file under html/ next to the exe.
+    ''' </summary>
+    Private Shared Sub HandleRequest(ctx As HttpListenerContext)
+        Dim req As HttpListenerRequest = ctx.Request
+        Dim resp As HttpListenerResponse = ctx.Response
+        Dim body() As Byte = {}
+        Try
+            Dim u As Users = CheckHTTPAuth(req.Headers("Authorization"))
+            If u Is Nothing Then
+                resp.StatusCode = 401
+                resp.AddHeader("WWW-Authenticate", "Basic realm=""Scheduler""")
+            Else
+                gCurrentUserObj = u
+                Dim state As New StateObject
+                state.UserName = u.username
+                state.UserRights = u.Rights
+                state.remoteip = req.RemoteEndPoint.Address.ToString
+                state.htmlpage = req.Url.LocalPath.TrimStart("/"c)
+                state.Link = req.RawUrl
+                state.content_type = req.ContentType
+                Dim page As clsPageBuilder = clsPageBuilder.findRegisteredPage(req.RawUrl)
+                If page IsNot Nothing Then
+                    page.PageUserName = u.username
+                    resp.ContentType = page.ContentType
+                    If req.HttpMethod = "POST" Then
+                        state.post_data.Append(New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd)
+                        body = Encoding.UTF8.GetBytes(page.postBackProc(state.htmlpage, state.post_data.ToString, u.username, u.Rights))
+                    Else
+                        body = Encoding.UTF8.GetBytes(page.GetPage(state, req.Url.Query.TrimStart("?"c)))
+                    End If
+                Else
+                    Dim root As String = Path.GetFullPath(Path.Combine(gExePath, "html"))
+                    Dim fname As String = Path.GetFullPath(Path.Combine(root, state.htmlpage))
+                    If fname.StartsWith(root) AndAlso File.Exists(fname) Then
+                        resp.ContentType = MimeMapping.GetMimeMapping(fname)
+                        body = File.ReadAllBytes(fname)
+                    Else
+                        resp.StatusCode = 404
+                    End If
+                End If
+            End If
+        Catch ex As Exception
+            WriteMon("Error", "In web server, serving " & req.RawUrl & ": " & ex.Message)
+            resp.StatusCode = 500
+        End Try
+        Try
+            resp.ContentLength64 = body.Length
+            resp.OutputStream.Write(body, 0, body.Length)
+            resp.Close()
+        Catch ex As Exception
+        End Try
+    End Sub
 
 End Class
 

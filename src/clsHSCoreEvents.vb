@@ -121,4 +121,28 @@ Public Class clsHSCoreEvents
             WriteMon("Error", "Loading the events: " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
     End Sub
+
+    Friend Shared Function UserFile() As String
+        Return Path.Combine(gExePath, "Config", "users.json")
+    End Function
+
+    ''' <summary>
+    ''' Fills UserList from Config/users.json. Without that file, one administrator "admin" with a
+    ''' random password is written to it first.
+    ''' </summary>
+    Public Sub LoadUsers()
+        Try
+            If Not File.Exists(UserFile) Then
+                Dim admin As New Users With {.username = "admin", .password = Guid.NewGuid.ToString("N"), .Rights = HSPI_HSTOUCH.UserRight.User_Admin, .id = 1}
+                File.WriteAllText(UserFile, JsonConvert.SerializeObject({admin}, Formatting.Indented))
+                WriteMon("Startup", "User admin created, its password is in " & UserFile, "", 0, "HomeSeer", 0, True)
+            End If
+            UserList.Clear()
+            For Each u As Users In JsonConvert.DeserializeObject(Of List(Of Users))(File.ReadAllText(UserFile))
+                UserList(u.username) = u
+            Next
+        Catch ex As Exception
+            WriteMon("Error", "Loading the users: " & ex.Message, "", 0, "HomeSeer", 0, True)
+        End Try
+    End Sub
 End Class

@@ -51,10 +51,13 @@ Public Module mdlMain
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
+        HSCoreEvents.LoadUsers()
+        Web_Server.Start()
         gStartingUp = False
     End Sub
 
     Friend Sub Shutdown()
+        Web_Server.Stop()
         HSCoreEvents.SaveDevices()
         HSCoreEvents.SaveEvents()
         WriteMon("Shutdown", "State saved, stopped")

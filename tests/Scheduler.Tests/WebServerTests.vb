@@ -1,0 +1,72 @@
+Imports System.IO
+Imports System.Net
+Imports System.Text
+
+Public Class WebServerTests
+    Private Class TestPage
+        Inherits clsPageBuilder
+
+        Public Sub New()
+            MyBase.New("webtest")
+        End Sub
+
+        Public Overrides Function GetPage(ByRef state As StateObject, queryString As String) As String
+            reset()
+            AddBody("<p>user=" & state.UserName & " query=" & queryString & " admin=" & CheckUserAccess(2).ToString & "</p>")
+            Return BuildPage()
+        End Function
+    End Class
+
+    Private Shared Function Request(path As String, user As String, password As String, Optional post As String = Nothing) As String
+        Dim wc As New WebClient With {.Encoding = Encoding.UTF8}
+        If user IsNot Nothing Then wc.Headers("Authorization") = "Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes(user & ":" & password))
+        Dim url As String = "http://127.0.0.1:" & TestServer.WebPort.ToString & path
+        If post Is Nothing Then Return wc.DownloadString(url)
+        Return wc.UploadString(url, post)
+    End Function
+
+    Private Shared Function AdminPassword() As String
+        Return CType(UserList("admin"), Users).password
+    End Function
+
+    <Fact>
+    Public Sub RegisteredPageIsServedWithItsJQueryAndItsPostAnswers()
+        TestServer.EnsureStarted()
+        Using page As New TestPage
+            Dim html As String = Request("/webtest?x=1", "admin", AdminPassword)
+            Assert.Contains("user=admin query=x=1", html)
+            Assert.Contains("<script type=""text/javascript"" src=""/js/jquery-1.9.1.min.js"">", html)
+            Assert.Contains("jQuery v1.9.1", Request("/js/jquery-1.9.1.min.js", "admin", AdminPassword))
+
+            page.divToUpdate.Add("status", "done")
+            Dim answer As String = Request("/webtest", "admin", AdminPassword, "id=1&action=go")
+            Assert.StartsWith("[""status"",""done"",""CTime"",", answer)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RequestWithoutAValidUserGets401()
+        TestServer.EnsureStarted()
+        Using page As New TestPage
+            Dim ex As WebException = Assert.Throws(Of WebException)(Function() Request("/webtest", Nothing, Nothing))
+            Dim resp As HttpWebResponse = ex.Response
+            Assert.Equal(HttpStatusCode.Unauthorized, resp.StatusCode)
+            Assert.StartsWith("Basic", resp.Headers("WWW-Authenticate"))
+            ex = Assert.Throws(Of WebException)(Function() Request("/webtest", "admin", AdminPassword & "x"))
+            Assert.Equal(HttpStatusCode.Unauthorized, CType(ex.Response, HttpWebResponse).StatusCode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UsersFromTheFileReachThePageWithTheirRights()
+        TestServer.EnsureStarted()
+        File.WriteAllText(Path.Combine(gExePath, "Config", "users.json"),
+            "[{""username"":""admin"",""password"":""" & AdminPassword() & """,""Rights"":2,""id"":1}," &
+            "{""username"":""guest"",""password"":""g1"",""Rights"":1,""id"":2}]")
+        HSCoreEvents.LoadUsers()
+        Using page As New TestPage
+            Assert.Contains("user=admin query= admin=True", Request("/webtest", "admin", AdminPassword))
+            Assert.Contains("user=guest query= admin=False", Request("/webtest", "guest", "g1"))
+        End Using
+    End Sub
+End Class
