@@ -35,7 +35,11 @@ Public Class clsHSCoreEvents
     Public Sub SetSetupChangeEvent(section As String, key As String, value As String)
     End Sub
 
+    ''' <summary>
+    ''' Drops the server's own link to the plug-in outside IOobjs: the touch-client plug-in.
+    ''' </summary>
     Public Sub UnregisterPluginLinks(PluginName As String, InstanceName As String)
+        If gHSTouchPlug IsNot Nothing AndAlso gHSTouchPlug.PluginName.ToLower = PluginName.ToLower AndAlso gHSTouchPlug.InstanceName.ToLower = InstanceName.ToLower Then gHSTouchPlug = Nothing
     End Sub
 
     Friend Shared Function DeviceFile() As String

@@ -256,19 +256,19 @@ Public Module PluginUtil
                 If o.PluginName.ToLower = PluginName.ToLower And o.InstanceName.ToLower = PluginInstance.ToLower Then Return o
             End If
         Next
-        Dim er As PluginHolder = IOobjsPendingGet(PluginName, PluginInstance)
+        Dim er As AbstractPluginHolder = IOobjsPendingGet(PluginName, PluginInstance)
         If er IsNot Nothing Then Return er
         Return Nothing
     End Function
 
     ''' <summary>
-    ''' Names are trimmed and compared case-insensitively. Each item is cast to PluginHolder, and
-    ''' any exception during the scan ends it with Nothing.
+    ''' Names are trimmed and compared case-insensitively. Any exception during the scan ends it
+    ''' with Nothing.
     ''' </summary>
     Public Function IOobjsPendingGet(name As String, instance As String)
         Try
             For i = 0 To IOobjsPending.Count - 1
-                Dim o As PluginHolder = IOobjsPending(i)
+                Dim o As AbstractPluginHolder = IOobjsPending(i)
                 If o Is Nothing Then Continue For
                 If o.PluginName.Trim.ToLower = name.Trim.ToLower And o.InstanceName.Trim.ToLower = instance.Trim.ToLower Then
                     Return o
@@ -297,6 +297,95 @@ Public Module PluginUtil
         End Try
         Return Nothing
     End Function
+
+    ''' <summary>
+    ''' Creates each plug-in of the start list in-process: the name is the class name (or full name) of a
+    ''' loaded IPlugin (held by a ModernPluginHolder, whose PluginId is that name) or IAllRemoteAPI (held by a
+    ''' PluginHolder). The plug-in gets the callback for its trigger fires as the property "TriggerFire",
+    ''' then its InitIO; a holder whose init succeeds goes into IOobjs.
+    ''' </summary>
+    Public Sub StartPlugins()
+        For Each plug As clsPluginSetting In pluginSetting.Load("")
+            Dim plugName As String = plug.pluginName
+            Dim instance As String = plug.instanceName
+            Try
+                If GetPlugin(plugName, instance) IsNot Nothing Then Continue For
+                Dim plugType As Type = Nothing
+                For Each asm As Reflection.Assembly In AppDomain.CurrentDomain.GetAssemblies()
+                    Try
+                        plugType = asm.GetTypes().FirstOrDefault(Function(t) t.IsClass AndAlso Not t.IsAbstract AndAlso
+                            (t.Name.ToLower = plugName.ToLower OrElse t.FullName.ToLower = plugName.ToLower) AndAlso
+                            (GetType(HomeSeer.PluginSdk.IPlugin).IsAssignableFrom(t) OrElse GetType(IAllRemoteAPI).IsAssignableFrom(t)))
+                    Catch ex As Exception
+                        plugType = Nothing
+                    End Try
+                    If plugType IsNot Nothing Then Exit For
+                Next
+                If plugType Is Nothing Then
+                    WriteMon("Error", "Plug-in " & plugName & " was not found", "", 0, "HomeSeer", 0, True)
+                    Continue For
+                End If
+
+                Dim obj As Object = Activator.CreateInstance(plugType)
+                Dim holder As AbstractPluginHolder
+                If TypeOf obj Is HomeSeer.PluginSdk.IPlugin Then
+                    holder = New ModernPluginHolder With {.PluginInterface = obj, .PluginId = plugName}
+                    holder.PluginPropertySet("TriggerFire", New Action(Of HomeSeer.PluginSdk.Events.TrigActInfo)(
+                        Sub(ti) TriggerFire(plugName, instance, HomeSeerUtil.PluginLegacyTypeUtil.ToLegacyType(ti))))
+                Else
+                    holder = New PluginHolder With {.obj_ref = obj}
+                    holder.PluginPropertySet("TriggerFire", New Action(Of IPlugInAPI.strTrigActInfo)(
+                        Sub(ti) TriggerFire(plugName, instance, ti)))
+                End If
+                holder.PluginName = plugName
+                holder.InstanceName = instance
+                Dim sErr As String = holder.InitIO(holder.sPortNumber)
+                If Not String.IsNullOrEmpty(sErr) Then
+                    WriteMon("Error", "Plug-in " & plugName & " failed to initialize: " & sErr, "", 0, "HomeSeer", 0, True)
+                    Continue For
+                End If
+                IOobjs(plugName & ":" & instance) = holder
+                WriteMon("Startup", "Plug-in " & plugName & If(instance = "", "", " instance " & instance) & " started", "", 0, "HomeSeer", 0, True)
+            Catch ex As Exception
+                WriteMon("Error", "Starting plug-in " & plugName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            End Try
+        Next
+    End Sub
+
+    Public Sub StopPlugins()
+        For Each holder As AbstractPluginHolder In IOobjs.Values.ToList
+            Try
+                holder.ShutdownIO()
+            Catch ex As Exception
+                WriteMon("Error", "Shutting down plug-in " & holder.PluginName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+            End Try
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A plug-in's trigger happened: each enabled event whose main trigger is this plug-in's trigger of that
+    ''' UID (when the plug-in names one) or number asks it through EvTrig_PLUGIN.TriggerTrue and, with its
+    ''' conditions true, is queued.
+    ''' </summary>
+    Public Sub TriggerFire(plugName As String, instance As String, TrigInfo As IPlugInAPI.strTrigActInfo)
+        Try
+            For Each ev As EventClass In EventManager.GetEvents("All Groups", "All Types")
+                If Not ev.Enabled Then Continue For
+                For Each trig As EvTrig_BASE In ev.Triggers.GetAllMains
+                    Dim pt As EvTrig_PLUGIN = TryCast(trig, EvTrig_PLUGIN)
+                    If pt Is Nothing OrElse pt.pi_Name.ToLower <> plugName.ToLower OrElse pt.pi_Instance.ToLower <> instance.ToLower Then Continue For
+                    If If(TrigInfo.UID > 0, pt.mvarTI.UID <> TrigInfo.UID, pt.mvarTI.TANumber <> TrigInfo.TANumber) Then Continue For
+                    If pt.TriggerTrue(pt.mvarTI) AndAlso ConditionsTrue(ev, Now) Then
+                        WriteMon("Event", "Plug-in " & plugName & " trigger queues event " & ev.Name, "", 0, "HomeSeer", 0, True)
+                        QueueEvent(New EventItem(ev.evRef, Now, "", "", 0))
+                        Exit For
+                    End If
+                Next
+            Next
+        Catch ex As Exception
+            WriteMon("Error", "Exception in the trigger fire of plug-in " & plugName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+        End Try
+    End Sub
 
 End Module
 

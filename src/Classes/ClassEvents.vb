@@ -206,8 +206,8 @@ Namespace Classes
             End Get
             Set(value As Boolean)
                 Try
-                    Dim oPlugin As IAllRemoteAPI = Plug.GetInterface()
-                    oPlugin.ActionAdvancedMode = True
+                    Dim oPlugin As IAllRemoteAPI = TryCast(Plug.GetInterface(), IAllRemoteAPI)
+                    If oPlugin IsNot Nothing Then oPlugin.ActionAdvancedMode = True
                 Catch ex As Exception
 
                 End Try
