@@ -43,6 +43,7 @@ Public Module mdlMain
         Dim webTable As New HSCompWebTable
         EventManager = New clsEventManager
         pluginSetting = New PluginUtil.clsPluginSetting With {.iniEntry = "gPlugins"}
+        HSCoreEvents.LoadUsers()
 
         clsRegister.InitLicenses()
         WriteMon("Startup", "Registration status: " & clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE).ToString &
@@ -51,13 +52,14 @@ Public Module mdlMain
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
-        HSCoreEvents.LoadUsers()
         Web_Server.Start()
+        PluginUtil.StartPlugins()
         gStartingUp = False
     End Sub
 
     Friend Sub Shutdown()
         Web_Server.Stop()
+        PluginUtil.StopPlugins()
         HSCoreEvents.SaveDevices()
         HSCoreEvents.SaveEvents()
         WriteMon("Shutdown", "State saved, stopped")
