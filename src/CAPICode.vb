@@ -85,9 +85,9 @@ Module CAPICode
 
         'check to see if devices were not found
         If devNotFoundCount > 0 Then
-            ' All_Failed only when the not-found count equals sCounter. Any other nonzero count
+            ' All_Failed only when no entry reached ControlDevice. Any other nonzero count
             ' reports Some_Failed.
-            If devNotFoundCount = sCounter Then
+            If ccCalls.Count = 0 Then
                 Return HomeSeerAPI.CAPI.CAPIControlResponse.All_Failed
             Else
                 Return HomeSeerAPI.CAPI.CAPIControlResponse.Some_Failed
@@ -285,7 +285,7 @@ Module CAPICode
                         Else
                             'This could be a png file let's check
                             StringFinal = StringFinal.Replace(".gif", ".png")
-                            If IO.File.Exists(gExePath & "\html\" & StringFinal) Then
+                            If IO.File.Exists(FixPath(gExePath & "\html\" & StringFinal)) Then
                                 lStatus.ImageFile = StringFinal
                             ElseIf IO.File.Exists(FixPath(gExePath & "/html/images/" & StringFinal)) Then
                                 lStatus.ImageFile = "/images/" & StringFinal

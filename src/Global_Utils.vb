@@ -179,9 +179,12 @@ Public Module Global_Utils
                                         dvchild = Nothing
                                     End Try
                                     If dvchild IsNot Nothing Then
+                                        TechAddress_Remove(chref)
                                         SyncLock DeviceListSync.SyncRoot
                                             DeviceListSync.Remove("K" & chref.ToString)
                                         End SyncLock
+                                        HSCoreEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Device, 0, chref,
+                                                       HomeSeer.PluginSdk.Systems.EConfigChangeAction.Removed, DeviceName(dvchild, False))
                                     End If
                                 Next
                             End If
@@ -247,7 +250,7 @@ Public Module Global_Utils
                             Return False
                         End If
 
-                        If Param.HSRef = 0 Then Param.HSRef = GenDevRef()
+                        If Param.HSRef < 1 Then Param.HSRef = GenDevRef()
 
                         If DeviceListSync.ContainsKey("K" & Param.HSRef.ToString) Then
                             WriteMon("Error", "Device could not be added - duplicate device reference ID: " & Param.HSRef.ToString)
@@ -317,6 +320,7 @@ Public Module Global_Utils
                     SyncLock DeviceListSync.SyncRoot
                         DeviceListSync.Clear()
                     End SyncLock
+                    TechAddress.Clear()
                 Case Else
             End Select
         Catch ex As Exception
@@ -401,7 +405,7 @@ Public Module Global_Utils
         Dim dblVal As Double
         If dv.VSPairs.CountStatus > 0 Then
             If dv.VSPairs.MatchString(str, dblVal, dv.HSScaleText, dv.HSAdditionalDisplayData) Then
-                UpdateValueMarkChange(dv, 19, Not (dblVal = 0))
+                UpdateValueMarkChange(dv, dblVal, Not (dblVal = 0))
                 ChangeValue = True
             End If
         End If
@@ -410,6 +414,29 @@ Public Module Global_Utils
         If ChangeValue = False Or OldDevSTR <> str Then dv.ChangedValueORString = True
     End Sub
     Public Sub SetDevValue(dvRef As Integer, Value As Double, trigger As Boolean)
+        SetDevValueAndString(GetDeviceByRef(dvRef), Value, "", trigger)
+    End Sub
+
+    ''' <summary>
+    ''' Stages the value and string as DeviceClass keeps a pending change (UpdateValueMarkChange,
+    ''' SetDevString), moves them into the device, logs the change with its status text, saves the
+    ''' device and, when trigger is True, asks the value triggers. A plug-in's device is left alone:
+    ''' its plug-in sets its value.
+    ''' </summary>
+    Friend Sub SetDevValueAndString(dv As DeviceClass, Value As Double, str As String, trigger As Boolean, Optional LogIt As Boolean = True, Optional source As String = "HomeSeer")
+        If dv Is Nothing OrElse DeviceIsIO(dv) Then Exit Sub
+        Dim OldValue As Double = dv.HSdevValue
+        Dim OldInvalid As Boolean = dv.InvalidValue
+        UpdateValueMarkChange(dv, Value)
+        SetDevString(dv, str, True)
+        dv.HSdevValue = dv.NewDevValue
+        dv.HSdevString = dv.NewDevString
+        dv.InvalidValue = dv.NEW_InvalidValue
+        dv.ChangedValueORString = False
+        If dv.HSdevValue <> OldValue Then dv.HSLast_Change = Now
+        If LogIt Then WriteMon("Device Control", "Device: " & DeviceName(dv) & " to " & Util.Devices.Status.GetCapiStatus(dv).Status & " (" & dv.HSdevValue.ToString & ")", sFrom:=source)
+        HSCoreEvents.QueueDeviceSave(DBDoWhat.SaveDevice, dv)
+        If trigger Then DeviceValueChanged(dv.HSRef, OldValue, dv.HSdevValue, OldInvalid, dv.InvalidValue)
     End Sub
     Public Sub UpdateValueMarkChange(ByRef dvIN As DeviceClass, Value As Double, Optional MarkChanged As Boolean = True)
         If dvIN Is Nothing Then Exit Sub

@@ -21,7 +21,49 @@ Public Class clsHSCoreEvents
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' Applies one CAPIControl or a list of them. A device of the server takes the control's value
+    ''' (and, for a range control, the value written with the range's settings as its string); a
+    ''' plug-in's device goes with the others of its plug-in to that plug-in's SetIOMulti.
+    ''' </summary>
     Public Sub ControlDevice(inCC As Object, LogIt As Boolean, source As String)
+        Dim ccs As IEnumerable = If(TypeOf inCC Is HomeSeerAPI.CAPI.CAPIControl, {inCC}, TryCast(inCC, IEnumerable))
+        If ccs Is Nothing Then Exit Sub
+        Dim plugins As New Dictionary(Of String, List(Of HomeSeerAPI.CAPI.CAPIControl))
+        For Each cc As HomeSeerAPI.CAPI.CAPIControl In ccs
+            If cc Is Nothing Then Continue For
+            Try
+                Dim dv As DeviceClass = GetDeviceByRef(cc.Ref)
+                If dv Is Nothing Then Continue For
+                If DeviceIsIO(dv) Then
+                    Dim key As String = dv.HSInterface & ":" & dv.HSInterfaceInstance
+                    If Not plugins.ContainsKey(key) Then plugins(key) = New List(Of HomeSeerAPI.CAPI.CAPIControl)
+                    plugins(key).Add(cc)
+                    Continue For
+                End If
+                Dim str As String = ""
+                If cc.Range IsNot Nothing Then
+                    Dim rp As New HomeSeerAPI.VSVGPairs.VSPair(HomeSeerAPI.ePairStatusControl.Control) With {
+                        .PairType = HomeSeerAPI.VSVGPairs.VSVGPairType.Range, .RangeStart = cc.Range.RangeStart, .RangeEnd = cc.Range.RangeEnd,
+                        .RangeStatusDecimals = cc.Range.RangeStatusDecimals, .RangeStatusPrefix = cc.Range.RangeStatusPrefix,
+                        .RangeStatusSuffix = cc.Range.RangeStatusSuffix, .ValueOffset = cc.Range.RangeStatusValueOffset,
+                        .RangeStatusDivisor = cc.Range.RangeStatusDivisor, .HasScale = cc.Range.HasScale}
+                    str = rp.GetRangePairString(cc.ControlValue, dv.HSScaleText, dv.HSAdditionalDisplayData)
+                End If
+                SetDevValueAndString(dv, cc.ControlValue, str, True, LogIt, source)
+            Catch ex As Exception
+                WriteMon("Error", "Controlling device " & cc.Ref.ToString & ": " & ex.Message, "", 0, source, 0, True)
+            End Try
+        Next
+        For Each kv As KeyValuePair(Of String, List(Of HomeSeerAPI.CAPI.CAPIControl)) In plugins
+            Dim holder As AbstractPluginHolder = PluginUtil.GetPlugin(kv.Key, "")
+            If holder Is Nothing Then
+                WriteMon("Error", "Plug-in " & kv.Key & " is not running, its devices were not controlled", "", 0, source, 0, True)
+                Continue For
+            End If
+            If LogIt Then WriteMon("Device Control", kv.Value.Count.ToString & " control(s) sent to plug-in " & kv.Key, "", 0, source, 0, True)
+            holder.SetIOMulti(kv.Value)
+        Next
     End Sub
 
     Public Sub QueueDeviceSave(what As DBDoWhat, dv As DeviceClass)

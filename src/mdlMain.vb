@@ -48,6 +48,7 @@ Public Module mdlMain
         WriteMon("Startup", "Registration status: " & clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE).ToString &
                  ", " & clsRegister.GetHSEditionString & ", days left on trial: " & clsRegister.DaysLeftOnTrial(clsRegister.HS_LIC_FILE).ToString)
 
+        GenDevRef_LastUsed = CInt(Val(GetConfigSetting("HomeSeer", "Settings", "LastDevRef", "0")))
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")

@@ -19,14 +19,16 @@ Namespace Global.HomeSeerAPI
 
     Public Class Enums
 
+        ''' <summary>
+        ''' A device (Parent_Root) lists its features; a feature (Child) lists its device first.
+        ''' ControlPoint is the name callers use for a feature when they look up its device.
+        ''' </summary>
         Public Enum eRelationship
             Not_Set = 0
             StandAlone = 1
             Parent_Root = 2
             Child = 3
-            Device = 4
-            Feature = 5
-            ControlPoint = 6
+            ControlPoint = Child
         End Enum
 
         <Flags()>

@@ -94,11 +94,14 @@ Namespace Global.HomeSeerUtil.Util
         End Sub
 
         ''' <summary>
-        ''' Reads an object back from base64 of its JSON text (UTF-8).
+        ''' Reads an object back from base64 of its JSON text (UTF-8). A Serializable type (the pair
+        ''' lists) is read by its fields, with the type names the JSON carries for its items.
         ''' </summary>
         Public Shared Function FromBase64String(Of T)(data As String) As T
             Dim json As String = Encoding.UTF8.GetString(Convert.FromBase64String(data))
-            Return JsonConvert.DeserializeObject(Of T)(json)
+            Return JsonConvert.DeserializeObject(Of T)(json, New JsonSerializerSettings With {
+                .TypeNameHandling = TypeNameHandling.Auto,
+                .ContractResolver = New Serialization.DefaultContractResolver With {.IgnoreSerializableAttribute = False}})
         End Function
 
     End Class

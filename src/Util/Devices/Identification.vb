@@ -5,12 +5,12 @@ Namespace Util.Devices
 Public Module Identification
 
     ''' <summary>
-    ''' Any relationship other than Device returns False. The overload below does the same for
-    ''' modern devices.
+    ''' Any relationship other than Parent_Root (a device) returns False. The overload below does
+    ''' the same for modern devices.
     ''' </summary>
     Public Function IsDevice(dv As Classes.DeviceClass) As Boolean
         Select Case dv.HSRelationship
-            Case Enums.eRelationship.Device
+            Case Enums.eRelationship.Parent_Root
                 Return True
         End Select
         Return False
@@ -18,18 +18,18 @@ Public Module Identification
 
     Friend Function IsDevice(dv As HomeSeer.PluginSdk.Devices.AbstractHsDevice) As Boolean
         Select Case dv.Relationship
-            Case Enums.eRelationship.Device
+            Case Enums.eRelationship.Parent_Root
                 Return True
         End Select
         Return False
     End Function
 
     ''' <summary>
-    ''' Any relationship other than Feature returns False, including Device.
+    ''' Any relationship other than Child (a feature) returns False, including Parent_Root.
     ''' </summary>
     Public Function IsFeature(dv As Classes.DeviceClass) As Boolean
         Select Case dv.HSRelationship
-            Case Enums.eRelationship.Feature
+            Case Enums.eRelationship.Child
                 Return True
         End Select
         Return False
@@ -37,7 +37,7 @@ Public Module Identification
 
     Friend Function IsFeature(dv As HomeSeer.PluginSdk.Devices.AbstractHsDevice) As Boolean
         Select Case dv.Relationship
-            Case Enums.eRelationship.Feature
+            Case Enums.eRelationship.Child
                 Return True
         End Select
         Return False

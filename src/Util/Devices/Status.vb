@@ -265,7 +265,7 @@ Namespace Util.Devices
                                     st.ImageFile = "/images/HomeSeer/ui/" & s
                                 Else
                                     s = s.Replace(".gif", ".png")
-                                    If File.Exists(gExePath & "\html\" & s) Then
+                                    If File.Exists(FixPath(gExePath & "\html\" & s)) Then
                                         st.ImageFile = s
                                     ElseIf File.Exists(FixPath(gExePath & "/html/images/" & s)) Then
                                         st.ImageFile = "/images/" & s
