@@ -1969,9 +1969,6 @@ Public Module Global_Utils
                     End If
                 End If
                 If i < 2 Then Continue Do
-                If DeviceListSync.Count = 0 Then
-                    Return i
-                End If
                 If DeviceListSync.ContainsKey("K" & i.ToString) Then
                     Continue Do
                 End If

@@ -111,6 +111,14 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Public Sub RefGivenToAnEmptyListIsKeptInSettings()
+        TestServer.EnsureStarted()
+        DV_Request(DeviceList_Request.z_Clear_Device_List)
+        Dim dv As DeviceClass = AddDevice("First")
+        Assert.Equal(dv.HSRef.ToString, GetConfigSetting("HomeSeer", "Settings", "LastDevRef"))
+    End Sub
+
+    <Fact>
     Public Sub DeletedFeatureLeavesItsDeviceWithoutTheLink()
         TestServer.EnsureStarted()
         Dim root As DeviceClass = AddDevice("Fan")
