@@ -2937,14 +2937,13 @@ Public Module Global_Utils
 
     Public Function EventName(ev As EventClass) As String
         If ev Is Nothing Then Return "(Event Not Found)"
-        Return ev.EvGroup.Group & " " & ev.Name
+        Return (ev.EvGroup?.Group & " " & ev.Name).Trim
     End Function
     Public Function EventName(evRef As Integer) As String
         If EventManager Is Nothing Then Return "(Could not determine name)"
         Dim ev As EventClass = Nothing
         ev = EventManager.GetEvent(evRef)
-        If ev Is Nothing Then Return "(Event Not Found)"
-        Return ev.EvGroup.Group & " " & ev.Name
+        Return EventName(ev)
     End Function
     Public Function DeviceExists(ByVal ref As Integer) As Boolean
         ' function to see if the device exists in the main device list

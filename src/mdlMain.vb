@@ -51,10 +51,12 @@ Public Module mdlMain
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
+        StartScheduler()
         gStartingUp = False
     End Sub
 
     Friend Sub Shutdown()
+        StopScheduler()
         HSCoreEvents.SaveDevices()
         HSCoreEvents.SaveEvents()
         WriteMon("Shutdown", "State saved, stopped")
