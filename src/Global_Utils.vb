@@ -2943,7 +2943,8 @@ Public Module Global_Utils
         If EventManager Is Nothing Then Return "(Could not determine name)"
         Dim ev As EventClass = Nothing
         ev = EventManager.GetEvent(evRef)
-        Return EventName(ev)
+        If ev Is Nothing Then Return "(Event Not Found)"
+        Return (ev.EvGroup?.Group & " " & ev.Name).Trim
     End Function
     Public Function DeviceExists(ByVal ref As Integer) As Boolean
         ' function to see if the device exists in the main device list
