@@ -331,11 +331,11 @@ Public Module PluginUtil
                 If TypeOf obj Is HomeSeer.PluginSdk.IPlugin Then
                     holder = New ModernPluginHolder With {.PluginInterface = obj, .PluginId = plugName}
                     holder.PluginPropertySet("TriggerFire", New Action(Of HomeSeer.PluginSdk.Events.TrigActInfo)(
-                        Sub(ti) TriggerFire(plugName, instance, HomeSeerUtil.PluginLegacyTypeUtil.ToLegacyType(ti))))
+                        Sub(ti) mdlEvents.TriggerFire(plugName, HomeSeerUtil.PluginLegacyTypeUtil.ToLegacyType(ti))))
                 Else
                     holder = New PluginHolder With {.obj_ref = obj}
                     holder.PluginPropertySet("TriggerFire", New Action(Of IPlugInAPI.strTrigActInfo)(
-                        Sub(ti) TriggerFire(plugName, instance, ti)))
+                        Sub(ti) mdlEvents.TriggerFire(plugName, ti)))
                 End If
                 holder.PluginName = plugName
                 holder.InstanceName = instance
@@ -360,31 +360,6 @@ Public Module PluginUtil
                 WriteMon("Error", "Shutting down plug-in " & holder.PluginName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
             End Try
         Next
-    End Sub
-
-    ''' <summary>
-    ''' A plug-in's trigger happened: each enabled event whose main trigger is this plug-in's trigger of that
-    ''' UID (when the plug-in names one) or number asks it through EvTrig_PLUGIN.TriggerTrue and, with its
-    ''' conditions true, is queued.
-    ''' </summary>
-    Public Sub TriggerFire(plugName As String, instance As String, TrigInfo As IPlugInAPI.strTrigActInfo)
-        Try
-            For Each ev As EventClass In EventManager.GetEvents("All Groups", "All Types")
-                If Not ev.Enabled Then Continue For
-                For Each trig As EvTrig_BASE In ev.Triggers.GetAllMains
-                    Dim pt As EvTrig_PLUGIN = TryCast(trig, EvTrig_PLUGIN)
-                    If pt Is Nothing OrElse pt.pi_Name.ToLower <> plugName.ToLower OrElse pt.pi_Instance.ToLower <> instance.ToLower Then Continue For
-                    If If(TrigInfo.UID > 0, pt.mvarTI.UID <> TrigInfo.UID, pt.mvarTI.TANumber <> TrigInfo.TANumber) Then Continue For
-                    If pt.TriggerTrue(pt.mvarTI) AndAlso ConditionsTrue(ev, Now) Then
-                        WriteMon("Event", "Plug-in " & plugName & " trigger queues event " & ev.Name, "", 0, "HomeSeer", 0, True)
-                        QueueEvent(New EventItem(ev.evRef, Now, "", "", 0))
-                        Exit For
-                    End If
-                Next
-            Next
-        Catch ex As Exception
-            WriteMon("Error", "Exception in the trigger fire of plug-in " & plugName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
-        End Try
     End Sub
 
 End Module

@@ -54,12 +54,14 @@ Public Module mdlMain
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
         Web_Server.Start()
+        StartScheduler()
         PluginUtil.StartPlugins()
         gStartingUp = False
     End Sub
 
     Friend Sub Shutdown()
         Web_Server.Stop()
+        StopScheduler()
         PluginUtil.StopPlugins()
         HSCoreEvents.SaveDevices()
         HSCoreEvents.SaveEvents()

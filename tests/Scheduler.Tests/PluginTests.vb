@@ -77,16 +77,12 @@ Public Class PluginTests
             Assert.True(legacy.TriggerConfigured)
             Assert.True(sdk.TriggerConfigured)
 
-            Dim logFile As String = Path.Combine(gExePath, "Logs", "Scheduler.log")
             Dim until As Date = Now.AddSeconds(10)
-            Dim log As String = ""
             Do
                 Threading.Thread.Sleep(200)
-                log = File.ReadAllText(logFile)
-            Loop Until (log.Contains("Plug-in LegacyStandIn trigger queues event " & legacyEv.Name) AndAlso
-                        log.Contains("Plug-in SdkStandIn trigger queues event " & sdkEv.Name)) OrElse Now > until
-            Assert.Contains("Plug-in LegacyStandIn trigger queues event " & legacyEv.Name, log)
-            Assert.Contains("Plug-in SdkStandIn trigger queues event " & sdkEv.Name, log)
+            Loop Until (legacyEv.Triggered AndAlso sdkEv.Triggered) OrElse Now > until
+            Assert.True(legacyEv.Triggered)
+            Assert.True(sdkEv.Triggered)
         Finally
             EventManager.DeleteEvent(legacyEv.evRef)
             EventManager.DeleteEvent(sdkEv.evRef)
