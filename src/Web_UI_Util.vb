@@ -75,7 +75,7 @@ Public Module Web_UI_Util
 
     Public Function FormTextArea(label As String, name As String, text As String, rows As Integer, cols As Integer, isReadOnly As Boolean) As String
         Return label & "<textarea name='" & name & "' id='" & name & "' rows='" & rows.ToString & "' cols='" & cols.ToString & "'" &
-            If(isReadOnly, " readonly", "") & ">" & HttpUtility.HtmlEncode(text) & "</textarea>"
+            If(isReadOnly, " readonly", "") & ">" & text & "</textarea>"
     End Function
 
     Public Function AddLink(url As String, label As String, img As String, w As Integer, h As Integer, cls As String, target As String) As String
@@ -96,10 +96,51 @@ Public Module Web_UI_Util
     End Function
 
     Public Function CounterOverlay(sUnique As String, name As String, page As String, flag As Boolean) As String
-        Return ""
+        Return NameOverlay("Counter", sUnique, name, page, EventManager.GetCounters.Select(Function(c) c.CounterName))
     End Function
 
     Public Function TimerOverlay(sUnique As String, name As String, page As String, flag As Boolean) As String
-        Return ""
+        Return NameOverlay("Timer", sUnique, name, page, EventManager.GetTimers.Select(Function(t) t.TimerName))
+    End Function
+
+    ''' <summary>
+    ''' A list of the connected speaker clients and the chosen ones; it posts the chosen as SCString values joined by "|".
+    ''' </summary>
+    Public Function SpeakerClientSelect(name As String, chosen As List(Of clsSpeakerClientInfo)) As String
+        Dim picked As List(Of String) = If(chosen, New List(Of clsSpeakerClientInfo)).Select(Function(sc) SCString(sc)).ToList
+        Dim ms As New clsJQuery.jqMultiSelect(name, "Events", True)
+        ms.label = "Speaker Clients"
+        For Each n As String In GetSpeakerClientList.Select(Function(sc) SCString(sc)).Union(picked)
+            ms.AddItem(n, n, picked.Contains(n))
+        Next
+        Return ms.Build
+    End Function
+
+    ''' <summary>
+    ''' The controls a counter or timer editor reads: New(kind) makes one, (kind)Rename renames the chosen one, and
+    ''' (kind)NameSelectTOO with Save(kind)s picks another. The two name boxes post alone, so a new name and a rename
+    ''' never come in one post.
+    ''' </summary>
+    Private Function NameOverlay(kind As String, sUnique As String, name As String, page As String, names As IEnumerable(Of String)) As String
+        Dim sb As New StringBuilder
+        Dim tb As New clsJQuery.jqTextBox("New" & kind & sUnique, "text", "", page, 12, False)
+        tb.dialogCaption = "New " & kind
+        tb.promptText = "Name of the new " & kind.ToLower & ":"
+        sb.Append(" New " & kind.ToLower & ": " & tb.Build)
+        If Not String.IsNullOrEmpty(name) Then
+            tb = New clsJQuery.jqTextBox(kind & "Rename" & sUnique, "text", "", page, 12, False)
+            tb.dialogCaption = "Rename " & kind
+            tb.promptText = "New name for " & HttpUtility.HtmlEncode(name) & ":"
+            sb.Append(" Rename: " & tb.Build)
+        End If
+        If names.Any Then
+            Dim dl As New clsJQuery.jqDropList(kind & "NameSelectTOO" & sUnique, page, True)
+            dl.autoPostBack = False
+            For Each n As String In names
+                dl.AddItem(n, n, String.Equals(n, name, StringComparison.OrdinalIgnoreCase))
+            Next
+            sb.Append(" " & dl.Build & New clsJQuery.jqButton("Save" & kind & "s" & sUnique, "Use", page, True).Build)
+        End If
+        Return sb.ToString
     End Function
 End Module

@@ -186,6 +186,24 @@ Public Class clsEventManager
         Return Nothing
     End Function
 
+    Public Function GetEvGroups() As EventGroup()
+        SyncLock mvarLock
+            Return mvarGroups.Values.ToArray
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' The group's events stay, without a group.
+    ''' </summary>
+    Public Function DeleteGroup(ref As Integer) As Boolean
+        SyncLock mvarLock
+            For Each ev As EventClass In mvarEvents.Values
+                If ev.mvarGroupRef = ref Then ev.mvarGroupRef = 0
+            Next
+            Return mvarGroups.Remove(ref)
+        End SyncLock
+    End Function
+
     Public Function GetUniqueEvGroupID() As Integer
         SyncLock mvarLock
             If mvarGroups.Count = 0 Then Return 1

@@ -1020,7 +1020,7 @@ ResetFor1:
                     Catch ex As Exception
                         Continue For
                     End Try
-                    Dim allac() As Classes.EvAct_BASE = CType(ev.GetAllActionConditions(), Classes.EvAct_BASE())
+                    Dim allac() As Classes.EvAct_BASE = ev.GetEventActions()
                     If allac IsNot Nothing AndAlso allac.Count > 0 Then
                         Dim bFound As Boolean = False
                         For Each eva As Classes.EvAct_BASE In allac

@@ -51,6 +51,8 @@ Public Module mdlMain
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
+
+        clsPageBuilder.registerPage("Events", New eventsPageBuilder("Events"))
         gStartingUp = False
     End Sub
 

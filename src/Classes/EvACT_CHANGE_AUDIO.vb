@@ -187,7 +187,20 @@ Public Class EvACT_CHANGE_AUDIO
 
     Friend Function BuildUI(ByVal sUnique As String) As String Implements EvAct_BASE.BuildUI
         Dim sb As New StringBuilder
-
+        Try
+            Dim dl As New clsJQuery.jqDropList("AudioEventSelect" & sUnique, "Events", True)
+            If Not [Enum].IsDefined(GetType(CHANGE_AUDIO_EVENT), mvarAudioEvent) Then dl.AddItem("(Select Audio Action)", "0", True)
+            dl.AddItem("Pause the audio output", CInt(CHANGE_AUDIO_EVENT.PAUSE_AUDIO).ToString, mvarAudioEvent = CHANGE_AUDIO_EVENT.PAUSE_AUDIO)
+            dl.AddItem("Resume the audio output", CInt(CHANGE_AUDIO_EVENT.RESUME_AUDIO).ToString, mvarAudioEvent = CHANGE_AUDIO_EVENT.RESUME_AUDIO)
+            dl.AddItem("Mute the audio", CInt(CHANGE_AUDIO_EVENT.MUTE_AUDIO).ToString, mvarAudioEvent = CHANGE_AUDIO_EVENT.MUTE_AUDIO)
+            dl.AddItem("Unmute the audio", CInt(CHANGE_AUDIO_EVENT.UNMUTE_AUDIO).ToString, mvarAudioEvent = CHANGE_AUDIO_EVENT.UNMUTE_AUDIO)
+            sb.Append(dl.Build)
+            ' No client chosen means all speaker clients.
+            sb.Append(" on " & SpeakerClientSelect("SpeakerClients" & sUnique, SCList))
+        Catch ex As Exception
+            WriteMon("Error", "Exception in (Change Audio Action)/Build UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            sb.Append("Exception in (Change Audio Action)/Build UI: " & ex.Message)
+        End Try
         Return sb.ToString
     End Function
     ''' <summary>

@@ -393,6 +393,21 @@ Namespace Classes
                         ctrlDate.width = 5
                         stb.Append(ctrlDate.Build() & secAppend)
 
+                    Case 16
+                        'Between two times of day
+                        ctrlDate = New clsJQuery.jqTimePicker("evTimeFrom" & sUnique, "From:", "Events", True)
+                        ctrlDate.ampm = True
+                        ctrlDate.showSeconds = True
+                        ctrlDate.defaultValue = Me.ev_between_time_from.ToLongTimeString()
+                        ctrlDate.width = 5
+                        stb.Append(ctrlDate.Build())
+                        ctrlDate = New clsJQuery.jqTimePicker("evTimeTo" & sUnique, " To:", "Events", True)
+                        ctrlDate.ampm = True
+                        ctrlDate.showSeconds = True
+                        ctrlDate.defaultValue = Me.ev_between_time_to.ToLongTimeString()
+                        ctrlDate.width = 5
+                        stb.Append(ctrlDate.Build())
+
                     ' Daytime and nighttime need no input, so no editor is built.
                     Case 10, 11
                         Return ""
@@ -533,6 +548,17 @@ Namespace Classes
                                                 Catch ex As Exception
                                                     stb.Append("Exception parsing the value entered (" & ThisValue & "): " & ex.Message)
                                                 End Try
+                                            End If
+                                        Case "evTimeFrom", "evTimeTo"
+                                            If Not StringIsNullOrEmpty(ThisValue) Then
+                                                Dim tm As DateTime
+                                                If Not Date.TryParse(ThisValue.Trim, tm) Then
+                                                    stb.Append("Time value of " & ThisValue & " is not formatted properly.")
+                                                ElseIf info.Name_or_ID = "evTimeFrom" Then
+                                                    Me.ev_between_time_from = tm
+                                                Else
+                                                    Me.ev_between_time_to = tm
+                                                End If
                                             End If
                                         Case "Offset"
                                             If Not StringIsNullOrEmpty(ThisValue) Then

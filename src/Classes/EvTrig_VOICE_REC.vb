@@ -233,6 +233,23 @@ Public Class EvTrig_VOICE_REC
     End Sub
     Friend Function BuildUI(sUnique As String) As String Implements EvTrig_BASE.BuildUI
         Dim sb As New StringBuilder
+        Try
+            Select Case TriggerSubType
+                Case 1
+                    Dim tb As New clsJQuery.jqTextBox("Phrase" & sUnique, "text", Me.VoiceCommand, "Events", 40, True)
+                    tb.dialogCaption = "Phrase"
+                    sb.Append("Phrase: " & tb.Build)
+                Case 4
+                    sb.Append(Web_UI_Util.SpeakerClientSelect("SpeakerClients" & sUnique, Me.SCList))
+                Case Else
+                    Return ""
+            End Select
+            Dim cb As New clsJQuery.jqCheckBox("Confirm" & sUnique, "Confirm before the event runs", "Events", True, True)
+            cb.checked = VRConfirm()
+            sb.Append("<br>" & cb.Build)
+        Catch ex As Exception
+            sb.Append("Exception building the voice recognition trigger UI: " & ex.Message)
+        End Try
         Return sb.ToString
     End Function
     ''' <summary>

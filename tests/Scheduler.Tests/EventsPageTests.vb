@@ -1,0 +1,118 @@
+Imports Newtonsoft.Json
+
+Public Class EventsPageTests
+    Private Shared Function Page() As clsPageBuilder
+        TestServer.EnsureStarted()
+        Return clsPageBuilder.findRegisteredPage("Events")
+    End Function
+
+    ''' <summary>
+    ''' Posts to the page and returns the events list it sends back.
+    ''' </summary>
+    Private Shared Function Post(data As String) As String
+        Dim answer() As String = JsonConvert.DeserializeObject(Of String())(Page.postBackProc("Events", data, "admin", 0))
+        Return answer(Array.IndexOf(answer, "EvPage") + 1)
+    End Function
+
+    Private Shared Function NewEvent(group As String, name As String) As EventClass
+        Post("NewGroup_0=" & group)
+        Post("NewEvent_L" & EventManager.GetEvGroup(group).Ref.ToString & "=" & name)
+        Return EventManager.GetEvents(group, "All Types").Single
+    End Function
+
+    <Fact>
+    Public Sub GetListsTheGroupAndTheEventWithItsTriggerAndActionSummaries()
+        Dim ev As EventClass = NewEvent("Garden", "Sprinkler")
+        ev.Triggers.Add(New EvTrig_TIME With {.TriggerSubType = 1, .ev_time = New Date(2000, 1, 1, 6, 15, 0)})
+        ev.ConditionalActions(0).Add(New EvACT_WAIT With {.WaitPeriod = TimeSpan.FromMinutes(20)})
+
+        Dim html As String = Page.GetPage(New StateObject With {.UserName = "admin"}, "")
+        Assert.Contains("value='Garden'", html)
+        Assert.Contains("value='Sprinkler'", html)
+        Assert.Contains(ev.Triggers.GetAll.Single.FormatUI, html)
+        Assert.Contains(ev.GetEventActions.Single.FormatUI, html)
+    End Sub
+
+    <Fact>
+    Public Sub PostedNewEventIsStoredInItsGroup()
+        Post("NewGroup_0=Hall")
+        Dim grp As EventGroup = EventManager.GetEvGroup("Hall")
+        Dim html As String = Post("NewEvent_L" & grp.Ref.ToString & "=Night%20light")
+        Dim ev As EventClass = EventManager.GetEvents("Hall", "All Types").Single
+        Assert.Equal("Night light", ev.Name)
+        Assert.Contains("value='Night light'", html)
+    End Sub
+
+    <Fact>
+    Public Sub NameLeftEmptyByTheNameRulesIsRefused()
+        Post("NewGroup_0=Cellar")
+        Dim html As String = Post("NewEvent_L" & EventManager.GetEvGroup("Cellar").Ref.ToString & "=%27%22")
+        Assert.Empty(EventManager.GetEvents("Cellar", "All Types"))
+        Assert.Contains("An event needs a name.", html)
+    End Sub
+
+    <Fact>
+    Public Sub PostedTimeIsSetOnTheTriggerThroughItsEditor()
+        Dim r As String = NewEvent("Porch", "Porch light").evRef.ToString
+        Post("Trig_" & r & "=1&AddTrigger_" & r & "=Submit")
+        Post("SubTrig_" & r & "_G0_T0=1&id=SubTrig_" & r & "_G0_T0_ID598385")
+        Dim html As String = Post("evTime_" & r & "_G0_T0=7:30:00%20PM")
+
+        Dim trig As EvTrig_TIME = Assert.IsType(Of EvTrig_TIME)(EventManager.GetEvent(CInt(r)).Triggers.GetOne(0, 0))
+        Assert.Equal(New TimeSpan(19, 30, 0), trig.ev_time.TimeOfDay)
+        Assert.Contains(trig.FormatUI, html)
+    End Sub
+
+    <Fact>
+    Public Sub CounterIsCreatedAndRenamedFromTheTriggerEditor()
+        Dim ev As EventClass = NewEvent("Mailbox", "Mail came")
+        Dim u As String = "_" & ev.evRef.ToString & "_G0_T0"
+        Post("Trig_" & ev.evRef.ToString & "=5&AddTrigger_" & ev.evRef.ToString & "=Submit")
+        Dim html As String = Post("SubTrig" & u & "=1")
+        Assert.Contains("name='NewCounter" & u & "'", html)
+
+        html = Post("NewCounter" & u & "=Letters")
+        Dim trig As EvTrig_COUNTER = ev.Triggers.GetOne(0, 0)
+        Assert.Equal("Letters", trig.CounterName)
+        Assert.Contains("name='CounterRename" & u & "'", html)
+
+        Post("CounterRename" & u & "=Parcels")
+        Assert.Equal("Parcels", trig.CounterName)
+        Assert.NotNull(EventManager.CounterGet("Parcels"))
+        Assert.Null(EventManager.CounterGet("Letters"))
+    End Sub
+
+    <Fact>
+    Public Sub ActionsAreAddedMovedAndRemovedWithoutLosingAny()
+        Dim ev As EventClass = NewEvent("Bath", "Fan")
+        Dim l As String = "_" & ev.evRef.ToString & "_L0"
+        Post("Act" & l & "=" & CInt(ACTION_TYPE.ACTION_WAIT).ToString & "&AddAction" & l & "=Submit")
+        Post("Act" & l & "=" & CInt(ACTION_TYPE.ACTION_END_EVENT).ToString & "&AddAction" & l & "=Submit")
+        Post("ActUp" & l & "_A1=Submit")
+        Assert.Equal({ACTION_TYPE.ACTION_END_EVENT, ACTION_TYPE.ACTION_WAIT}, ev.GetEventActions.Select(Function(a) a.Action_Type).ToArray)
+
+        Post("DeleteAct" & l & "_A0=Submit")
+        Dim act As EvAct_BASE = ev.GetEventActions.Single
+        Assert.Equal(ACTION_TYPE.ACTION_WAIT, act.Action_Type)
+        Assert.Equal(0, act.Action_Order)
+    End Sub
+
+    <Fact>
+    Public Sub DeviceSelectorListsOnlyEventsActingOnThatDevice()
+        Dim withDevice As EventClass = NewEvent("Study", "Desk lamp")
+        Dim act As New EvACT_DEVICE
+        act.DVAdd(New EvACT_DEVICE.clsDevAction With {.dvRef = 4711})
+        withDevice.ConditionalActions(0).Add(act)
+        NewEvent("Attic", "Attic fan")
+        Dim sd As New clsSelector.clsSelectorData("carol")
+        sd.SetToAll()
+        sd.colSelect4.Clear()
+        sd.colSelect4.Add("4711")
+        IO.Directory.CreateDirectory(IO.Path.Combine(gExePath, "Config", "Selectors"))
+        Call New clsSelector().Save(sd, clsSelector.D_or_E._Event)
+
+        Dim html As String = Page.GetPage(New StateObject With {.UserName = "carol"}, "")
+        Assert.Contains("value='Desk lamp'", html)
+        Assert.DoesNotContain("value='Attic fan'", html)
+    End Sub
+End Class
