@@ -313,6 +313,11 @@ Friend Class eventsPageBuilder
                     EventManager.AddEvent(ev)
                     ev.SetEvGroup = grp.Ref
                     Return ""
+                Case "AdvancedModeA"
+                    ' The button of the action whose editor is open.
+                    Dim act As EvAct_BASE = TryCast(FindItem(Util_Get_Control_Info("x" & mvarEditing)), EvAct_BASE)
+                    If act IsNot Nothing Then act.ActionAdvancedMode = True
+                    Return ""
             End Select
             If ev Is Nothing Then Continue For
             Select Case info.Name_or_ID
@@ -403,7 +408,6 @@ Friend Class eventsPageBuilder
         For Each key As String In nvc.AllKeys
             If StringIsNullOrEmpty(key) OrElse key = "id" Then Continue For
             info = Util_Get_Control_Info(key)
-            If info.Name_or_ID = "AdvancedModeA" Then info = Util_Get_Control_Info("x" & mvarEditing)
             Dim item As Object = FindItem(info)
             If item Is Nothing Then Continue For
             Dim msg As String
@@ -413,9 +417,7 @@ Friend Class eventsPageBuilder
                 If subType > 0 Then trig.TriggerSubType = subType
                 msg = trig.ProcessPostUI(data, info.TriggerORActionID)
             Else
-                Dim act As EvAct_BASE = item
-                If Util_Get_Control_Info(key).Name_or_ID = "AdvancedModeA" Then act.ActionAdvancedMode = True
-                msg = act.ProcessPostUI(data, info.TriggerORActionID)
+                msg = CType(item, EvAct_BASE).ProcessPostUI(data, info.TriggerORActionID)
             End If
             If closeEditor AndAlso msg = "" Then mvarEditing = ""
             Return msg
