@@ -53,6 +53,7 @@ Public Module mdlMain
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
+        clsPageBuilder.registerPage("Events", New eventsPageBuilder("Events"))
         Web_Server.Start()
         StartScheduler()
         PluginUtil.StartPlugins()
