@@ -401,7 +401,7 @@ Public Module Global_Utils
         Dim dblVal As Double
         If dv.VSPairs.CountStatus > 0 Then
             If dv.VSPairs.MatchString(str, dblVal, dv.HSScaleText, dv.HSAdditionalDisplayData) Then
-                UpdateValueMarkChange(dv, 19, Not (dblVal = 0))
+                UpdateValueMarkChange(dv, dblVal, Not (dblVal = 0))
                 ChangeValue = True
             End If
         End If

@@ -51,6 +51,10 @@ Public Module mdlMain
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
+
+        ' The outside programs the actions reach: the camera access and the speaker client (stand-ins).
+        HST_Server = New clsHSTServer
+        SpeakerClientsConnected.Add(New clsSpeakerClientInfo With {.Host = SpeakerClient.Host, .Instance = SpeakerClient.Instance})
         gStartingUp = False
     End Sub
 

@@ -282,10 +282,13 @@ Namespace Classes
         End Function
 
         ''' <summary>
-        ''' Always returns False.
+        ''' When enabled, the commands of the e-mail that triggered the event are handed on here; no mail server is
+        ''' reached in this build, so no e-mail is there to hand on, and the log says so.
         ''' </summary>
         Public Function Handle() As Boolean Implements EvAct_BASE.Handle
 
+            If Not mvarEnabled Then Return True
+            WriteMon("Warning", "Event " & EventName(mvarevref) & ": the commands of the e-mail received from " & If(gLastEmailReceived = "", "(none)", gLastEmailReceived) & " would be handed on now, but no mail server is reached, so there is no e-mail to process.")
             Return False
 
         End Function
@@ -868,8 +871,32 @@ Namespace Classes
         Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
             Return Handle()
         End Function
+        ''' <summary>
+        ''' Changes the named counter through the event manager as CounterAction says.
+        ''' </summary>
         Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-            Return False
+            Dim c As clsCOUNTER = EventManager.CounterGet(CounterName)
+            If c Is Nothing Then
+                WriteMon("Warning", "Event " & EventName(mvarevref) & " could not change counter " & CounterName & ", it is no longer in the system.")
+                Return False
+            End If
+            Select Case CounterAction
+                Case COUNTER_ACTION_TYPE.Increment
+                    c.Increment()
+                Case COUNTER_ACTION_TYPE.Decrement
+                    c.Decrement()
+                Case COUNTER_ACTION_TYPE.IncrementByValue
+                    c.Increment(CounterActionValue)
+                Case COUNTER_ACTION_TYPE.DecrementByValue
+                    c.Decrement(CounterActionValue)
+                Case COUNTER_ACTION_TYPE.Reset
+                    c.Reset()
+                Case COUNTER_ACTION_TYPE.ResetToValue
+                    c.Reset(CounterActionValue)
+                Case Else
+                    Return False
+            End Select
+            Return True
         End Function
 
         Friend Function BuildCounterNameSelect(ByVal sUnique As String) As String

@@ -824,8 +824,12 @@ Namespace Classes
         Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
             Return Handle()
         End Function
+        ''' <summary>
+        ''' Holds up the event's following actions for WaitPeriod.
+        ''' </summary>
         Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-            Return False
+            If WaitPeriod.TotalMilliseconds > 0 Then System.Threading.Thread.Sleep(WaitPeriod)
+            Return True
         End Function
 
     End Class

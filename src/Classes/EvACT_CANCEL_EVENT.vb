@@ -492,8 +492,7 @@ Namespace Classes
                     If t.IsAlive Then
                         GetThreadName(t.Name, thisThreadEventName, thisThreadTime, thisThreadName)                                              'REM Extract the event name and time from a thread's name.
                         If StringIsNullOrEmpty(thisThreadName) And Cancel_ANY_Event = False Then
-                            '  This case should be impossible because the name is set before the thread obj is added to the sortedlist by the event!
-                            Continue Do
+                            ' A thread whose name holds no event name cannot match; it is passed over.
                         Else
                             If Cancel_ANY_Event = True Then
                                 bCancelThisEvent = True

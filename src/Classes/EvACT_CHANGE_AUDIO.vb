@@ -365,8 +365,17 @@ Public Class EvACT_CHANGE_AUDIO
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
         Return Handle()
     End Function
+    ''' <summary>
+    ''' Sends AudioEvent to each connected speaker client in SCList, or to all of them when the list is empty.
+    ''' </summary>
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        If Not [Enum].IsDefined(GetType(CHANGE_AUDIO_EVENT), AudioEvent) Then Return False
+        Dim clients As List(Of clsSpeakerClientInfo) = SpeakerClientsFor(SCList)
+        For Each sc As clsSpeakerClientInfo In clients
+            WriteMon("Speaker", SCString(sc) & ": " & AudioEvent.ToString)
+            SpeakerClient.Audio(sc.Host, sc.Instance, AudioEvent.ToString)
+        Next
+        Return clients.Count > 0
     End Function
     ''' <summary>
     ''' Integer view of the same field. Unlike AudioEvent, the setter accepts any number and never

@@ -1011,8 +1011,42 @@ proc_next_get:
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
         Return Handle()
     End Function
+    ''' <summary>
+    ''' Sets each device in the list through CAPI; with a delay, each device is set later in a thread of its own
+    ''' (DelayedDevice, named by its ref), which a remove delayed device action can stop.
+    ''' </summary>
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        Dim ok As Boolean = True
+        For Each dva As clsDevAction In DVGetAll()
+            Dim dvaSet As clsDevAction = dva
+            If delay.TotalSeconds > 0 Then
+                StartEventThread("DelayedDevice", dva.dvRef.ToString, Sub()
+                                                                           System.Threading.Thread.Sleep(delay)
+                                                                           SetDevice(dvaSet)
+                                                                       End Sub)
+            ElseIf Not SetDevice(dva) Then
+                ok = False
+            End If
+        Next
+        Return ok
+    End Function
+
+    ''' <summary>
+    ''' The string (with its replacement variables) is set first, then the control that matches the value goes to
+    ''' CAPIControlHandler.
+    ''' </summary>
+    Private Function SetDevice(dva As clsDevAction) As Boolean
+        Dim dv As DeviceClass = Global_Utils.GetDeviceByRef(dva.dvRef)
+        If dv Is Nothing Then
+            Global_Utils.WriteMon("Warning", "Event " & Global_Utils.EventName(evRef) & " could not set the device with ref " & dva.dvRef.ToString & ", it is no longer in the system.")
+            Return False
+        End If
+        If Not Global_Utils.StringIsNullOrEmpty(dva.dvString) Then Global_Utils.SetDevString(dv, Global_Utils.ReplacementVariables(dva.dvString), True)
+        If dva.ControlValue = -10000 Then dva.SetControlValueFromControlLabel()
+        Dim cc As CAPI.CAPIControl = Global_Utils.GetDeviceCAPIControlMatch(dv, dva.ControlValue)
+        If cc Is Nothing Then cc = New CAPI.CAPIControl With {.ControlValue = dva.ControlValue, .Label = dva.ControlLabel}
+        cc.Ref = dva.dvRef
+        Return CAPICode.CAPIControlHandler(cc) = CAPI.CAPIControlResponse.All_Success
     End Function
 
 #End Region

@@ -144,8 +144,11 @@ Public Class EvACT_END_EVENT
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
         Return Handle()
     End Function
+    ''' <summary>
+    ''' The run of the event stops after this action (mdlActions.RunActions).
+    ''' </summary>
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        Return True
     End Function
 
 End Class

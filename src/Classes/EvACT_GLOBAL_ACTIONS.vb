@@ -163,11 +163,17 @@ Namespace Classes
     Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
         Return False
     End Function
+    ''' <summary>
+    ''' Runs the actions of the event's group (EventGroup.GlobalActions) in their order.
+    ''' </summary>
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
-        Return Handle()
+        Dim ev As EventClass = Global_Vars2.EventManager.GetEvent(mvarevref)
+        If ev Is Nothing OrElse ev.EvGroup Is Nothing Then Return False
+        RunActions(ev.GetEventGlobalActions, Voice_Command, Phone_Line)
+        Return True
     End Function
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        Return Handle("", 0)
     End Function
 #End Region
 

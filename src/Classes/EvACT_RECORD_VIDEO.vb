@@ -223,8 +223,12 @@ Public Class EvACT_RECORD_VIDEO
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
         Return Handle()
     End Function
+    ''' <summary>
+    ''' Asks the camera access to record from CameraMac for RecordDurationSeconds.
+    ''' </summary>
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        If HST_Server Is Nothing OrElse StringIsNullOrEmpty(CameraMac) Then Return False
+        Return HST_Server.FoscamAccess.RecordVideo(CameraMac, RecordDurationSeconds)
     End Function
 
 End Class

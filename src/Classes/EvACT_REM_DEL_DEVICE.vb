@@ -403,8 +403,12 @@ Public Class EvACT_REM_DEL_DEVICE
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
         Return Handle()
     End Function
+    ''' <summary>
+    ''' Stops the delayed device actions (mdlActions' DelayedDevice threads) still waiting to set the listed devices.
+    ''' </summary>
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        If Devices Is Nothing OrElse Devices.Count = 0 Then Return False
+        Return CancelEventThreads("DelayedDevice", Devices.Select(Function(d) d.ToString))
     End Function
 
     ''' <summary>

@@ -441,8 +441,12 @@ Public Class EvACT_REM_DEL_EVENT
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
         Return Handle()
     End Function
+    ''' <summary>
+    ''' Stops the delayed runs (mdlActions' DelayedEvent threads) of the event evRef_Remove that are still waiting.
+    ''' </summary>
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        If evRef_Remove < 1 Then Return False
+        Return CancelEventThreads("DelayedEvent", {EventName(evRef_Remove)})
     End Function
 
 End Class

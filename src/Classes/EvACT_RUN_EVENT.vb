@@ -525,8 +525,34 @@ Namespace Classes
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
         Return Handle()
     End Function
+    ''' <summary>
+    ''' Runs the selected event, after Delay_Time in a thread of its own (DelayedEvent, named by the event) that a
+    ''' cancel action can stop; with Check_Conditions only when that event's conditions are true.
+    ''' </summary>
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        Dim ev As EventClass = EventManager.GetEvent(run_event_ref)
+        If ev Is Nothing Then
+            WriteMon("Warning", "Event " & EventName(evRef) & " could not run the event with ref " & run_event_ref.ToString & ", it is no longer in the system.", "", 0, "HomeSeer", 0, True)
+            Return False
+        End If
+        If Delay_Time.TotalSeconds > 0 Then
+            StartEventThread("DelayedEvent", EventName(ev), Sub()
+                                                                 System.Threading.Thread.Sleep(Delay_Time)
+                                                                 RunEvent(ev)
+                                                             End Sub)
+            Return True
+        End If
+        Return RunEvent(ev)
+    End Function
+
+    Private Function RunEvent(ev As EventClass) As Boolean
+        If Check_Conditions AndAlso Not ConditionsTrue(ev, Now) Then Return True
+        Dim ei As New EventItem(ev.evRef, Now, "", "", 0) With {.event_name = EventName(ev), .force_retrigger = True}
+        If RunInSequence Then
+            ProcessEventItem(ei)
+            Return True
+        End If
+        Return QueueEvent(ei)
     End Function
 End Class
 End Namespace

@@ -558,8 +558,84 @@ Namespace Classes
     Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
         Return Handle()
     End Function
+    ''' <summary>
+    ''' Runs the Visual Basic script file (from the scripts folder unless a path is given) or the immediate command,
+    ''' calling mvarMethod (Main when blank) with mvarParams; waits for it only when script_wait is set.
+    ''' </summary>
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-        Return False
+        Dim sFile As String = If(Me.mvarScript, "").Trim
+        Dim sSource As String
+        If sFile = "" Then Return False
+        If sFile.StartsWith("&") Then
+            sSource = "Sub Main(parm As Object)" & vbLf & sFile.Substring(1) & vbLf & "End Sub"
+        Else
+            If Not File.Exists(sFile) Then sFile = FixPath(gExePath & "\scripts\" & sFile)
+            If Not File.Exists(sFile) Then
+                WriteMon("Error", "Event " & EventName(mvarevref) & ": script file " & sFile & " was not found.")
+                Return False
+            End If
+            If Not {".vb", ".txt"}.Contains(Path.GetExtension(sFile).ToLower) Then
+                WriteMon("Error", "Event " & EventName(mvarevref) & ": script " & sFile & " is not a Visual Basic script, the only kind run here.")
+                Return False
+            End If
+            sSource = File.ReadAllText(sFile)
+        End If
+        If script_wait Then Return RunScript(sFile, sSource)
+        Dim t As New System.Threading.Thread(Sub() RunScript(sFile, sSource)) With {.IsBackground = True}
+        t.Start()
+        Return True
+    End Function
+
+    Private Shared mvarRunningScripts As New List(Of String)
+
+    ''' <summary>
+    ''' Compiles the script as the body of a module and calls its method.
+    ''' </summary>
+    Private Function RunScript(sName As String, sSource As String) As Boolean
+        SyncLock mvarRunningScripts
+            If script_single_instance AndAlso mvarRunningScripts.Contains(sName) Then
+                WriteMon("Warning", "Script " & sName & " is already running and only a single instance is allowed.")
+                Return False
+            End If
+            mvarRunningScripts.Add(sName)
+        End SyncLock
+        Try
+            Dim lines As String() = sSource.Replace(vbCr, "").Split(CChar(vbLf))
+            Dim isImports = Function(l As String) l.TrimStart.StartsWith("Imports ", StringComparison.OrdinalIgnoreCase)
+            Dim code As String = String.Join(vbLf, lines.Where(isImports)) & vbLf & "Public Module Script" & vbLf &
+                String.Join(vbLf, lines.Where(Function(l) Not isImports(l))) & vbLf & "End Module"
+            Dim refs = AppDomain.CurrentDomain.GetAssemblies.Where(Function(a) Not a.IsDynamic AndAlso a.Location <> "").
+                Select(Function(a) Microsoft.CodeAnalysis.MetadataReference.CreateFromFile(a.Location))
+            Dim opts As New Microsoft.CodeAnalysis.VisualBasic.VisualBasicCompilationOptions(Microsoft.CodeAnalysis.OutputKind.DynamicallyLinkedLibrary,
+                globalImports:=Microsoft.CodeAnalysis.VisualBasic.GlobalImport.Parse("System", "System.IO", "System.Collections.Generic", "System.Linq", "Microsoft.VisualBasic"))
+            Dim comp = Microsoft.CodeAnalysis.VisualBasic.VisualBasicCompilation.Create("Script" & Guid.NewGuid.ToString("N"),
+                {Microsoft.CodeAnalysis.VisualBasic.VisualBasicSyntaxTree.ParseText(code)}, refs, opts)
+            Using ms As New MemoryStream
+                Dim res = comp.Emit(ms)
+                If Not res.Success Then
+                    WriteMon("Error", "Compiling script " & sName & ": " & String.Join("; ", res.Diagnostics.Where(Function(d) d.Severity = Microsoft.CodeAnalysis.DiagnosticSeverity.Error)))
+                    Return False
+                End If
+                Dim sMethod As String = If(Me.mvarMethod.Trim = "", "Main", Me.mvarMethod.Trim)
+                Dim m As Reflection.MethodInfo = Reflection.Assembly.Load(ms.ToArray).GetType("Script").GetMethod(sMethod, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.IgnoreCase)
+                If m Is Nothing Then
+                    WriteMon("Error", "Script " & sName & " has no Sub or Function " & sMethod)
+                    Return False
+                End If
+                m.Invoke(Nothing, If(m.GetParameters.Length = 0, Nothing, New Object() {Me.mvarParams}))
+            End Using
+            Return True
+        Catch ex As Reflection.TargetInvocationException
+            WriteMon("Error", "Running script " & sName & ": " & ex.InnerException.Message)
+            Return False
+        Catch ex As Exception
+            WriteMon("Error", "Running script " & sName & ": " & ex.Message)
+            Return False
+        Finally
+            SyncLock mvarRunningScripts
+                mvarRunningScripts.Remove(sName)
+            End SyncLock
+        End Try
     End Function
 
     Public ReadOnly Property Script As String

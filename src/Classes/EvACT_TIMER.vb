@@ -471,8 +471,28 @@ Namespace Classes
         Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
             Return Handle()
         End Function
+        ''' <summary>
+        ''' Starts, stops, resumes or sets the named timer through the event manager as TimerAction says.
+        ''' </summary>
         Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-            Return False
+            Dim t As clsTIMER = EventManager.TimerGet(TimerName)
+            If t Is Nothing Then
+                WriteMon("Warning", "Event " & EventName(mvarevref) & " could not change timer " & TimerName & ", it is no longer in the system.")
+                Return False
+            End If
+            Select Case TimerAction
+                Case evACT_TIMER.TIMER_ACTION_TYPE.StartOrRestart
+                    t.T_Start_Restart(Now)
+                Case evACT_TIMER.TIMER_ACTION_TYPE.sStop
+                    t.T_Stop(Now)
+                Case evACT_TIMER.TIMER_ACTION_TYPE.rResume
+                    t.T_Resume(Now)
+                Case evACT_TIMER.TIMER_ACTION_TYPE.ResetTo
+                    t.T_ResetTo(TimerActionResetTo, Now)
+                Case Else
+                    Return False
+            End Select
+            Return True
         End Function
         Public Property TimerName() As String
             Get

@@ -220,8 +220,16 @@ Namespace Classes
         Public Function Handle(ByVal Voice_Command As String, ByVal Phone_Line As Integer) As Boolean Implements EvAct_BASE.Handle
             Return Handle()
         End Function
+        ''' <summary>
+        ''' Hands the notification, its title and message after their replacement variables, to the notification
+        ''' manager.
+        ''' </summary>
         Public Function Handle() As Boolean Implements EvAct_BASE.Handle
-            Return False
+            Dim sTitle As String = ReplacementVariables(mvarNotificationTitle)
+            Dim sMessage As String = ReplacementVariables(mvarNotificationMessage)
+            NotificationManager.AddNotification(CType(mvarNotificationCategory, HomeSeerUtil.NotificationManager.NotificationCategory), sTitle, sMessage)
+            WriteMon("Notification", "Event " & EventName(evRef) & " created a notification: " & sTitle & ": " & sMessage)
+            Return True
         End Function
 
     End Class
