@@ -92,7 +92,7 @@ Public Class ActionTests
         Dim ei As EventItem = NewEvent("Ends early", New EvACT_END_EVENT, New EvACT_COUNTER With {.CounterName = c.CounterName, .CounterAction = EvACT_COUNTER.COUNTER_ACTION_TYPE.Increment})
 
         ProcessEventItem(ei)
-        Assert.False(c.New_Value_Set)
+        Assert.Equal(0.0, c.New_Value)
     End Sub
 
     <Fact>
@@ -106,7 +106,7 @@ Public Class ActionTests
         ProcessEventItem(delayed)
         ProcessEventItem(cancel)
         Thread.Sleep(3000)
-        Assert.False(c.New_Value_Set)
+        Assert.Equal(0.0, c.New_Value)
     End Sub
 
     <Fact>
