@@ -26,7 +26,7 @@ Public Module mdlActions
     Private Sub RunEvent(ev As EventClass, ei As EventItem)
         For Each grp As clsActionsInEvent In ev.ConditionalActions
             If grp Is Nothing OrElse grp.Disabled Then Continue For
-            If Not GroupConditionsTrue(grp, Now) Then Continue For
+            If Not ActionConditionsTrue(grp, Now) Then Continue For
             If Not RunActions(grp.GetAll, ei.voice_command, ei.Phone_Line) Then Exit For
         Next
     End Sub
@@ -51,7 +51,7 @@ Public Module mdlActions
     ''' The conditions of one action group, all of which must hold; device value conditions are asked with the
     ''' device's values, as CheckGlobalConditions asks them.
     ''' </summary>
-    Private Function GroupConditionsTrue(grp As clsActionsInEvent, TimeVal As Date) As Boolean
+    Private Function ActionConditionsTrue(grp As clsActionsInEvent, TimeVal As Date) As Boolean
         For Each cond As EvTrig_BASE In grp.GetAllConditions
             If cond Is Nothing Then Continue For
             If TypeOf cond Is EvTrig_DEVICE_VALUE Then
@@ -80,7 +80,7 @@ Public Module mdlActions
             For i As Integer = gEventThreads.Count - 1 To 0 Step -1
                 If Not CType(gEventThreads.GetByIndex(i), Thread).IsAlive Then gEventThreads.RemoveAt(i)
             Next
-            gEventThreads(t.ManagedThreadId) = t
+            gEventThreads(t.Name & "_" & t.ManagedThreadId.ToString) = t
             t.Start()
         End SyncLock
     End Sub

@@ -43,6 +43,9 @@ Public Module mdlMain
         Dim webTable As New HSCompWebTable
         EventManager = New clsEventManager
         pluginSetting = New PluginUtil.clsPluginSetting With {.iniEntry = "gPlugins"}
+        ' The outside programs the actions reach: the camera access and the speaker client (stand-ins).
+        HST_Server = New clsHSTServer
+        SpeakerClientsConnected.Add(New clsSpeakerClientInfo With {.Host = SpeakerClient.Host, .Instance = SpeakerClient.Instance})
 
         clsRegister.InitLicenses()
         WriteMon("Startup", "Registration status: " & clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE).ToString &
@@ -51,10 +54,6 @@ Public Module mdlMain
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")
-
-        ' The outside programs the actions reach: the camera access and the speaker client (stand-ins).
-        HST_Server = New clsHSTServer
-        SpeakerClientsConnected.Add(New clsSpeakerClientInfo With {.Host = SpeakerClient.Host, .Instance = SpeakerClient.Instance})
         gStartingUp = False
     End Sub
 

@@ -222,12 +222,12 @@ Namespace Classes
         End Function
         ''' <summary>
         ''' Hands the notification, its title and message after their replacement variables, to the notification
-        ''' manager.
+        ''' service.
         ''' </summary>
         Public Function Handle() As Boolean Implements EvAct_BASE.Handle
             Dim sTitle As String = ReplacementVariables(mvarNotificationTitle)
             Dim sMessage As String = ReplacementVariables(mvarNotificationMessage)
-            NotificationManager.AddNotification(CType(mvarNotificationCategory, HomeSeerUtil.NotificationManager.NotificationCategory), sTitle, sMessage)
+            HomeSeerUtil.NotificationManager.NotificationService.AddNotification(CType(mvarNotificationCategory, HomeSeerUtil.NotificationManager.NotificationCategory), sTitle, sMessage)
             WriteMon("Notification", "Event " & EventName(evRef) & " created a notification: " & sTitle & ": " & sMessage)
             Return True
         End Function

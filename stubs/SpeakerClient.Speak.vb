@@ -1,7 +1,7 @@
 ' Stands in for the speaker client program: it writes down what it is told to speak or to do (Speaker/speaker.log) and speaks the text to a WAV file with espeak-ng where installed.
 Imports System.IO
 
-Public Class SpeakerClient
+Partial Public Class SpeakerClient
 
     ''' <summary>
     ''' The name and instance this client connects to the server with.
