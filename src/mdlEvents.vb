@@ -181,27 +181,13 @@ Public Module mdlEvents
     End Function
 
     ''' <summary>
-    ''' Runs the queued events in turn. One that waits (EventContainsWaitAction) runs on a thread of
-    ''' its own, named as GetThreadName reads it and kept in gEventThreads, where a cancel action
-    ''' finds it.
+    ''' Runs the queued events in turn; ProcessEventItem gives an event that waits a thread of its own.
     ''' </summary>
     Private Sub RunQueue()
         For Each ei As EventItem In mvarQueue.GetConsumingEnumerable
             Try
                 If EvLog(EventManager.GetEvent(ei.evref)) Then WriteMon("Event", "Event Trigger """ & ei.event_name & """" & IIf(ei.msg = "", "", " (" & ei.msg & ")"))
-                If Not EventContainsWaitAction(ei) Then
-                    ProcessEventItem(ei)
-                    Continue For
-                End If
-                Dim item As EventItem = ei
-                Dim t As New Thread(Sub() ProcessEventItem(item)) With {.IsBackground = True, .Name = "Event_" & ei.t_time.ToString & "_" & ei.event_name}
-                SyncLock gEventThreadsLock
-                    For i As Integer = gEventThreads.Count - 1 To 0 Step -1
-                        If Not CType(gEventThreads.GetByIndex(i), Thread).IsAlive Then gEventThreads.RemoveAt(i)
-                    Next
-                    gEventThreads.Add(t.Name & "_" & t.ManagedThreadId.ToString, t)
-                End SyncLock
-                t.Start()
+                ProcessEventItem(ei)
             Catch ex As Exception
                 WriteMon("Error", "Exception running event " & ei.event_name & ": " & ex.Message)
             End Try

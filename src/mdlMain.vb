@@ -44,6 +44,10 @@ Public Module mdlMain
         EventManager = New clsEventManager
         pluginSetting = New PluginUtil.clsPluginSetting With {.iniEntry = "gPlugins"}
         HSCoreEvents.LoadUsers()
+        ' The outside programs the actions reach: the camera access and the speaker client (stand-ins).
+        HST_Server = New clsHSTServer
+        SpeakerClientsConnected.Add(New clsSpeakerClientInfo With {.Host = SpeakerClient.Host, .Instance = SpeakerClient.Instance})
+        SpeakerClient.Listen()
 
         clsRegister.InitLicenses()
         WriteMon("Startup", "Registration status: " & clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE).ToString &
