@@ -69,4 +69,15 @@ Public Class WebServerTests
             Assert.Contains("user=guest query= admin=False", Request("/webtest", "guest", "g1"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EventsPageEditorPlugInsAreServed()
+        TestServer.EnsureStarted()
+        Dim html As String = Request("/Events", "admin", AdminPassword)
+        For Each f As String In {"/js/jquery.ui.timepicker.js", "/css/jquery.ui.timepicker.css", "/js/jquery.numberpicker.js",
+                                 "/js/jquery.checkbox.js", "/js/jquery-multiselect.js", "/css/jquery-multiselect.css"}
+            Assert.Contains("""" & f & """", html)
+            Assert.NotEmpty(Request(f, "admin", AdminPassword))
+        Next
+    End Sub
 End Class
