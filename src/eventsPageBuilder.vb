@@ -405,7 +405,8 @@ Friend Class eventsPageBuilder
         Next
 
         ' A post from an editor: the first field that names a trigger, condition or action hands the whole post to it.
-        For Each key As String In nvc.AllKeys
+        ' A plug-in's view change (action update_jui_trig or update_jui_act) names none: it is for the open editor's item.
+        For Each key As String In If(If(nvc("action"), "").StartsWith("update_jui_"), {"x" & mvarEditing}, nvc.AllKeys)
             If StringIsNullOrEmpty(key) OrElse key = "id" Then Continue For
             info = Util_Get_Control_Info(key)
             Dim item As Object = FindItem(info)

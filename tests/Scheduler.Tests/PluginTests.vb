@@ -61,6 +61,19 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub SdkViewChangePostedToTheEventsPageReachesTheTriggerBeingEdited()
+        StartStandIns()
+        Dim ev As EventClass = NewEvent("Sdk on the page")
+        Dim r As String = ev.evRef.ToString
+        For Each data As String In {"Trig_" & r & "=" & CInt(TRIGGER_TYPE.TYPE_PLUGIN).ToString & "&AddTrigger_" & r & "=Submit",
+                                    "PlugSelect_" & r & "_G0_T0=SdkStandIn", JuiChange("update_jui_trig", "Seconds", "5")}
+            clsPageBuilder.findRegisteredPage("Events").postBackProc("Events", data, "admin", 0)
+        Next
+        Assert.Equal("SdkStandIn: every 5 seconds", ev.Triggers.GetOne(0, 0).FormatUI)
+        EventManager.DeleteEvent(ev.evRef)
+    End Sub
+
+    <Fact>
     Public Sub TriggerOfEachStandInFiredQueuesItsEvent()
         StartStandIns()
         Dim legacyEv As EventClass = NewEvent("Legacy each second")
