@@ -626,7 +626,8 @@ Friend Class eventsPageBuilder
         Else
             sb.Append(CType(item, EvAct_BASE).BuildUI(sUnique))
         End If
-        sb.Append("<br>" & New clsJQuery.jqButton("Save" & kind & sUnique, "Done", "Events", True).Build & clsPageBuilder.FormEnd & "</div>" & vbCrLf)
+        ' An editor that ends a form of its own (the script action's) leaves the button outside any form: it then posts alone.
+        sb.Append("<br>" & New clsJQuery.jqButton("Save" & kind & sUnique, "Done", "Events", Not sb.ToString.Contains("</form>")).Build & clsPageBuilder.FormEnd & "</div>" & vbCrLf)
         Return sb.ToString
     End Function
 
