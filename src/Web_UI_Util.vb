@@ -104,16 +104,14 @@ Public Module Web_UI_Util
     End Function
 
     ''' <summary>
-    ''' A list of the connected speaker clients and the chosen ones; it posts the chosen as SCString values joined by "|".
+    ''' A box for the chosen speaker clients, SCString values joined by "|" (none for all), posted as one value; its prompt
+    ''' names the connected ones.
     ''' </summary>
     Public Function SpeakerClientSelect(name As String, chosen As List(Of clsSpeakerClientInfo)) As String
-        Dim picked As List(Of String) = If(chosen, New List(Of clsSpeakerClientInfo)).Select(Function(sc) SCString(sc)).ToList
-        Dim ms As New clsJQuery.jqMultiSelect(name, "Events", True)
-        ms.label = "Speaker Clients"
-        For Each n As String In GetSpeakerClientList.Select(Function(sc) SCString(sc)).Union(picked)
-            ms.AddItem(n, n, picked.Contains(n))
-        Next
-        Return ms.Build
+        Dim tb As New clsJQuery.jqTextBox(name, "text", String.Join("|", If(chosen, New List(Of clsSpeakerClientInfo)).Select(Function(sc) SCString(sc))), "Events", 30, True)
+        tb.dialogCaption = "Speaker Clients"
+        tb.promptText = "Host:Instance of each, joined by | (none for all); connected: " & HttpUtility.HtmlEncode(String.Join(" | ", GetSpeakerClientList.Select(Function(sc) SCString(sc))))
+        Return tb.Build
     End Function
 
     ''' <summary>
