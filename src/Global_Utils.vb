@@ -423,7 +423,7 @@ Public Module Global_Utils
     ''' device and, when trigger is True, asks the value triggers. A plug-in's device is left alone:
     ''' its plug-in sets its value.
     ''' </summary>
-    Friend Sub SetDevValueAndString(dv As DeviceClass, Value As Double, str As String, trigger As Boolean, Optional LogIt As Boolean = True, Optional source As String = "HomeSeer")
+    Friend Sub SetDevValueAndString(dv As DeviceClass, Value As Double, str As String, trigger As Boolean, Optional LogIt As Boolean = True, Optional source As String = "Scheduler")
         If dv Is Nothing OrElse DeviceIsIO(dv) Then Exit Sub
         Dim OldValue As Double = dv.HSdevValue
         Dim OldInvalid As Boolean = dv.InvalidValue

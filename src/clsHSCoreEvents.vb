@@ -131,7 +131,7 @@ Public Class clsHSCoreEvents
                 File.WriteAllText(DeviceFile, JsonConvert.SerializeObject(devices, JsonSettings(True)))
             End SyncLock
         Catch ex As Exception
-            WriteMon("Error", "Saving the devices: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            Global_Utils.WriteMon("Error", "Saving the devices: " & ex.Message)
         End Try
     End Sub
 
@@ -144,7 +144,7 @@ Public Class clsHSCoreEvents
                 End SyncLock
             Next
         Catch ex As Exception
-            WriteMon("Error", "Loading the devices: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            Global_Utils.WriteMon("Error", "Loading the devices: " & ex.Message)
         End Try
     End Sub
 
@@ -155,7 +155,7 @@ Public Class clsHSCoreEvents
                 File.WriteAllText(EventFile, JsonConvert.SerializeObject(EventManager, JsonSettings(False)))
             End SyncLock
         Catch ex As Exception
-            WriteMon("Error", "Saving the events: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            Global_Utils.WriteMon("Error", "Saving the events: " & ex.Message)
         End Try
     End Sub
 
@@ -164,7 +164,7 @@ Public Class clsHSCoreEvents
         Try
             JsonConvert.PopulateObject(File.ReadAllText(EventFile), EventManager, JsonSettings(False))
         Catch ex As Exception
-            WriteMon("Error", "Loading the events: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            Global_Utils.WriteMon("Error", "Loading the events: " & ex.Message)
         End Try
     End Sub
 
@@ -181,14 +181,14 @@ Public Class clsHSCoreEvents
             If Not File.Exists(UserFile) Then
                 Dim admin As New Users With {.username = "admin", .password = Guid.NewGuid.ToString("N"), .Rights = HSPI_HSTOUCH.UserRight.User_Admin, .id = 1}
                 File.WriteAllText(UserFile, JsonConvert.SerializeObject({admin}, Formatting.Indented))
-                WriteMon("Startup", "User admin created, its password is in " & UserFile, "", 0, "HomeSeer", 0, True)
+                Global_Utils.WriteMon("Startup", "User admin created, its password is in " & UserFile)
             End If
             UserList.Clear()
             For Each u As Users In JsonConvert.DeserializeObject(Of List(Of Users))(File.ReadAllText(UserFile))
                 UserList(u.username) = u
             Next
         Catch ex As Exception
-            WriteMon("Error", "Loading the users: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            Global_Utils.WriteMon("Error", "Loading the users: " & ex.Message)
         End Try
     End Sub
 End Class

@@ -322,7 +322,7 @@ Public Module PluginUtil
                     If plugType IsNot Nothing Then Exit For
                 Next
                 If plugType Is Nothing Then
-                    WriteMon("Error", "Plug-in " & plugName & " was not found", "", 0, "HomeSeer", 0, True)
+                    WriteMon("Error", "Plug-in " & plugName & " was not found")
                     Continue For
                 End If
 
@@ -341,13 +341,13 @@ Public Module PluginUtil
                 holder.InstanceName = instance
                 Dim sErr As String = holder.InitIO(holder.sPortNumber)
                 If Not String.IsNullOrEmpty(sErr) Then
-                    WriteMon("Error", "Plug-in " & plugName & " failed to initialize: " & sErr, "", 0, "HomeSeer", 0, True)
+                    WriteMon("Error", "Plug-in " & plugName & " failed to initialize: " & sErr)
                     Continue For
                 End If
                 IOobjs(plugName & ":" & instance) = holder
-                WriteMon("Startup", "Plug-in " & plugName & If(instance = "", "", " instance " & instance) & " started", "", 0, "HomeSeer", 0, True)
+                WriteMon("Startup", "Plug-in " & plugName & If(instance = "", "", " instance " & instance) & " started")
             Catch ex As Exception
-                WriteMon("Error", "Starting plug-in " & plugName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Starting plug-in " & plugName & ": " & ex.Message)
             End Try
         Next
     End Sub
@@ -357,7 +357,7 @@ Public Module PluginUtil
             Try
                 holder.ShutdownIO()
             Catch ex As Exception
-                WriteMon("Error", "Shutting down plug-in " & holder.PluginName & ": " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Shutting down plug-in " & holder.PluginName & ": " & ex.Message)
             End Try
         Next
     End Sub

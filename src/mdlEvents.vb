@@ -16,8 +16,8 @@ Public Module mdlEvents
     ''' callbacks, the thread that runs queued events and the scheduler loop.
     ''' </summary>
     Friend Sub StartScheduler()
-        mvarLatitude = Val(GetConfigSetting("HomeSeer", "Settings", "gLatitude", "0"))
-        mvarLongitude = Val(GetConfigSetting("HomeSeer", "Settings", "gLongitude", "0"))
+        mvarLatitude = Val(GetConfigSetting("", "Settings", "gLatitude", "0"))
+        mvarLongitude = Val(GetConfigSetting("", "Settings", "gLongitude", "0"))
         SetSunriseSunset(Now)
         AddHandler SpeakerClient.PhraseHeard, AddressOf PhraseHeard
         AddHandler NotificationService.NotificationAdded, AddressOf NotificationAdded

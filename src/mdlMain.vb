@@ -30,14 +30,14 @@ Public Module mdlMain
 
         gSettingsINI = New CiniFile
         gSettingsINI.INIFile = Path.Combine(gExePath, "Config", "settings.ini")
-        gWebSvrPort = CInt(Val(GetConfigSetting("HomeSeer", "Settings", "gWebSvrPort", "80")))
-        gRemoteTimeout = CInt(Val(GetConfigSetting("HomeSeer", "Settings", "gRemoteTimeout", "30")))
-        gTimeVarUS_EN = CBool(GetConfigSetting("HomeSeer", "Settings", "gTimeVarUS_EN", "True"))
-        gDateVarUS_EN = CBool(GetConfigSetting("HomeSeer", "Settings", "gDateVarUS_EN", "True"))
-        gSecurityOffset = CInt(Val(GetConfigSetting("HomeSeer", "Settings", "gSecurityOffset", "30")))
-        bUseLocation2 = CBool(GetConfigSetting("HomeSeer", "Settings", "bUseLocation2", "False"))
-        bLocationFirst = CBool(GetConfigSetting("HomeSeer", "Settings", "bLocationFirst", "True"))
-        gUserListScriptAccess = CBool(GetConfigSetting("HomeSeer", "Settings", "gUserListScriptAccess", "False"))
+        gWebSvrPort = CInt(Val(GetConfigSetting("", "Settings", "gWebSvrPort", "80")))
+        gRemoteTimeout = CInt(Val(GetConfigSetting("", "Settings", "gRemoteTimeout", "30")))
+        gTimeVarUS_EN = CBool(GetConfigSetting("", "Settings", "gTimeVarUS_EN", "True"))
+        gDateVarUS_EN = CBool(GetConfigSetting("", "Settings", "gDateVarUS_EN", "True"))
+        gSecurityOffset = CInt(Val(GetConfigSetting("", "Settings", "gSecurityOffset", "30")))
+        bUseLocation2 = CBool(GetConfigSetting("", "Settings", "bUseLocation2", "False"))
+        bLocationFirst = CBool(GetConfigSetting("", "Settings", "bLocationFirst", "True"))
+        gUserListScriptAccess = CBool(GetConfigSetting("", "Settings", "gUserListScriptAccess", "False"))
         WriteMon("Startup", "Settings read from " & gSettingsINI.INIFile & ", web server port " & gWebSvrPort.ToString)
 
         Dim webTable As New HSCompWebTable
@@ -53,7 +53,7 @@ Public Module mdlMain
         WriteMon("Startup", "Registration status: " & clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE).ToString &
                  ", " & clsRegister.GetHSEditionString & ", days left on trial: " & clsRegister.DaysLeftOnTrial(clsRegister.HS_LIC_FILE).ToString)
 
-        GenDevRef_LastUsed = CInt(Val(GetConfigSetting("HomeSeer", "Settings", "LastDevRef", "0")))
+        GenDevRef_LastUsed = CInt(Val(GetConfigSetting("", "Settings", "LastDevRef", "0")))
         HSCoreEvents.LoadDevices()
         HSCoreEvents.LoadEvents()
         WriteMon("Startup", DeviceListSync.Count.ToString & " devices and " & EventManager.GetEvents("All Groups", "All Types").Count.ToString & " events loaded")

@@ -198,7 +198,7 @@ Public Class EvACT_CHANGE_AUDIO
             ' No client chosen means all speaker clients.
             sb.Append(" on " & SpeakerClientSelect("SpeakerClients" & sUnique, SCList))
         Catch ex As Exception
-            WriteMon("Error", "Exception in (Change Audio Action)/Build UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            WriteMon("Error", "Exception in (Change Audio Action)/Build UI: " & ex.Message)
             sb.Append("Exception in (Change Audio Action)/Build UI: " & ex.Message)
         End Try
         Return sb.ToString

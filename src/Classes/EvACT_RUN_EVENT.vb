@@ -532,7 +532,7 @@ Namespace Classes
     Public Function Handle() As Boolean Implements EvAct_BASE.Handle
         Dim ev As EventClass = EventManager.GetEvent(run_event_ref)
         If ev Is Nothing Then
-            WriteMon("Warning", "Event " & EventName(evRef) & " could not run the event with ref " & run_event_ref.ToString & ", it is no longer in the system.", "", 0, "HomeSeer", 0, True)
+            WriteMon("Warning", "Event " & EventName(evRef) & " could not run the event with ref " & run_event_ref.ToString & ", it is no longer in the system.")
             Return False
         End If
         If Delay_Time.TotalSeconds > 0 Then

@@ -145,7 +145,7 @@ Namespace Classes
                 cb.checked = audio_wait
                 stb.Append(cb.Build & " Wait for the speaking to finish before continuing.")
             Catch ex As Exception
-                WriteMon("Error", "Exception in (Speak Action)/Build UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Exception in (Speak Action)/Build UI: " & ex.Message)
                 stb.Append("Exception in (Speak Action)/Build UI: " & ex.Message)
             End Try
             Return stb.ToString
@@ -186,7 +186,7 @@ Namespace Classes
                     End Select
                 Next
             Catch ex As Exception
-                WriteMon("Error", "Exception in (Speak Action)/Process Post UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Exception in (Speak Action)/Process Post UI: " & ex.Message)
                 stb.Append("Exception in (Speak Action)/Process Post UI: " & ex.Message)
             End Try
             Return stb.ToString
@@ -211,7 +211,7 @@ Namespace Classes
                     If audio_wait Then stb.Append(" and wait until it has been spoken")
                 End If
             Catch ex As Exception
-                WriteMon("Error", "Exception in (Speak Action)/Format UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
+                WriteMon("Error", "Exception in (Speak Action)/Format UI: " & ex.Message)
                 stb.Append("Exception in (Speak Action)/Format UI: " & ex.Message)
             End Try
             Return stb.ToString

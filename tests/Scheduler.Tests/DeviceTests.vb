@@ -115,7 +115,7 @@ Public Class DeviceTests
         TestServer.EnsureStarted()
         DV_Request(DeviceList_Request.z_Clear_Device_List)
         Dim dv As DeviceClass = AddDevice("First")
-        Assert.Equal(dv.HSRef.ToString, GetConfigSetting("HomeSeer", "Settings", "LastDevRef"))
+        Assert.Equal(dv.HSRef.ToString, GetConfigSetting("", "Settings", "LastDevRef"))
     End Sub
 
     <Fact>

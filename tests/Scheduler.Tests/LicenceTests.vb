@@ -16,7 +16,7 @@ Public Class LicenceTests
         TestServer.EnsureStarted()
         Dim standIn As New LicenceServer
         standIn.Start(8210)
-        SaveConfigSetting("HomeSeer", "Settings", "regserver", "localhost:8210")
+        SaveConfigSetting("", "Settings", "regserver", "localhost:8210")
         clsRegister.InitLicenses()
         Dim status As Enums.REGISTRATION_MODES = clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE)
         Dim lic As String = Path.Combine(gExePath, "Config", "licenses.bin")

@@ -19,13 +19,13 @@ Public Class SettingsTests
     <Fact>
     Public Sub SavedConfigSettingIsReadBackFromAFreshReadOfTheFile()
         TestServer.EnsureStarted()
-        SaveConfigSetting("HomeSeer", "Settings", "TestKey", "42")
+        SaveConfigSetting("", "Settings", "TestKey", "42")
         Dim fresh As New CiniFile
         fresh.INIFile = Path.Combine(gExePath, "Config", "settings.ini")
         Assert.Equal("42", fresh.GetFile("Settings", "TestKey"))
-        Assert.Equal("42", GetConfigSetting("HomeSeer", "Settings", "TestKey", ""))
+        Assert.Equal("42", GetConfigSetting("", "Settings", "TestKey", ""))
         DeleteSettingWithFile("Settings", "TestKey", "")
-        Assert.Equal("none", GetConfigSetting("HomeSeer", "Settings", "TestKey", "none"))
+        Assert.Equal("none", GetConfigSetting("", "Settings", "TestKey", "none"))
     End Sub
 
     <Fact>
