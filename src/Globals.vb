@@ -79,7 +79,8 @@ Public Class Web_Server
 
     ''' <summary>
     ''' GET /page returns the registered page, POST /page its postBackProc answer; any other path
-    ''' is a file under html/ next to the exe.
+    ''' is a file under html/ next to the exe. A user whose page_access lacks the page's
+    ''' PAGE_ACCESS_ flag gets 403.
     ''' </summary>
     Private Shared Sub HandleRequest(ctx As HttpListenerContext)
         Dim req As HttpListenerRequest = ctx.Request
@@ -103,7 +104,12 @@ Public Class Web_Server
                 If page IsNot Nothing Then
                     page.PageUserName = u.username
                     resp.ContentType = page.ContentType
-                    If req.HttpMethod = "POST" Then
+                    Dim flag As Users.ePAGE_ACCESS
+                    If [Enum].TryParse("PAGE_ACCESS_" & page.PageName.ToUpper, flag) AndAlso (u.page_access And flag) = 0 Then
+                        resp.StatusCode = 403
+                        resp.ContentType = "text/plain"
+                        body = Encoding.UTF8.GetBytes("The user " & u.username & " may not open the page " & page.PageName & ".")
+                    ElseIf req.HttpMethod = "POST" Then
                         state.post_data.Append(New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd)
                         body = Encoding.UTF8.GetBytes(page.postBackProc(state.htmlpage, state.post_data.ToString, u.username, u.Rights))
                     Else

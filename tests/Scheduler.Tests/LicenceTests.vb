@@ -29,7 +29,7 @@ Public Class LicenceTests
             "12345", "secret", "4.0", "", "", "", "", "", 0, isHomeTroller, "", "", responseObject)
 
         Assert.Equal(clsRegister.ProcessRegResponse.fail_generic, res)
-        Assert.Equal("Unknown registration error, contact support: Error: SecureChannelFailure (Authentication failed, see inner exception.)", clsRegister.LastErrorString)
+        Assert.Equal("Registration was not successful. This license is not valid.", clsRegister.LastErrorString)
         Assert.Equal(before, File.ReadAllBytes(lic))
         Assert.Equal(written, File.GetLastWriteTimeUtc(lic))
         Assert.Equal(status, clsRegister.GetRegistrationStatus(clsRegister.HS_LIC_FILE))

@@ -71,6 +71,23 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub UserWithoutTheEventsPageFlagGets403AndChangesNothing()
+        TestServer.EnsureStarted()
+        File.WriteAllText(Path.Combine(gExePath, "Config", "users.json"),
+            "[{""username"":""admin"",""password"":""" & AdminPassword() & """,""Rights"":2,""page_access"":127,""id"":1}," &
+            "{""username"":""counters"",""password"":""c1"",""Rights"":8,""page_access"":2,""id"":2}]")
+        HSCoreEvents.LoadUsers()
+        For Each post As String In {Nothing, "NewGroup_0=Refused"}
+            Dim ex As WebException = Assert.Throws(Of WebException)(Function() Request("/Events", "counters", "c1", post))
+            Assert.Equal(HttpStatusCode.Forbidden, CType(ex.Response, HttpWebResponse).StatusCode)
+        Next
+        Assert.Null(EventManager.GetEvGroup("Refused"))
+        Assert.Contains("NewGroup_0", Request("/Events", "admin", AdminPassword))
+        Request("/Events", "admin", AdminPassword, "NewGroup_0=Allowed")
+        Assert.NotNull(EventManager.GetEvGroup("Allowed"))
+    End Sub
+
+    <Fact>
     Public Sub EventsPageEditorPlugInsAreServed()
         TestServer.EnsureStarted()
         Dim html As String = Request("/Events", "admin", AdminPassword)
