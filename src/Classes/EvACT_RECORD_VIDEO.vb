@@ -19,6 +19,7 @@ Public Class EvACT_RECORD_VIDEO
     ''' </summary>
     Public Property RecordDurationSeconds As Integer = 10
     Public Property CameraMac As String
+    <JsonIgnore()>
     Public ReadOnly Property CameraName As String
         Get
             ' The null-conditional call yields Nothing, rather than throwing, when HST_Server is
@@ -26,6 +27,7 @@ Public Class EvACT_RECORD_VIDEO
             Return HST_Server?.FoscamAccess.CameraName(CameraMac)
         End Get
     End Property
+    <JsonIgnore()>
     Public ReadOnly Property CameraList As List(Of camlistitem)
         Get
             ' Nothing when HST_Server is Nothing, so callers must check before iterating.
@@ -133,9 +135,19 @@ Public Class EvACT_RECORD_VIDEO
     Friend Function BuildUI(ByVal sUnique As String) As String Implements EvAct_BASE.BuildUI
         Dim sb As New StringBuilder
         Try
-
+            Dim dl As New clsJQuery.jqDropList("CameraMac" & sUnique, "Events", True)
+            If CameraName = "" Then dl.AddItem("(Select a Camera)", "", True)
+            If CameraList IsNot Nothing Then
+                For Each cam As camlistitem In CameraList
+                    dl.AddItem(cam.name, cam.mac, cam.mac = CameraMac)
+                Next
+            End If
+            sb.Append("Record from camera: " & dl.Build & " for ")
+            Dim tb As New clsJQuery.jqTextBox("RecordSeconds" & sUnique, "text", RecordDurationSeconds.ToString, "Events", 5, True)
+            sb.Append(tb.Build & " seconds")
         Catch ex As Exception
-
+            WriteMon("Error", "Exception in (Record From a Camera Action)/Build UI: " & ex.Message)
+            sb.Append("Exception in (Record From a Camera Action)/Build UI: " & ex.Message)
         End Try
 
         Return sb.ToString
@@ -177,15 +189,17 @@ Public Class EvACT_RECORD_VIDEO
                 If ctrl.TriggerORActionID <> ActionID Then Continue For
 
                 Select Case ctrl.Name_or_ID
-                    Case "TBD"
-                    Case Else
+                    Case "CameraMac"
+                        CameraMac = value
+                    Case "RecordSeconds"
+                        If IsNumeric(value) AndAlso Val(value) > 0 Then RecordDurationSeconds = CInt(Val(value))
                 End Select
             Next
 
         Catch ex As Exception
             ' The returned text is empty on success and holds the exception message on failure.
-            WriteMon("Error", "Exception in (Action Name)/Process Post UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
-            sb.Append("Exception in (Action Name)/Process Post UI: " & ex.Message)
+            WriteMon("Error", "Exception in (Record From a Camera Action)/Process Post UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
+            sb.Append("Exception in (Record From a Camera Action)/Process Post UI: " & ex.Message)
         End Try
         Return sb.ToString
     End Function
@@ -205,17 +219,8 @@ Public Class EvACT_RECORD_VIDEO
         ' Any exception while building the text yields an empty description.
         Return ""
     End Function
-    ''' <summary>
-    ''' Returns an empty string. This action's description is built by FormatUIBS instead.
-    ''' </summary>
     Friend Function FormatUI() As String Implements EvAct_BASE.FormatUI
-        Dim sb As New StringBuilder
-
-        Try
-        Catch ex As Exception
-
-        End Try
-        Return sb.ToString
+        Return FormatUIBS()
     End Function
     Public Function ActionReferencesDevice(ByVal dvRef As Integer) As Boolean Implements EvAct_BASE.ActionReferencesDevice
         Return False

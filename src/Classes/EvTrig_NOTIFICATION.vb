@@ -72,7 +72,7 @@ Namespace Classes
                 Dim lKey As Integer
                 If iSubTrig < 0 Then
                     'Get name for assigned sub-trigger type
-                    lKey = mvarTriggerSubType
+                    lKey = mvarTriggerSubType - 1
                 Else
                     lKey = iSubTrig - 1
                 End If

@@ -167,9 +167,19 @@ Namespace Classes
         Friend Function BuildUI(ByVal sUnique As String) As String
             Dim stb As New StringBuilder
             Try
-
+                Dim dl As New clsJQuery.jqDropList("NotificationCategory" & sUnique, "Events", True)
+                For Each cat As String In NotificationCategoryList
+                    Dim value As Integer = CInt([Enum].Parse(GetType(HomeSeerUtil.NotificationManager.NotificationCategory), cat))
+                    dl.AddItem(cat, value.ToString, value = mvarNotificationCategory)
+                Next
+                stb.Append("Category: " & dl.Build & "<br>" & vbCrLf)
+                Dim tb As New clsJQuery.jqTextBox("NotificationTitle" & sUnique, "text", mvarNotificationTitle, "Events", 40, True)
+                stb.Append("Title: " & tb.Build & "<br>" & vbCrLf)
+                tb = New clsJQuery.jqTextBox("NotificationMessage" & sUnique, "text", mvarNotificationMessage, "Events", 60, True)
+                stb.Append("Message: " & tb.Build)
             Catch ex As Exception
-
+                WriteMon("Error", "Exception in (Notification Action)/Build UI: " & ex.Message)
+                stb.Append("Exception in (Notification Action)/Build UI: " & ex.Message)
             End Try
             Return stb.ToString
         End Function
@@ -183,7 +193,40 @@ Namespace Classes
         End Function
 
         Friend Function ProcessPostUI(ByVal Data As String, ByVal ActionID As Integer) As String
-            Return ""
+            If StringIsNullOrEmpty(Data) Then Return ""
+            Dim collection As Specialized.NameValueCollection
+            Dim stb As New StringBuilder
+            Dim name As String
+            Dim value As String
+            Dim ctrl As EventWebControlInfo
+            Try
+                collection = System.Web.HttpUtility.ParseQueryString(Data)
+                If collection Is Nothing Then Exit Try
+                If collection.Count < 1 Then Exit Try
+
+                For IDX As Integer = 0 To collection.Count - 1
+                    name = collection.GetKey(IDX)
+                    value = collection.Item(name).Trim
+                    If StringIsNullOrEmpty(name) Then Continue For
+                    If name.Trim = "id" Then Continue For
+                    ctrl = Util_Get_Control_Info(name.Trim)
+                    If Not ctrl.Decoded Then Continue For
+                    If ctrl.TriggerORActionID <> ActionID Then Continue For
+
+                    Select Case ctrl.Name_or_ID
+                        Case "NotificationCategory"
+                            If IsNumeric(value) AndAlso [Enum].IsDefined(GetType(HomeSeerUtil.NotificationManager.NotificationCategory), CInt(Val(value))) Then mvarNotificationCategory = CInt(Val(value))
+                        Case "NotificationTitle"
+                            mvarNotificationTitle = value
+                        Case "NotificationMessage"
+                            mvarNotificationMessage = value
+                    End Select
+                Next
+            Catch ex As Exception
+                WriteMon("Error", "Exception in (Notification Action)/Process Post UI: " & ex.Message)
+                stb.Append("Exception in (Notification Action)/Process Post UI: " & ex.Message)
+            End Try
+            Return stb.ToString
         End Function
 
         Private Function ProcessPostUI1(Data As String, ActionID As Integer) As String Implements EvAct_BASE.ProcessPostUI
@@ -205,8 +248,16 @@ Namespace Classes
         Friend Function FormatUI() As String
             Dim stb As New StringBuilder
             Try
+                If Not ActionConfigured Then
+                    stb.Append(HTML_Font("", "", "event_Txt_Error") & "(No notification title has been entered)</font>")
+                Else
+                    stb.Append("Create a " & HTML_Font("", "", "event_Txt_Selection") & CType(mvarNotificationCategory, HomeSeerUtil.NotificationManager.NotificationCategory).ToString & "</font> notification")
+                    stb.Append(" titled " & HTML_Font("", "", "event_Txt_Selection") & System.Web.HttpUtility.HtmlEncode(mvarNotificationTitle) & "</font>")
+                    stb.Append(" with the message " & HTML_Font("", "", "event_Txt_Selection") & System.Web.HttpUtility.HtmlEncode(mvarNotificationMessage) & "</font>")
+                End If
             Catch ex As Exception
-
+                WriteMon("Error", "Exception in (Notification Action)/Format UI: " & ex.Message)
+                stb.Append("Exception in (Notification Action)/Format UI: " & ex.Message)
             End Try
             Return stb.ToString
         End Function

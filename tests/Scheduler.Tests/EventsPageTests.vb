@@ -98,6 +98,41 @@ Public Class EventsPageTests
     End Sub
 
     <Fact>
+    Public Sub CameraActionIsSetThroughItsEditorAndRecords()
+        Dim ev As EventClass = NewEvent("Drive", "Car arrives")
+        Dim l As String = "_" & ev.evRef.ToString & "_L0"
+        Post("Act" & l & "=" & CInt(ACTION_TYPE.ACTION_RECORD_VIDEO).ToString & "&AddAction" & l & "=Submit")
+        Dim html As String = Post("CameraMac" & l & "_A0=00%3A00%3A00%3A00%3A00%3A01&RecordSeconds" & l & "_A0=25")
+
+        Dim act As EvACT_RECORD_VIDEO = ev.GetEventActions.Single
+        Assert.Equal(" Record from camera Stand-in camera for 25 seconds", act.FormatUI)
+        Assert.Contains(act.FormatUI, html)
+        Assert.True(act.Handle)
+        Assert.Equal("00:00:00:00:00:01 | 25", HST_Server.FoscamAccess.RecordRequests.Last)
+    End Sub
+
+    <Fact>
+    Public Sub NotificationActionIsSetThroughItsEditorAndFiresOnlyItsCategory()
+        Dim warning As EventClass = NewEvent("Warnings", "On a warning")
+        Dim warningTrig As New EvTrig_NOTIFICATION With {.TriggerSubType = 2}
+        warning.Triggers.Add(warningTrig)
+        Dim alarm As EventClass = NewEvent("Alarms", "On an alarm")
+        alarm.Triggers.Add(New EvTrig_NOTIFICATION With {.TriggerSubType = 4})
+        Dim ev As EventClass = NewEvent("Cellar watch", "Water leak")
+        Dim l As String = "_" & ev.evRef.ToString & "_L0"
+        Post("Act" & l & "=" & CInt(ACTION_TYPE.ACTION_NOTIFICATION).ToString & "&AddAction" & l & "=Submit")
+        Dim html As String = Post("NotificationCategory" & l & "_A0=1&NotificationTitle" & l & "_A0=Leak&NotificationMessage" & l & "_A0=Water%20in%20the%20cellar")
+
+        Dim act As EvACT_NOTIFICATION = ev.GetEventActions.Single
+        Assert.Contains("Warning</font> notification titled <font class='event_Txt_Selection'>Leak</font> with the message <font class='event_Txt_Selection'>Water in the cellar", act.FormatUI)
+        Assert.Contains(act.FormatUI, html)
+        Assert.Equal("Warning Notification", warningTrig.SubTriggerName)
+        Assert.True(act.Handle)
+        Assert.NotEqual(Date.MinValue, warning.Last_Trigger_Time)
+        Assert.Equal(Date.MinValue, alarm.Last_Trigger_Time)
+    End Sub
+
+    <Fact>
     Public Sub DeviceSelectorListsOnlyEventsActingOnThatDevice()
         Dim withDevice As EventClass = NewEvent("Study", "Desk lamp")
         Dim act As New EvACT_DEVICE
