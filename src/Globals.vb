@@ -78,8 +78,26 @@ Public Class Web_Server
     End Function
 
     ''' <summary>
+    ''' The file tree's (jqLocalFileSelector's) listing of the folder posted as dir, which the tree escapes once
+    ''' more: its folders, then its files, each with its full path as rel.
+    ''' </summary>
+    Friend Shared Function FileTreeListing(post As String) As String
+        Dim folder As String = Uri.UnescapeDataString(If(HttpUtility.ParseQueryString(post)("dir"), ""))
+        Dim sb As New StringBuilder("<ul class=""jqueryFileTree"" style=""display: none;"">")
+        If Directory.Exists(folder) Then
+            For Each d As String In Directory.GetDirectories(folder).OrderBy(Function(x) x)
+                sb.Append("<li class=""directory collapsed""><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(d.Replace("\", "/") & "/") & """>" & HttpUtility.HtmlEncode(Path.GetFileName(d)) & "</a></li>")
+            Next
+            For Each f As String In Directory.GetFiles(folder).OrderBy(Function(x) x)
+                sb.Append("<li class=""file ext_" & Path.GetExtension(f).TrimStart("."c).ToLower & """><a href=""#"" rel=""" & HttpUtility.HtmlAttributeEncode(f.Replace("\", "/")) & """>" & HttpUtility.HtmlEncode(Path.GetFileName(f)) & "</a></li>")
+            Next
+        End If
+        Return sb.Append("</ul>").ToString
+    End Function
+
+    ''' <summary>
     ''' GET /page returns the registered page, POST /page its postBackProc answer; any other path
-    ''' is a file under html/ next to the exe. A user whose page_access lacks the page's
+    ''' is a file under html/ next to the exe, but /_files, the file tree's folder listing. A user whose page_access lacks the page's
     ''' PAGE_ACCESS_ flag gets 403.
     ''' </summary>
     Private Shared Sub HandleRequest(ctx As HttpListenerContext)
@@ -115,6 +133,8 @@ Public Class Web_Server
                     Else
                         body = Encoding.UTF8.GetBytes(page.GetPage(state, req.Url.Query.TrimStart("?"c)))
                     End If
+                ElseIf state.htmlpage = "_files" Then
+                    body = Encoding.UTF8.GetBytes(FileTreeListing(New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd))
                 Else
                     Dim root As String = Path.GetFullPath(Path.Combine(gExePath, "html"))
                     Dim fname As String = Path.GetFullPath(Path.Combine(root, state.htmlpage))

@@ -289,6 +289,8 @@ Friend Class eventsPageBuilder
             grp = EventManager.GetEvGroup(info.GroupID)
             acts = Nothing
             If ev IsNot Nothing AndAlso info.GroupID >= 0 AndAlso info.GroupID < ev.ConditionalActions.Count Then acts = ev.ConditionalActions(info.GroupID)
+            ' A control of a group's actions names the group and no event.
+            If info.EvRef < 0 AndAlso grp IsNot Nothing Then acts = grp.GlobalActions
             Select Case info.Name_or_ID
                 Case "NewGroup"
                     grp = New EventGroup
@@ -318,9 +320,14 @@ Friend Class eventsPageBuilder
                     Dim act As EvAct_BASE = TryCast(FindItem(Util_Get_Control_Info("x" & mvarEditing)), EvAct_BASE)
                     If act IsNot Nothing Then act.ActionAdvancedMode = True
                     Return ""
+                Case "EditTrig", "EditCond", "EditAct"
+                    mvarEditing = UniqueOf(info)
+                    Return ""
+                Case "SaveTrig", "SaveCond", "SaveAct"
+                    closeEditor = True
             End Select
-            If ev Is Nothing Then Continue For
-            Select Case info.Name_or_ID
+            If ev Is Nothing AndAlso acts Is Nothing Then Continue For
+            Select Case If(ev Is Nothing, "", info.Name_or_ID)
                 Case "RenameEvent"
                     Dim old As String = ev.Name
                     ev.Name = value
@@ -332,6 +339,16 @@ Friend Class eventsPageBuilder
                     Return ""
                 Case "RunEvent"
                     QueueEvent(New EventItem(ev.evRef, Now, "", "", 0))
+                    Return ""
+                Case "EnabledEvent"
+                    ev.Enabled = (value.ToLower = "checked")
+                    Return ""
+                Case "NoLog", "IncludePF", "Security"
+                    Dim flag As evMISC = If(info.Name_or_ID = "NoLog", evMISC.EVNO_LOG, If(info.Name_or_ID = "IncludePF", evMISC.INCLUDE_PF, evMISC.SECURITY))
+                    If value.ToLower = "checked" Then ev.Misc_Set(flag) Else ev.Misc_Clear(flag)
+                    Return ""
+                Case "RetriggerDelay"
+                    ev.Retrigger_Delay = Math.Max(0, CInt(Val(value)))
                     Return ""
                 Case "AddTrigger"
                     Dim trig As EvTrig_BASE = NewTrigger(CInt(Val(nvc("Trig_" & ev.evRef.ToString))))
@@ -360,11 +377,6 @@ Friend Class eventsPageBuilder
                     ev.Triggers.RemoveAt(info.TriggerORActionID, CShort(info.EventTriggerGroupID))
                     mvarEditing = ""
                     Return ""
-                Case "EditTrig", "EditCond", "EditAct"
-                    mvarEditing = UniqueOf(info)
-                    Return ""
-                Case "SaveTrig", "SaveCond", "SaveAct"
-                    closeEditor = True
             End Select
             If acts Is Nothing Then Continue For
             Select Case info.Name_or_ID
@@ -376,11 +388,11 @@ Friend Class eventsPageBuilder
                     mvarEditing = CondUnique(ev.evRef, info.GroupID, acts.GetAllConditions.Count - 1)
                     Return ""
                 Case "AddAction"
-                    Dim act As EvAct_BASE = NewAction(CInt(Val(nvc("Act_" & ev.evRef.ToString & "_L" & info.GroupID.ToString))))
+                    Dim act As EvAct_BASE = NewAction(CInt(Val(nvc("Act" & ActsUnique(info.EvRef, info.GroupID)))))
                     If act Is Nothing Then Return "Choose an action type."
                     act.Action_Order = -1
                     acts.Add(act)
-                    mvarEditing = ActUnique(ev.evRef, info.GroupID, act.Action_Order)
+                    mvarEditing = ActUnique(info.EvRef, info.GroupID, act.Action_Order)
                     Return ""
                 Case "DeleteCond"
                     acts.RemoveConditionAt(info.TriggerORActionID)
@@ -430,6 +442,7 @@ Friend Class eventsPageBuilder
     ''' The trigger, action condition or action a decoded control name points at, or Nothing.
     ''' </summary>
     Private Function FindItem(info As EventWebControlInfo) As Object
+        If info.TrigActGroup = enumTAG.Action AndAlso info.EvRef < 0 AndAlso info.TriggerORActionID >= 0 Then Return EventManager.GetEvGroup(info.GroupID)?.GlobalActions.GetOne(info.TriggerORActionID)
         Dim ev As EventClass = EventManager.GetEvent(info.EvRef)
         If ev Is Nothing OrElse info.TriggerORActionID < 0 Then Return Nothing
         Select Case info.TrigActGroup
@@ -451,8 +464,15 @@ Friend Class eventsPageBuilder
         Return "_" & evRef.ToString & "_G" & actGroup.ToString & "_C" & index.ToString
     End Function
 
+    ''' <summary>
+    ''' An event's action group, or with no event (evRef below 0) the actions of the event group actGroup.
+    ''' </summary>
+    Private Shared Function ActsUnique(evRef As Integer, actGroup As Integer) As String
+        Return If(evRef < 0, "", "_" & evRef.ToString) & "_L" & actGroup.ToString
+    End Function
+
     Private Shared Function ActUnique(evRef As Integer, actGroup As Integer, order As Integer) As String
-        Return "_" & evRef.ToString & "_L" & actGroup.ToString & "_A" & order.ToString
+        Return ActsUnique(evRef, actGroup) & "_A" & order.ToString
     End Function
 
     Private Shared Function UniqueOf(info As EventWebControlInfo) As String
@@ -529,6 +549,7 @@ Friend Class eventsPageBuilder
             If evs.Count = 0 AndAlso all.Any(Function(e) e.mvarGroupRef = grp.Ref) Then Continue For
             sb.Append("<div class='event_group' style='margin-top:10px'><b>Group:</b> " & NameBox("RenameGroup_L" & grp.Ref.ToString, grp.Group, "Rename Group"))
             sb.Append(" New event: " & NameBox("NewEvent_L" & grp.Ref.ToString, "", "New Event") & Button("DeleteGroup_L" & grp.Ref.ToString, "Delete Group") & vbCrLf)
+            sb.Append(Row("<b>Group actions</b></div>") & BuildActions(grp.GlobalActions, -1, grp.Ref))
             For Each ev As EventClass In evs
                 sb.Append(BuildEvent(ev))
             Next
@@ -543,6 +564,11 @@ Friend Class eventsPageBuilder
         Dim sUnique As String
         sb.Append("<div class='event' style='margin:5px 0 0 20px'><b>Event:</b> " & NameBox("RenameEvent_" & r, ev.Name, "Rename Event"))
         sb.Append(Button("RunEvent_" & r, "Run") & Button("DeleteEvent_" & r, "Delete Event") & vbCrLf)
+        Dim delay As New clsJQuery.jqTextBox("RetriggerDelay_" & r, "number", ev.Retrigger_Delay.ToString, "Events", 5, False)
+        delay.dialogCaption = "Retrigger Delay"
+        sb.Append(Row(CheckBox("EnabledEvent_" & r, "Enabled", ev.Enabled) & CheckBox("NoLog_" & r, "Do not log", ev.MiscCheck(evMISC.EVNO_LOG)) &
+                      CheckBox("IncludePF_" & r, "Run while catching up", ev.MiscCheck(evMISC.INCLUDE_PF)) & CheckBox("Security_" & r, "Security offset", ev.MiscCheck(evMISC.SECURITY)) &
+                      " Retrigger delay " & delay.Build & " seconds</div>" & vbCrLf))
 
         Dim g As Integer = -1
         Dim i As Integer
@@ -584,16 +610,26 @@ Friend Class eventsPageBuilder
             Next
             sb.Append(Row(clsPageBuilder.FormStart("fAddCond" & l, "fAddCond" & l, "POST") & TypeList("Trig" & l, False) &
                           New clsJQuery.jqButton("AddCondition" & l, "Add Condition", "Events", True).Build & clsPageBuilder.FormEnd & "</div>" & vbCrLf))
-            For Each act As EvAct_BASE In acts.GetAll
-                sUnique = ActUnique(ev.evRef, ci, act.Action_Order)
-                sb.Append(ItemRow("THEN", act.ActionName, act.FormatUI, sUnique, "Act", "DeleteAct", Button("ActUp" & sUnique, "Up") & Button("ActDown" & sUnique, "Down")))
-                If mvarEditing = sUnique Then sb.Append(Editor(act, sUnique, "Act"))
-            Next
-            sb.Append(Row(clsPageBuilder.FormStart("fAddAct" & l, "fAddAct" & l, "POST") & TypeList("Act" & l, True) &
-                          New clsJQuery.jqButton("AddAction" & l, "Add Action", "Events", True).Build & clsPageBuilder.FormEnd & "</div>" & vbCrLf))
+            sb.Append(BuildActions(acts, ev.evRef, ci))
         Next
         sb.Append(Row(Button("AddActGroup_" & r, "Add Conditional Actions") & "</div>" & vbCrLf))
         sb.Append("</div>" & vbCrLf)
+        Return sb.ToString
+    End Function
+
+    ''' <summary>
+    ''' The rows of an event's action group or of an event group's actions: each action with its editor, then Add Action.
+    ''' </summary>
+    Private Function BuildActions(acts As clsActionsInEvent, evRef As Integer, actGroup As Integer) As String
+        Dim sb As New StringBuilder
+        Dim l As String = ActsUnique(evRef, actGroup)
+        For Each act As EvAct_BASE In acts.GetAll
+            Dim sUnique As String = ActUnique(evRef, actGroup, act.Action_Order)
+            sb.Append(ItemRow("THEN", act.ActionName, act.FormatUI, sUnique, "Act", "DeleteAct", Button("ActUp" & sUnique, "Up") & Button("ActDown" & sUnique, "Down")))
+            If mvarEditing = sUnique Then sb.Append(Editor(act, sUnique, "Act"))
+        Next
+        sb.Append(Row(clsPageBuilder.FormStart("fAddAct" & l, "fAddAct" & l, "POST") & TypeList("Act" & l, True) &
+                      New clsJQuery.jqButton("AddAction" & l, "Add Action", "Events", True).Build & clsPageBuilder.FormEnd & "</div>" & vbCrLf))
         Return sb.ToString
     End Function
 
@@ -665,6 +701,10 @@ Friend Class eventsPageBuilder
         tb.dialogCaption = caption
         tb.toolTip = caption
         Return tb.Build
+    End Function
+
+    Private Shared Function CheckBox(name As String, label As String, checked As Boolean) As String
+        Return New clsJQuery.jqCheckBox(name, label, "Events", True, False) With {.checked = checked}.Build & " "
     End Function
 
     Private Shared Function Button(name As String, label As String) As String

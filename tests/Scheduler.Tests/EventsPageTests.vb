@@ -133,6 +133,41 @@ Public Class EventsPageTests
     End Sub
 
     <Fact>
+    Public Sub GroupActionAddedOnTheGroupRowRunsThroughTheGroupActionsAction()
+        Dim ev As EventClass = NewEvent("Front door", "Door opens")
+        Dim g As String = "_L" & ev.mvarGroupRef.ToString
+        Post("Act" & g & "=" & CInt(ACTION_TYPE.ACTION_COUNTER).ToString & "&AddAction" & g & "=Submit")
+        Post("NewCounter" & g & "_A0=Door openings")
+        Dim html As String = Post("CounterAction" & g & "_A0=1")
+        Dim l As String = "_" & ev.evRef.ToString & "_L0"
+        Post("Act" & l & "=" & CInt(ACTION_TYPE.ACTION_GLOBAL_ACTIONS).ToString & "&AddAction" & l & "=Submit")
+
+        Assert.Contains(ev.EvGroup.GlobalActions.GetAll.Single.FormatUI, html)
+        Assert.True(ev.GetEventActions.Single.Handle)
+        Assert.Equal(1.0, EventManager.CounterGet("Door openings").New_Value)
+    End Sub
+
+    <Fact>
+    Public Sub PostedOptionsHoldARerunBackAndKeepTheRunOutOfTheLog()
+        Dim ev As EventClass = NewEvent("Hallway", "Hall motion")
+        Dim r As String = ev.evRef.ToString
+        Dim c As New clsCOUNTER("Hall motions")
+        EventManager.AddCounter(c)
+        ev.ConditionalActions(0).Add(New EvACT_COUNTER With {.CounterName = c.CounterName, .CounterAction = EvACT_COUNTER.COUNTER_ACTION_TYPE.Increment, .Action_Order = -1})
+        Post("RetriggerDelay_" & r & "=60")
+        Post("NoLog_" & r & "=checked")
+
+        Post("RunEvent_" & r & "=Submit")
+        Assert.False(QueueEvent(New EventItem(ev.evRef, Now, "", "", 0)))
+        For i As Integer = 1 To 50
+            If c.New_Value = 1 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(1.0, c.New_Value)
+        Assert.DoesNotContain("""Hallway Hall motion""", IO.File.ReadAllText(IO.Path.Combine(gExePath, "Logs", "Scheduler.log")))
+    End Sub
+
+    <Fact>
     Public Sub DeviceSelectorListsOnlyEventsActingOnThatDevice()
         Dim withDevice As EventClass = NewEvent("Study", "Desk lamp")
         Dim act As New EvACT_DEVICE

@@ -88,6 +88,19 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub FileTreeListsTheFoldersThenTheFilesOfTheFolderItIsAsked()
+        TestServer.EnsureStarted()
+        Dim scripts As String = Path.Combine(gExePath, "scripts")
+        Directory.CreateDirectory(Path.Combine(scripts, "tree folder"))
+        File.WriteAllText(Path.Combine(scripts, "tree.vb"), "")
+        Dim root As String = scripts.Replace("\", "/") & "/"
+        ' The tree escapes the folder and jQuery encodes the post.
+        Dim html As String = Request("/_files", "admin", AdminPassword, "dir=" & Uri.EscapeDataString(Uri.EscapeDataString(root)))
+        Dim folder As Integer = html.IndexOf("<li class=""directory collapsed""><a href=""#"" rel=""" & root & "tree folder/"">tree folder</a></li>")
+        Assert.InRange(folder, 0, html.IndexOf("<li class=""file ext_vb""><a href=""#"" rel=""" & root & "tree.vb"">tree.vb</a></li>"))
+    End Sub
+
+    <Fact>
     Public Sub EventsPageEditorPlugInsAreServed()
         TestServer.EnsureStarted()
         Dim html As String = Request("/Events", "admin", AdminPassword)
