@@ -327,6 +327,7 @@ Friend Class eventsPageBuilder
                     closeEditor = True
             End Select
             If ev Is Nothing AndAlso acts Is Nothing Then Continue For
+            ' A group's actions have no event: only the action commands further down are theirs.
             Select Case If(ev Is Nothing, "", info.Name_or_ID)
                 Case "RenameEvent"
                     Dim old As String = ev.Name
