@@ -79,7 +79,12 @@ Public Class CiniFile
                         Catch ex As Exception
                             Thread.Sleep(50)
                             dSpins += 1
-                            If dSpins >= 100 Then Exit Sub
+                            If dSpins >= 100 Then
+                                AllSectionsKeyPairs = Nothing
+                                AllSections = Nothing
+                                WriteMon("Error", "In ReadINI: could not open " & strInI & ":" & ex.Message, "", 0, "HomeSeer", 0, True)
+                                Exit Sub
+                            End If
                         End Try
                     Loop
 
@@ -90,7 +95,9 @@ Public Class CiniFile
                             If LLK.StartsWith("[") And LLK.EndsWith("]") Then
                                 ' This is a section marker
                                 CurSection = LLK.Substring(1, LLK.IndexOf("]") - 1).Trim
-                                AllSections.Add(CurSection.ToLower, CurSection)
+                                If Not AllSections.Contains(CurSection.ToLower) Then
+                                    AllSections.Add(CurSection.ToLower, CurSection)
+                                End If
                             Else
                                 ' This is key=value
                                 If LLK.StartsWith(";") Or LLK.StartsWith("'") Or LLK.StartsWith("#") Then
