@@ -518,6 +518,7 @@ Namespace Classes
         Try
             hs.DeviceProperty_Int(mvarref, EProperty.AssociatedDevice_ClearAll, tIdx)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -1945,7 +1946,7 @@ Namespace Classes
                     ' A ref below 1 names no device, so the association is dropped.
                     If ax > 0 Then
                         Dim asdv As DeviceClass = Global_Utils.GetDeviceByRef(ax)
-                        If asdv.HSAssociatedDevices IsNot Nothing AndAlso asdv.HSAssociatedDevices.Count > 0 Then
+                        If asdv IsNot Nothing AndAlso asdv.HSAssociatedDevices IsNot Nothing AndAlso asdv.HSAssociatedDevices.Count > 0 Then
                             Dim tFound As Boolean = False
                             'This device is associated with us...but its relationship type must be set as a parent_root device. If not, this device is a legacy stanalone, which it cant be as of now, but the other device MUST be a deviceparent and makes no more sense to be anything other than that.
                             For Each t As Integer In asdv.HSAssociatedDevices
@@ -1991,7 +1992,7 @@ Namespace Classes
                     Dim shouldNotBeBecomeDeviceParent As Boolean = True
                     For Each t As Integer In mvarAssDevs
                         Dim asdv As DeviceClass = Global_Utils.GetDeviceByRef(t)
-                        If asdv.HSAssociatedDevices IsNot Nothing AndAlso asdv.HSAssociatedDevices.Count = 1 Then
+                        If asdv IsNot Nothing AndAlso asdv.HSAssociatedDevices IsNot Nothing AndAlso asdv.HSAssociatedDevices.Count = 1 Then
                             If asdv.HSAssociatedDevices(0) = HSRef Then
                                 'The associated device references this device and this device is in the list of features, HS Desktop may have set this device type as device parent but its actually a feature 
                                 shouldNotBeBecomeDeviceParent = True
