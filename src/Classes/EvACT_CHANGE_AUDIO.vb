@@ -83,6 +83,7 @@ Public Class EvACT_CHANGE_AUDIO
         Get
             Try
                 For Each sc As clsSpeakerClientInfo In SCList
+                    If sc Is Nothing Then Continue For
                     If sc.Host & ":" & sc.Instance = host & ":" & instance Then
                         Return True
                     End If
@@ -169,7 +170,7 @@ Public Class EvACT_CHANGE_AUDIO
     ''' </summary>
     Public Overloads ReadOnly Property ActionConfigured() As Boolean Implements EvAct_BASE.ActionConfigured
         Get
-            Dim ret As Boolean = True
+            Dim ret As Boolean = False
 
             If mvarAudioEvent >= 1 And mvarAudioEvent <= 4 Then
                 ret = True
@@ -419,12 +420,12 @@ Public Class EvACT_CHANGE_AUDIO
     End Property
 
     ''' <summary>
-    ''' SCList must already exist. Otherwise the Add throws, the exception is swallowed, and nothing
-    ''' is added.
+    ''' Creates SCList when it is Nothing, then adds the client.
     ''' </summary>
     Public Overloads Sub AddDestination(sClient As clsSpeakerClientInfo)
         Try
             Try
+                If SCList Is Nothing Then SCList = New List(Of clsSpeakerClientInfo)
                 SCList.Add(sClient)
             Catch ex As Exception
 
