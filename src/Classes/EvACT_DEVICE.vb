@@ -111,8 +111,9 @@ Public Class EvACT_DEVICE
                 For Each capi_control As CAPI.CAPIControl In controls
                     Dim sval As String
                     ' On version 4 and later devices, the label comes from the feature's status
-                    ' controls for that value. On older devices, the control's own label is used.
-                    If hs_dev.Version >= 4 Then
+                    ' controls for that value. On older devices, and for Button_Script controls,
+                    ' the control's own label is used.
+                    If hs_dev.Version >= 4 And capi_control.ControlType <> Enums.CAPIControlType.Button_Script Then
                         ' Find out what the setpoint that matches the control value
                         Dim feature As HomeSeer.PluginSdk.Devices.HsFeature = Scheduler.Util.Devices.Converters.ToModernFeature(hs_dev)
                         sval = feature.StatusControls(capi_control.ControlValue).GetLabelForValue(capi_control.ControlValue, feature.AdditionalStatusData.ToArray)
@@ -413,7 +414,7 @@ Public Class EvACT_DEVICE
                                         ' "ActionCommandList" selects the command case, "ccp"
                                         ' marks a colour value, and the digits after "_dvRef" give
                                         ' the device ref.
-                                        Dim cp As New clsJQuery.jqColorPicker("ActionCommandList" & sUnique & "_ccp" & idx.ToString & "_dvRef" & dv.HSRef.ToString, "Events", 8, col.ToString("X6"))
+                                        Dim cp As New clsJQuery.jqColorPicker("ActionCommandList" & sUnique & "_ccp" & idx.ToString & "_dvRef" & dv.HSRef.ToString, "Events", 8, If(col >= 0, col.ToString("X6"), "303030"))
                                         cp.submitForm = True
                                         sa.Append(cp.Build())
                                         color_shown = True
@@ -1219,6 +1220,7 @@ proc_next_get:
         Dim dva As clsDevAction = Nothing
 
         ' The OrderedDictionary indexer returns Nothing for a key that is absent.
+        If Me.devices Is Nothing Then Return l_out
         dva = DirectCast(Me.devices("K" & dvRef.ToString), clsDevAction)
         If dva Is Nothing Then Return l_out
         Try
@@ -1271,6 +1273,7 @@ proc_next_get:
                             Try
                                 s_action = feature.StatusControls(cc.ControlValue).GetLabelForValue(cc.ControlValue, feature.AdditionalStatusData.ToArray)
                             Catch ex As Exception
+                                s_action = cc.Label
                             End Try
                         Else
                             s_action = cc.Label
@@ -1305,14 +1308,16 @@ proc_next_get:
         End Sub
     End Class
     ''' <summary>
-    ''' This replaces the entry at index with DVA, keyed by its ref. Any exception, such as an index
-    ''' out of range, is swallowed.
+    ''' This replaces the entry at index with DVA, keyed by its ref. A ref already held by another
+    ''' entry leaves the dictionary unchanged. Any exception, such as an index out of range, is
+    ''' swallowed.
     ''' </summary>
     Public Sub DVInsert(ByVal index As Integer, ByRef DVA As clsDevAction)
         Try
             If DVA Is Nothing Then Exit Sub
             If DVA.dvRef < 1 Then Exit Sub
             If Me.devices Is Nothing Then Me.devices = New System.Collections.Specialized.OrderedDictionary
+            If devices.Contains("K" & DVA.dvRef.ToString) AndAlso Not Object.ReferenceEquals(devices(index), devices("K" & DVA.dvRef.ToString)) Then Exit Sub
             devices.RemoveAt(index)
             devices.Insert(index, "K" & DVA.dvRef.ToString, DVA)
         Catch ex As Exception
@@ -1345,6 +1350,7 @@ proc_next_get:
         Return False
     End Function
     Public Function DVRefsContain(ByVal dvref As Integer) As Boolean
+        If devices Is Nothing Then Return False
         Return devices.Contains("K" & dvref.ToString)
     End Function
     ''' <summary>
