@@ -313,6 +313,11 @@ Public Class EvACT_REM_DEL_DEVICE
                                     ' The Contains check keeps Devices free of duplicates, which
                                     ' BuildUI needs for its sorted keys.
                                     If Devices.Contains(v) = False Then Devices.Add(v)
+                                    'a row that held another device now holds v, so drop the device it held before
+                                    If sKey.Contains("_dvRef") Then
+                                        Dim sOld As String = sKey.Substring(sKey.IndexOf("_dvRef") + 6).Trim
+                                        If IsNumeric(sOld) AndAlso CInt(Val(sOld)) <> v Then Devices.Remove(CInt(Val(sOld)))
+                                    End If
                                 Else
                                     'check to see if we have a dvref in the control name so we can remove the dvref if it's been "un-selected"
                                     'on the page
