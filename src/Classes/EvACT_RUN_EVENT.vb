@@ -217,7 +217,7 @@ Namespace Classes
                                 Loop While events_processed.ContainsKey(event_name)
                             End If
                             ' Exclude the event itself from the list
-                            If evt.Name.ToLower <> current_event_name.ToLower Then
+                            If evt.evRef <> evRef Then
                                 Try
                                     events_processed.Add(event_name, evt)
                                 Catch ex As Exception
@@ -315,7 +315,7 @@ Namespace Classes
                             Loop While events_processed.ContainsKey(event_name)
                         End If
                         ' Exclude the event itself from the list
-                        If evt.Name.ToLower <> current_event_name.ToLower Then
+                        If evt.evRef <> evRef Then
                             Try
                                 events_processed.Add(event_name, evt)
                             Catch ex As Exception
