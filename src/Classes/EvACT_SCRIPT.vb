@@ -485,10 +485,11 @@ Namespace Classes
             bIsImmediate = True
             bIsValid = False
         ElseIf Me.mvarScript IsNot Nothing AndAlso Not String.IsNullOrEmpty(Me.mvarScript.Trim) Then
-            If Me.mvarScript.Contains("/") Or Me.mvarScript.Contains("\") Then Me.mvarScript = Path.GetFileName(Me.mvarScript)
+            Dim sFileName As String = Me.mvarScript
+            If Me.mvarScript.Contains("/") Or Me.mvarScript.Contains("\") Then sFileName = Path.GetFileName(Me.mvarScript)
             If System.IO.File.Exists(Me.mvarScript.Trim) Then
                 bIsValid = True
-            ElseIf System.IO.File.Exists(FixPath(gExePath & "\scripts\" & Me.mvarScript)) Then
+            ElseIf System.IO.File.Exists(FixPath(gExePath & "\scripts\" & sFileName)) Then
                 bIsValid = True
             End If
 
@@ -520,7 +521,7 @@ Namespace Classes
                     If Me.mvarParams IsNot Nothing AndAlso Not String.IsNullOrEmpty(Me.mvarParams) Then stb.Append(" with parameter(s) " & HTML_Font("", "", "event_Txt_Selection") & Me.mvarParams & "</font>")
                 End If
             Else
-                stb.Append("Run the script: " & HTML_Font("", "", "event_Txt_Error") & "(INVALID) " & Me.mvarScript.Trim & "</font>")
+                stb.Append("Run the script: " & HTML_Font("", "", "event_Txt_Error") & "(INVALID) " & If(Me.mvarScript, "").Trim & "</font>")
                 If Me.mvarMethod IsNot Nothing AndAlso Not String.IsNullOrEmpty(Me.mvarMethod.Trim) Then
                     stb.Append("<br>" & vbCrLf & AddNBSP(16))
                     stb.Append("calling method " & HTML_Font("", "", "event_Txt_String") & Me.mvarMethod.Trim & "</font>")
