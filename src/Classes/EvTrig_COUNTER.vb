@@ -710,7 +710,7 @@ Namespace Classes
                     ' this branch fails and only the absolute-value subtypes can fire on it.
                     If tVal Mod mvarValueTrigger = 0 Then
                         'special case for multiples --- counter goes from positive to negative and lands on a multiple of (x)
-                        If (System.Math.Sign(mvarCounter.New_Value) = System.Math.Sign(mvarValueTrigger)) Then
+                        If (System.Math.Sign(tVal) = System.Math.Sign(mvarValueTrigger)) Then
                             result = True
                             GoTo skip1
                         End If
@@ -755,7 +755,7 @@ Namespace Classes
                             GoTo skip1
                         End If
                         If (Trigger_Every_Value) Then 'Check for the value being a multiple of the trigger value
-                            If Math.Abs(tVal) > (mvarCounter.Value - System.Math.Abs(mvarValueTrigger)) Then
+                            If Math.Abs(tVal) > (mvarCounter.Value + System.Math.Abs(mvarValueTrigger)) Then
                                 result = True
                                 GoTo skip1
                             End If
