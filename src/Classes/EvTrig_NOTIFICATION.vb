@@ -56,7 +56,7 @@ Namespace Classes
 
         ReadOnly Property SubTriggerName As String Implements EvTrig_BASE.SubTriggerName
             Get
-                Return SubTriggerName(-1)
+                Return SubTriggerName(mvarTriggerSubType)
             End Get
         End Property
 
