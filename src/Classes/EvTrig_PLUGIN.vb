@@ -109,8 +109,8 @@ Namespace Classes
                     End If
                     Return False
                 Catch ex As Exception
-                    ' An exception here reports True, while a missing plug-in reports False.
-                    Return True
+                    ' An exception here reports False, the same as a missing plug-in.
+                    Return False
                 End Try
             End Get
         End Property
