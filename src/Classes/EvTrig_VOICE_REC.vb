@@ -76,15 +76,7 @@ Public Class EvTrig_VOICE_REC
 
             If value = 2 Or value = 3 Then value = 1
             If value = 5 Then value = 4
-            ' Voice commands are rebuilt only on a real change. Any failure is ignored so that the
-            ' new sub type is still stored.
-            If Not value = mvarTriggerSubType Then
-                Try
-                    Global_Utils.CreateVoiceCommands()
-                Catch ex As Exception
-
-                End Try
-            End If
+            Dim bChanged As Boolean = Not value = mvarTriggerSubType
             mvarTriggerSubType = value
             Select Case value
                 Case 1, 2, 3
@@ -97,6 +89,14 @@ Public Class EvTrig_VOICE_REC
                     'DO NOTHING
 
             End Select
+            ' Voice commands are rebuilt only on a real change. Any failure is ignored.
+            If bChanged Then
+                Try
+                    Global_Utils.CreateVoiceCommands()
+                Catch ex As Exception
+
+                End Try
+            End If
         End Set
     End Property
     ReadOnly Property SubTriggerCount As Integer Implements EvTrig_BASE.SubTriggerCount
@@ -366,7 +366,7 @@ Public Class EvTrig_VOICE_REC
                         sb.Append("'")
                         sb.Append(Web_UI_Util.HTML_Font("", "", "event_Txt_Selection"))
                     End If
-                    sb.Append(IIf(String.IsNullOrEmpty(Me.VoiceCommand), "(No Phrase Configured)", Me.VoiceCommand))
+                    sb.Append(IIf(String.IsNullOrEmpty(Me.VoiceCommand), "(No Phrase Configured)", System.Web.HttpUtility.HtmlEncode(Me.VoiceCommand)))
                     sb.Append("</font>")
                     If Not String.IsNullOrEmpty(Me.VoiceCommand) Then sb.Append("'")
                     sb.Append(" was recognized.")
@@ -433,6 +433,7 @@ Public Class EvTrig_VOICE_REC
     Public Function IsSpeakerSelected(host As String, instance As String) As Boolean
         Try
             For Each sc In Me.SCList
+                If sc Is Nothing Then Continue For
                 If sc.Host & ":" & sc.Instance = host & ":" & instance Then Return True
             Next
         Catch ex As Exception
