@@ -31,12 +31,14 @@ Public Class clsActionsInEvent
     Public Disabled As Boolean = False
 
     ''' <summary>
-    ''' Deserialization does not run field initializers, so actionLock would be Nothing and every
-    ''' SyncLock on it would throw; this recreates it first.
+    ''' Deserialization does not run field initializers, so actionLock, conditionLock and
+    ''' mvarConditions would be Nothing and every use of them would throw; this recreates them first.
     ''' </summary>
     <System.Runtime.Serialization.OnDeserializing()>
     Private Sub SetActionLockDefault(ByVal sc As System.Runtime.Serialization.StreamingContext)
         actionLock = New Object()
+        conditionLock = New Object()
+        mvarConditions = New List(Of EvTrig_BASE)
     End Sub
 
     Sub New()
@@ -203,26 +205,28 @@ Public Class clsActionsInEvent
 
             End If
 
-            ' A negative order means append after the highest existing order.
-            If Act.Action_Order < 0 Then
-                ' use next highest order number
-                Dim NewIndex As Integer = GenerateActionOrder()
-                Act.Action_Order = NewIndex
-                mvarActions.Add("K" & NewIndex.ToString, Act)
-            Else
-                ' When the order is already taken, the existing actions are renumbered with a gap
-                ' at that order, so the new key is free. With K0, K1, K2 present, adding order 1
-                ' gives K0, K2, K3, then K1 is inserted at position 1.
-                If mvarActions.Contains("K" & Act.Action_Order.ToString) Then
-                    ' renumber the actions into proper order to accomodate a repeated number
-                    RenumberActions(Act.Action_Order)
+            SyncLock actionLock
+                ' A negative order means append after the highest existing order.
+                If Act.Action_Order < 0 Then
+                    ' use next highest order number
+                    Dim NewIndex As Integer = GenerateActionOrder()
+                    Act.Action_Order = NewIndex
+                    mvarActions.Add("K" & NewIndex.ToString, Act)
+                Else
+                    ' When the order is already taken, the existing actions are renumbered with a gap
+                    ' at that order, so the new key is free. With K0, K1, K2 present, adding order 1
+                    ' gives K0, K2, K3, then K1 is inserted at position 1.
+                    If mvarActions.Contains("K" & Act.Action_Order.ToString) Then
+                        ' renumber the actions into proper order to accomodate a repeated number
+                        RenumberActions(Act.Action_Order)
+                    End If
+
+                    ' The order doubles as the position index, so an order greater than Count makes
+                    ' Insert throw, and that is logged at the catch below.
+                    mvarActions.Insert(Act.Action_Order, "K" & Act.Action_Order.ToString, Act)
+
                 End If
-
-                ' The order doubles as the position index, so an order greater than Count makes
-                ' Insert throw, and that is logged at the catch below.
-                mvarActions.Insert(Act.Action_Order, "K" & Act.Action_Order.ToString, Act)
-
-            End If
+            End SyncLock
             'raise change to update display
             HSCoreEvents.SetConfigChangeEvent(HomeSeer.PluginSdk.Systems.EConfigChangeTarget.Event, 0, mvarevRef, HomeSeer.PluginSdk.Systems.EConfigChangeAction.Change, "Event Action Added")
         Catch ex As Exception
@@ -277,8 +281,8 @@ Public Class clsActionsInEvent
     End Function
 
     ''' <summary>
-    ''' Rebuilds the dictionary sorted by Action_Order. Orders are expected to run from 0 to Count-1
-    ''' with no gaps or repeats. Only the first action found for each order in that range is kept.
+    ''' Rebuilds the dictionary sorted by Action_Order. Orders are expected to be 0 or more with no
+    ''' repeats; gaps are allowed. Only the first action found for each order is kept.
     ''' </summary>
     Public Function GetAll() As EvAct_BASE()
 
@@ -297,7 +301,7 @@ Public Class clsActionsInEvent
             If Not loaded Then
 
                 ' always start with order zero
-                For K As Integer = 0 To mvarActions.Count - 1
+                For K As Integer = 0 To GenerateActionOrder() - 1
 
                     ' look for a match to this order
                     For j As Integer = 0 To mvarActions.Count - 1
@@ -362,7 +366,7 @@ Public Class clsActionsInEvent
 
     Public Sub ClearAll()
         SyncLock actionLock
-            mvarActions.Clear()
+            If mvarActions IsNot Nothing Then mvarActions.Clear()
         End SyncLock
 
         SyncLock conditionLock
@@ -421,7 +425,7 @@ Public Class clsActionsInEvent
     End Sub
 
     Public Sub RemoveConditionAt(Index As Integer)
-        SyncLock mvarConditions
+        SyncLock conditionLock
             Dim cond As EvTrig_BASE = Nothing
             ' An index out of range changes nothing, but the change event is still raised.
             If Index < 0 Or Index > mvarConditions.Count - 1 Then Exit Sub
