@@ -235,7 +235,7 @@ Public Class clsTriggersInEvent
             Next
             TrigGroups = New SortedList(New TrigComparer())
             Dim n As Integer = -1
-            SyncLock TrigGroups
+            SyncLock TrigGroups.SyncRoot
                 For g As Integer = 0 To oldGroups.Count - 1
                     trigs = CType(oldGroups.GetByIndex(g), List(Of EvTrig_BASE))
                     If trigs Is Nothing Then Continue For
@@ -295,7 +295,7 @@ Public Class clsTriggersInEvent
         Dim trigs As List(Of EvTrig_BASE) = Nothing
         Dim G As Integer
         If TrigGroups Is Nothing Then Return 0
-        SyncLock TrigGroups
+        SyncLock TrigGroups.SyncRoot
             If TrigGroups.Count < 1 Then Return 0
             For n = 0 To TrigGroups.Count - 1
                 trigs = CType(TrigGroups.GetByIndex(n), List(Of EvTrig_BASE))
@@ -343,7 +343,7 @@ Public Class clsTriggersInEvent
         Dim output As New List(Of EvTrig_BASE)
         Dim trigs As List(Of EvTrig_BASE) = Nothing
         If TrigGroups Is Nothing Then Return output.ToArray
-        SyncLock TrigGroups
+        SyncLock TrigGroups.SyncRoot
             If TrigGroups.Count < 1 Then Return output.ToArray
             For n = 0 To TrigGroups.Count - 1
                 trigs = CType(TrigGroups.GetByIndex(n), List(Of EvTrig_BASE))
@@ -432,6 +432,7 @@ Public Class clsTriggersInEvent
     End Function
 
     Public Sub ClearAll()
+        If TrigGroups Is Nothing Then Exit Sub
         SyncLock TrigGroups.SyncRoot
             TrigGroups.Clear()
         End SyncLock
