@@ -258,6 +258,7 @@ Namespace Classes
                     End If
                 End If
                 If (same = True) Then
+                    Dim oldStatus As ePairStatusControl = Pair.ControlStatus
                     ' The old key is chosen from the current status before the new status is
                     ' assigned, because the key prefix depends on it.
                     If (Pair.ControlStatus = ePairStatusControl.Status) Then
@@ -268,7 +269,12 @@ Namespace Classes
                         ClearBothOnlyValue(Pair.Value)
                     End If
                     Pair.NewControlStatusUpdateForUtilityOnly = NewStatusControl
-                    Return (AddAPair(Pair))
+                    If (AddAPair(Pair) = True) Then Return (True)
+                    ' The new status was refused, so the old entry is put back as it was.
+                    Pair.NewControlStatusUpdateForUtilityOnly = oldStatus
+                    fPair.NewControlStatusUpdateForUtilityOnly = oldStatus
+                    AddAPair_Util(fPair)
+                    Return (False)
                 End If
                 Return (False)
             Catch ex As Exception
@@ -776,6 +782,10 @@ Namespace Classes
                         Return (False)
                     End If
                 ElseIf ((Pair.RangeEnd >= fPair.RangeStart) And (Pair.RangeEnd <= fPair.RangeEnd)) Then
+                    If ((Pair.ControlStatus = fPair.ControlStatus) Or (fPair.ControlStatus = ePairStatusControl.Both)) Then
+                        Return (False)
+                    End If
+                ElseIf ((Pair.PairType = VSVGPairs.VSVGPairType.Range) And (Pair.RangeStart <= fPair.RangeStart) And (Pair.RangeEnd >= fPair.RangeEnd)) Then
                     If ((Pair.ControlStatus = fPair.ControlStatus) Or (fPair.ControlStatus = ePairStatusControl.Both)) Then
                         Return (False)
                     End If
