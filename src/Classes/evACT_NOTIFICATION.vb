@@ -237,7 +237,7 @@ Namespace Classes
             Try
                 ' Title and message go on separate lines through <br>, so this text is HTML rather
                 ' than plain text.
-                Return " " & ActionName & "<br>Title: " & mvarNotificationTitle & "<br>Message: " & mvarNotificationMessage
+                Return " " & ActionName & "<br>Title: " & System.Web.HttpUtility.HtmlEncode(mvarNotificationTitle) & "<br>Message: " & System.Web.HttpUtility.HtmlEncode(mvarNotificationMessage)
             Catch ex As Exception
 
             End Try
