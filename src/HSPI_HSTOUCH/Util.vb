@@ -179,6 +179,14 @@ Module Util
       Protected Sub New(info As SerializationInfo, context As StreamingContext)
          MyBase.New(info, context)
       End Sub
+
+      Public Overrides Sub OnDeserialization(sender As Object)
+         MyBase.OnDeserialization(sender)
+         KeyIndex = New Collection
+         For Each k As String In MyBase.Keys
+            If Not KeyIndex.Contains(k) Then KeyIndex.Add(k, k)
+         Next
+      End Sub
 #End Region
 
 #Region "Adapted Members"
