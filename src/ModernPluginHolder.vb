@@ -29,13 +29,13 @@ Public Class ModernPluginHolder
     End Function
 
     Public Overrides Function AccessLevel() As Integer
-        ' With no interface, the null-conditional yields Nothing, which converts to 0 for an
+        ' With no interface, the null-conditional yields Nothing, and If supplies 0 for the
         ' Integer result.
-        Return PluginInterface?.AccessLevel
+        Return If(PluginInterface?.AccessLevel, 0)
     End Function
 
     Public Overrides Function ActionCount() As Integer
-        Return PluginInterface?.ActionCount
+        Return If(PluginInterface?.ActionCount, 0)
     End Function
 
     Public Overrides Function ActionName(actionNumber As Integer) As String
@@ -58,7 +58,7 @@ Public Class ModernPluginHolder
         If Not IsNothing(actInfo) Then
             modernActInfo = PluginLegacyTypeUtil.ToModernType(actInfo)
         End If
-        Return PluginInterface?.ActionConfigured(modernActInfo)
+        Return If(PluginInterface?.ActionConfigured(modernActInfo), False)
     End Function
 
     Public Overrides Function ActionFormatUI(actInfo As IPlugInAPI.strTrigActInfo) As String
@@ -82,7 +82,7 @@ Public Class ModernPluginHolder
         End If
         ' The ?. short-circuits the whole chain, so ToLegacyType is never called when there is no
         ' interface.
-        Return PluginInterface?.ActionProcessPostUI(modernDict, modernActInfo).ToLegacyType()
+        Return If(PluginInterface?.ActionProcessPostUI(modernDict, modernActInfo).ToLegacyType(), New IPlugInAPI.strMultiReturn)
     End Function
 
     Public Overrides Function ActionReferencesDevice(actInfo As IPlugInAPI.strTrigActInfo, devRef As Integer) As Boolean
@@ -90,7 +90,7 @@ Public Class ModernPluginHolder
         If Not IsNothing(actInfo) Then
             modernActInfo = PluginLegacyTypeUtil.ToModernType(actInfo)
         End If
-        Return PluginInterface?.ActionReferencesDevice(modernActInfo, devRef)
+        Return If(PluginInterface?.ActionReferencesDevice(modernActInfo, devRef), False)
     End Function
 
     Public Overrides Function HandleAction(actInfo As IPlugInAPI.strTrigActInfo) As Boolean
@@ -98,7 +98,7 @@ Public Class ModernPluginHolder
         If Not IsNothing(actInfo) Then
             modernActInfo = PluginLegacyTypeUtil.ToModernType(actInfo)
         End If
-        Return PluginInterface?.HandleAction(modernActInfo)
+        Return If(PluginInterface?.HandleAction(modernActInfo), False)
     End Function
 
     Public Overrides Function HasTriggers() As Boolean
@@ -108,7 +108,7 @@ Public Class ModernPluginHolder
     End Function
 
     Public Overrides Function TriggerCount() As Integer
-        Return PluginInterface?.TriggerCount
+        Return If(PluginInterface?.TriggerCount, 0)
     End Function
 
     Public Overrides Function TriggerName(triggerNumber As Integer) As String
@@ -116,11 +116,11 @@ Public Class ModernPluginHolder
     End Function
 
     Public Overrides Function HasConditions(triggerNumber As Integer) As Boolean
-        Return PluginInterface?.TriggerCanBeCondition(triggerNumber)
+        Return If(PluginInterface?.TriggerCanBeCondition(triggerNumber), False)
     End Function
 
     Public Overrides Function SubTriggerCount(triggerNumber As Integer) As Integer
-        Return PluginInterface?.GetSubTriggerCount(triggerNumber)
+        Return If(PluginInterface?.GetSubTriggerCount(triggerNumber), 0)
     End Function
 
     Public Overrides Function SubTriggerName(triggerNumber As Integer,
@@ -134,7 +134,7 @@ Public Class ModernPluginHolder
             modernTrigInfo = PluginLegacyTypeUtil.ToModernType(trigInfo)
         End If
 
-        Return PluginInterface?.IsTriggerConfigValid(modernTrigInfo)
+        Return If(PluginInterface?.IsTriggerConfigValid(modernTrigInfo), False)
     End Function
 
     Public Overrides Function TriggerBuildUI(unique As String, trigInfo As IPlugInAPI.strTrigActInfo) As String
@@ -155,7 +155,7 @@ Public Class ModernPluginHolder
         If Not IsNothing(trigInfo) Then
             modernTrigInfo = PluginLegacyTypeUtil.ToModernType(trigInfo)
         End If
-        Return PluginInterface?.TriggerProcessPostUI(modernDict, modernTrigInfo).ToLegacyType()
+        Return If(PluginInterface?.TriggerProcessPostUI(modernDict, modernTrigInfo).ToLegacyType(), New IPlugInAPI.strMultiReturn)
     End Function
 
     Public Overrides Function TriggerFormatUI(trigInfo As IPlugInAPI.strTrigActInfo) As String
@@ -172,7 +172,7 @@ Public Class ModernPluginHolder
             modernTrigInfo = PluginLegacyTypeUtil.ToModernType(trigInfo)
         End If
         ' devRef is passed through unchanged to the device-or-feature check.
-        Return PluginInterface?.TriggerReferencesDeviceOrFeature(modernTrigInfo, devRef)
+        Return If(PluginInterface?.TriggerReferencesDeviceOrFeature(modernTrigInfo, devRef), False)
     End Function
 
     Public Overrides Function TriggerTrue(trigInfo As IPlugInAPI.strTrigActInfo, Optional isCondition As Boolean = False) As Boolean
@@ -180,7 +180,7 @@ Public Class ModernPluginHolder
         If Not IsNothing(trigInfo) Then
             modernTrigInfo = PluginLegacyTypeUtil.ToModernType(trigInfo)
         End If
-        Return PluginInterface?.TriggerTrue(modernTrigInfo, isCondition)
+        Return If(PluginInterface?.TriggerTrue(modernTrigInfo, isCondition), False)
     End Function
 
     Public Overrides Function LoadCapabilities() As Integer
@@ -213,7 +213,7 @@ Public Class ModernPluginHolder
     End Sub
 
     Public Overrides Function InterfaceStatus() As IPlugInAPI.strInterfaceStatus
-        Return PluginInterface?.OnStatusCheck().ToLegacyType()
+        Return If(PluginInterface?.OnStatusCheck().ToLegacyType(), New IPlugInAPI.strInterfaceStatus)
     End Function
 
     Public Overrides Function Name() As String
@@ -232,7 +232,7 @@ Public Class ModernPluginHolder
         Dim result As New IPlugInAPI.PollResultInfo
         ' Result comes from the module's own refresh. The value below is read separately from the
         ' host's device list.
-        result.Result = PluginInterface?.UpdateStatusNow(deviceRef)
+        result.Result = If(PluginInterface?.UpdateStatusNow(deviceRef), 0)
         Try
             ' The device list is keyed by "K" plus the reference, so device 42 is looked up as
             ' "K42".
@@ -256,11 +256,11 @@ Public Class ModernPluginHolder
     End Sub
 
     Public Overrides Function SupportsConfigDeviceAll() As Boolean
-        Return PluginInterface?.SupportsConfigDeviceAll
+        Return If(PluginInterface?.SupportsConfigDeviceAll, False)
     End Function
 
     Public Overrides Function SupportsConfigDevice() As Boolean
-        Return PluginInterface?.SupportsConfigDevice
+        Return If(PluginInterface?.SupportsConfigDevice, False)
     End Function
 
     Public Overrides Function SupportsAddDevice() As Boolean
@@ -304,6 +304,6 @@ Public Class ModernPluginHolder
     End Sub
 
     Public Overrides Function HasJuiDeviceConfigPage(deviceRef As Integer) As Boolean
-        Return PluginInterface?.HasJuiDeviceConfigPage(deviceRef)
+        Return If(PluginInterface?.HasJuiDeviceConfigPage(deviceRef), False)
     End Function
 End Class
