@@ -310,14 +310,23 @@ Public Module PageBuilderAndMenu
             Try
                 ' Each queue is copied before it is cleared, so serialisation works on a fixed
                 ' snapshot while new updates can be queued for the next poll.
-                Dim divs As New ArrayList(divToUpdate.col)
-                Dim pgs As New ArrayList(pageCommandsPre.col)
-                Dim pgsamp As New ArrayList(pageCommands.col)
-                Dim props As New ArrayList(propertySet.col)
-                divToUpdate.Clear()
-                pageCommandsPre.Clear()
-                pageCommands.Clear()
-                propertySet.Clear()
+                Dim divs, pgs, pgsamp, props As ArrayList
+                SyncLock divToUpdate.col.SyncRoot
+                    divs = New ArrayList(divToUpdate.col)
+                    divToUpdate.Clear()
+                End SyncLock
+                SyncLock pageCommandsPre.col.SyncRoot
+                    pgs = New ArrayList(pageCommandsPre.col)
+                    pageCommandsPre.Clear()
+                End SyncLock
+                SyncLock pageCommands.col.SyncRoot
+                    pgsamp = New ArrayList(pageCommands.col)
+                    pageCommands.Clear()
+                End SyncLock
+                SyncLock propertySet.col.SyncRoot
+                    props = New ArrayList(propertySet.col)
+                    propertySet.Clear()
+                End SyncLock
                 ' Output order is fixed: pre-commands, then div updates, then commands, then
                 ' properties. This order is what puts pageCommandsPre ahead of the div updates.
                 For Each kv In pgs
@@ -666,7 +675,7 @@ Public Module PageBuilderAndMenu
                             If style_array(i) Is Nothing Then Continue For
                             If (style_array(i).Trim = "") Then Continue For
                             filepath = basePath & "\html\css\" & style_array(i).Trim()
-                            If File.Exists(FixPath(filepath)) Then style_sheets.Add(basePath & "/html/css/" & style_array(i).Trim())
+                            If File.Exists(FixPath(filepath)) Then style_sheets.Add("/css/" & style_array(i).Trim())
                         Next
                     End If
                 Catch ex As Exception
@@ -747,6 +756,7 @@ Public Module PageBuilderAndMenu
             End If
             sb.Append("}" & vbCrLf)
             sb.Append("<" & "/script>" & vbCrLf)
+            cbnum += 1
             Return sb.ToString
         End Function
 
