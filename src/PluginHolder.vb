@@ -101,6 +101,7 @@ Public Module Extensions
     Public Function ToInt(EnumConstant As [Enum]) As Integer
         Try
             Dim fi = EnumConstant.GetType().GetField(EnumConstant.ToString())
+            If fi Is Nothing Then Return Convert.ToInt32(EnumConstant)
             Return CInt(fi.GetValue(EnumConstant))
         Catch
         End Try
@@ -131,7 +132,7 @@ Public Module Extensions
     End Function
 
     ''' <summary>
-    ''' Splits a string into Equal Parts of Blocksize.
+    ''' Splits a string into parts of Blocksize; the last part holds what remains.
     ''' </summary>
     ''' <param name="aString"></param>
     ''' <param name="Blocksize"></param>
@@ -140,9 +141,9 @@ Public Module Extensions
 
     <System.Runtime.CompilerServices.Extension> Public Function SizeSplit(ByVal aString As String, Blocksize As Integer) As String()
         Dim b As String = aString
-        Dim arry(b.Length / Blocksize - 1) As String
+        Dim arry(CInt(Math.Ceiling(b.Length / Blocksize)) - 1) As String
         For i As Integer = 0 To arry.Length - 1
-            arry(i) = b.Substring(i * Blocksize, Blocksize)
+            arry(i) = b.Substring(i * Blocksize, Math.Min(Blocksize, b.Length - i * Blocksize))
         Next
         Return arry
     End Function
