@@ -78,7 +78,8 @@ Public Module Controls
         Dim statusControls = If(cdi.StatusControls Is Nothing, Nothing, ToLegacyVsPairs(cdi.StatusControls))
         ' add the status only values to the legacy control pairs
         Dim statusOnlyVsPairs = cdi.StatusGraphics?.ToStatusOnlyVsPairs()
-        If statusOnlyVsPairs?.Count <= 0 Then Return statusControls
+        If statusOnlyVsPairs Is Nothing OrElse statusOnlyVsPairs.Count <= 0 Then Return statusControls
+        If statusControls Is Nothing Then statusControls = New Classes.clsVSPairs()
         ' Status-only pairs are added on top of the converted control pairs. Each failure is
         ' logged and skipped so the rest still get added.
         For Each statusOnlyVsPair In statusOnlyVsPairs
