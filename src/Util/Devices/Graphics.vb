@@ -48,9 +48,9 @@ Public Module Graphics
         Dim statusOnlyGraphics As New List(Of StatusGraphic)
         If vsPairs IsNot Nothing Then
             For Each statusPair As HomeSeerAPI.VSVGPairs.VSPair In vsPairs
-                ' Only status-type pairs are used here; control pairs go through
+                ' Status-type and both-type pairs are used here; control-only pairs go through
                 ' Controls.GetStatusControlCollection.
-                If statusPair.ControlStatus <> HomeSeerAPI.ePairStatusControl.Status Then Continue For
+                If statusPair.ControlStatus = HomeSeerAPI.ePairStatusControl.Control Then Continue For
                 statusControlGraphics.Add(statusPair.ToStatusGraphic())
             Next
         End If
@@ -237,7 +237,7 @@ Public Module Graphics
 
         Dim statusGraphics = New Classes.clsVGPairs()
         Dim legacy = cdi.StatusGraphics?.ToLegacyVgPairs()
-        If legacy?.Count <= 0 Then Return statusGraphics
+        If legacy Is Nothing OrElse legacy.Count <= 0 Then Return statusGraphics
         ' Any failure returns an empty clsVGPairs rather than a partial set.
         Try
             For Each g As HomeSeerAPI.VSVGPairs.VGPair In legacy
