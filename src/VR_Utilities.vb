@@ -89,7 +89,7 @@ Module VR_Utilities
 
                 If evRef > 0 Then
                     ' With evRef 0 the caller's parsed_phrase is left unchanged.
-                    parsed_phrase = parsed_phrase.Replace(phrasematch.VRPhrase, "EVREF:" & evRef)
+                    parsed_phrase = Replace(parsed_phrase, phrasematch.VRPhrase, "EVREF:" & evRef, 1, -1, CompareMethod.Text)
 
                 End If
 
