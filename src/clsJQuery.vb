@@ -621,7 +621,7 @@ Public Class clsJQuery
             Dim strEnabled As String = ""
 
             If Not visible Then
-                strStyle = " style='display: none' " & Me.style
+                strStyle = " style='display: none; " & Me.style & "'"
             Else
                 If Me.style <> "" Then
                     strStyle = " style='" & Me.style & "'"
@@ -756,7 +756,7 @@ Public Class clsJQuery
                 If Value Is Nothing Then Value = ""
                 If String.IsNullOrEmpty(Value.Trim) Then Value = "images/HomeSeer/ui/spinner.gif"
                 image = Value
-                If image.Trim.ToLower = "images/homeSeer/ui/spinner.gif" Then iWidth = 16
+                If image.Trim.ToLower = "images/homeseer/ui/spinner.gif" Then iWidth = 16
             End Set
         End Property
 
@@ -796,7 +796,7 @@ Public Class clsJQuery
             If lExtraWidth < 0 Then lExtraWidth = 0 'safety catch!
             'Margin:
             If lExtraWidth > 0 Then
-                Try : lMargin = Convert.ToInt32(lExtraWidth / 2.0) : Catch : lMargin = 0 : End Try
+                Try : lMargin = lExtraWidth \ 2 : Catch : lMargin = 0 : End Try
                 If lExtraWidth Mod 2 = 0 Then
                     lMarginLeft = lMargin
                     lMarginRight = lMargin
@@ -811,7 +811,7 @@ Public Class clsJQuery
             If lExtraHeight < 0 Then lExtraHeight = 0 'safety catch!
             'Margin:
             If lExtraHeight > 0 Then
-                Try : lMargin = Convert.ToInt32(lExtraHeight / 2.0) : Catch : lMargin = 0 : End Try
+                Try : lMargin = lExtraHeight \ 2 : Catch : lMargin = 0 : End Try
                 If lExtraHeight Mod 2 = 0 Then
                     lMarginTop = lMargin
                     lMarginBottom = lMargin
@@ -900,7 +900,7 @@ Public Class clsJQuery
 
             Dim strStyle As String = ""
             If Not Me.visible Then
-                strStyle = " style='display: none' " & Me.style
+                strStyle = " style='display: none; " & Me.style & "'"
             Else
                 If Me.style <> "" Then
                     strStyle = " style='" & Me.style & "'"
@@ -1187,15 +1187,15 @@ Public Class clsJQuery
         Public Function Build() As String
             Dim strHTML As New StringBuilder
 
-            defaultText = defaultText.TrimEnd(",")
+            defaultText = defaultText.TrimEnd(listSeperatorChar.ToCharArray())
 
             strHTML.Append(vbCrLf & "<!-- jqSelector " & id & "-->" & vbCrLf)
             strHTML.Append("<script>" & vbCrLf)
             strHTML.Append("var theForm;" & vbCrLf)
             strHTML.Append("$(function() {" & vbCrLf)
 
-            strHTML.Append("$('#buttonmoveright').button();" & vbCrLf)
-            strHTML.Append("$('#buttonmoveleft').button();" & vbCrLf)
+            strHTML.Append("$('#" & id & "_buttonmoveright').button();" & vbCrLf)
+            strHTML.Append("$('#" & id & "_buttonmoveleft').button();" & vbCrLf)
             If defaultDisplayUseButton Then
                 strHTML.Append("$('#" & id & "').button();" & vbCrLf)
             End If
@@ -1213,12 +1213,12 @@ Public Class clsJQuery
             strHTML.Append(" $('#" & id & "_normal').append(selectedItems);" & vbCrLf)
             strHTML.Append(" });" & vbCrLf)
 
-            strHTML.Append(" $('#buttonmoveright').click(function() {" & vbCrLf)
+            strHTML.Append(" $('#" & id & "_buttonmoveright').click(function() {" & vbCrLf)
             strHTML.Append(" var selectedItems = $('#" & id & "_normal' + ' :selected').toArray();" & vbCrLf)
             strHTML.Append(" $('#" & id & "_selected').append(selectedItems);" & vbCrLf)
             strHTML.Append(" });" & vbCrLf)
 
-            strHTML.Append(" $('#buttonmoveleft').click(function() {" & vbCrLf)
+            strHTML.Append(" $('#" & id & "_buttonmoveleft').click(function() {" & vbCrLf)
             strHTML.Append(" var selectedItems = $('#" & id & "_selected' + ' :selected').toArray();" & vbCrLf)
             strHTML.Append(" $('#" & id & "_normal').append(selectedItems);" & vbCrLf)
             strHTML.Append(" });" & vbCrLf)
@@ -1332,9 +1332,9 @@ Public Class clsJQuery
             strHTML.Append("</td>")
 
             strHTML.Append(Web_UI_Util.HTML_StartCell("", 1, Classes.HTML_Align.CENTER, False, 0, "", , 0, ""))
-            strHTML.Append("<button id='buttonmoveright' class='selectorbuttonmoveright' >-></button>" & vbCrLf)
+            strHTML.Append("<button id='" & id & "_buttonmoveright' class='selectorbuttonmoveright' >-></button>" & vbCrLf)
             strHTML.Append("<br><br>")
-            strHTML.Append("<button id='buttonmoveleft' class='selectorbuttonmoveleft' ><-</button>" & vbCrLf)
+            strHTML.Append("<button id='" & id & "_buttonmoveleft' class='selectorbuttonmoveleft' ><-</button>" & vbCrLf)
             strHTML.Append("</td>")
 
             strHTML.Append(Web_UI_Util.HTML_StartCell("", 1, , False, 0, "", , 0, ""))
@@ -2118,7 +2118,7 @@ Public Class clsJQuery
                 End If
                 strHTML.Append("commonAjaxPost(theData,'" & page & "');" & vbCrLf)
                 If Not Me.stayOnPage Then
-                    strHTML.Append("location.reload();" & vbCrLf)
+                    strHTML.Append("$(document).one('ajaxStop', function() { location.reload(); });" & vbCrLf)
                     strHTML.Append(" return false;" & vbCrLf)
                 End If
                 strHTML.Append(" });" & vbCrLf)
@@ -3032,7 +3032,7 @@ Public Class clsJQuery
 
             Dim strStyle As String = ""
             If Not visible Then
-                strStyle = " style='display: none' " & Me.style
+                strStyle = " style='display: none; " & Me.style & "'"
             End If
             strHTML.Append("<input class='filetreetextbox' id='" & id & "_filepath' name='path' value='" & path & "'>")
             strHTML.Append("<br>")
@@ -3146,6 +3146,7 @@ Public Class clsJQuery
         End Sub
 
         Public Function build() As String
+            stb.Length = 0
             If Me.tipClass <> "tooltip" Or Me.id <> "tooltip" Then
                 stb.Append("<script>" + vbCrLf)
                 stb.Append("$(function() {" + vbCrLf)
@@ -3371,11 +3372,12 @@ Public Class clsJQuery
 
             strHTML.Append("var allItems = [];" & vbCrLf)
             For Each strText As String In items
+                Dim strRaw As String = strText
                 strText = Replace(strText, "'", "\'")
                 strText = HttpUtility.HtmlEncode(strText)
                 strHTML.Append("var lbi=new MyListBoxItem" & id & "('" & strText & "','" & id & "','" & name & "');" & vbCrLf)
                 strHTML.Append("allItems.push(lbi);" & vbCrLf)
-                If Me.SelectedValue = strText Then
+                If Me.SelectedValue = strRaw Then
                     strHTML.Append("window." & id & ".setSelectedItem(lbi);" & vbCrLf)
                 End If
             Next
@@ -3455,7 +3457,7 @@ Public Class clsJQuery
             strHTML.Append("var $this = $(this);" & vbCrLf)
             If UseBothClickEvents Then
                 strHTML.Append("     if (clicktimer) clearTimeout(clicktimer);" & vbCrLf)
-                strHTML.Append("     clicktimer = setTimeout(function() {" & vbCrLf)
+                strHTML.Append("     clicktimer = setTimeout($.proxy(function() {" & vbCrLf)
             End If
             If Not String.IsNullOrEmpty(functionToCallOnClick.Trim) Then
                 strHTML.Append(functionToCallOnClick & vbCrLf)
@@ -3470,7 +3472,7 @@ Public Class clsJQuery
             End If
             strHTML.Append("    commonAjaxPost(theData,'" & Me.page & "');" & vbCrLf)
             If UseBothClickEvents Then
-                strHTML.Append("}, " & WaitTime.ToString & ");" & vbCrLf)
+                strHTML.Append("}, this), " & WaitTime.ToString & ");" & vbCrLf)
             End If
 
             strHTML.Append("}," & vbCrLf) 'onclick
