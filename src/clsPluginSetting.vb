@@ -200,7 +200,7 @@ Public Module PluginUtil
             For I = 0 To IOobjs.Count - 1
                 Dim t As AbstractPluginHolder = IOobjs.Values(I)
                 If (t.PluginId <> "" And t.PluginId = plugin.ID) Or
-                    (t.PluginName = plugin.PluginName And t.InstanceName = plugin.InstanceName) Then
+                    (t.PluginId = "" And t.PluginName = plugin.PluginName And t.InstanceName = plugin.InstanceName) Then
 
                     If t.PluginId <> "" Then
                         If Not pluginSetting.PluginSetToLoad(t.PluginName, t.InstanceName) Then Return True
@@ -387,9 +387,9 @@ Public Class PluginHolder
     Private HSEventTH As System.Threading.Thread
 
     ''' <summary>
-    ''' Every member below forwards to obj_ref. When obj_ref is Nothing, "?." yields Nothing, which
-    ''' becomes the return type's default: False, 0, Nothing or an empty structure. For example,
-    ''' ActionCount then returns 0.
+    ''' Every member below forwards to obj_ref. When obj_ref is Nothing, "?." yields Nothing, and
+    ''' If or the conversion gives the return type's default: False, 0, Nothing or an empty
+    ''' structure. For example, ActionCount then returns 0.
     ''' </summary>
     Public Overrides Function GetInterface() As Object
         Return obj_ref
@@ -400,12 +400,12 @@ Public Class PluginHolder
     End Function
 
     Public Overrides Function AccessLevel() As Integer
-        Return obj_ref?.AccessLevel()
+        Return If(obj_ref?.AccessLevel(), 0)
     End Function
 
 
     Public Overrides Function ActionCount() As Integer
-        Return obj_ref?.ActionCount()
+        Return If(obj_ref?.ActionCount(), 0)
     End Function
 
 
@@ -418,7 +418,7 @@ Public Class PluginHolder
     End Function
 
     Public Overrides Function ActionConfigured(actInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As Boolean
-        Return obj_ref?.ActionConfigured(actInfo)
+        Return If(obj_ref?.ActionConfigured(actInfo), False)
     End Function
 
     Public Overrides Function ActionFormatUI(actInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As String
@@ -427,25 +427,25 @@ Public Class PluginHolder
 
     Public Overrides Function ActionProcessPostUI(
         ByVal postData As Specialized.NameValueCollection, trigInfoIn As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As HomeSeerAPI.IPlugInAPI.strMultiReturn
-        Return obj_ref?.ActionProcessPostUI(postData, trigInfoIn)
+        Return If(obj_ref?.ActionProcessPostUI(postData, trigInfoIn), New HomeSeerAPI.IPlugInAPI.strMultiReturn)
     End Function
 
     Public Overrides Function ActionReferencesDevice(actInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo, devRef As Integer) As Boolean
-        Return obj_ref?.ActionReferencesDevice(actInfo, devRef)
+        Return If(obj_ref?.ActionReferencesDevice(actInfo, devRef), False)
     End Function
 
     Public Overrides Function HandleAction(actInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As Boolean
-        Return obj_ref?.HandleAction(actInfo)
+        Return If(obj_ref?.HandleAction(actInfo), False)
     End Function
 
     'triggers
     Public Overrides Function HasTriggers() As Boolean
-        Return obj_ref?.HasTriggers
+        Return If(obj_ref?.HasTriggers, False)
     End Function
 
 
     Public Overrides Function TriggerCount() As Integer
-        Return obj_ref?.TriggerCount
+        Return If(obj_ref?.TriggerCount, 0)
     End Function
 
 
@@ -455,12 +455,12 @@ Public Class PluginHolder
 
 
     Public Overrides Function HasConditions(TriggerNumber As Integer) As Boolean
-        Return obj_ref?.HasConditions(TriggerNumber)
+        Return If(obj_ref?.HasConditions(TriggerNumber), False)
     End Function
 
 
     Public Overrides Function SubTriggerCount(triggerNumber As Integer) As Integer
-        Return obj_ref?.SubTriggerCount(triggerNumber)
+        Return If(obj_ref?.SubTriggerCount(triggerNumber), 0)
     End Function
 
     Public Overrides Function SubTriggerName(triggerNumber As Integer, subTriggerNumber As Integer) As String
@@ -468,7 +468,7 @@ Public Class PluginHolder
     End Function
 
     Public Overrides Function TriggerConfigured(trigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As Boolean
-        Return obj_ref?.TriggerConfigured(trigInfo)
+        Return If(obj_ref?.TriggerConfigured(trigInfo), False)
     End Function
 
     Public Overrides Function TriggerBuildUI(unique As String, trigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As String
@@ -477,7 +477,7 @@ Public Class PluginHolder
 
     Public Overrides Function TriggerProcessPostUI(
         ByVal postData As Specialized.NameValueCollection, trigInfoIn As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As HomeSeerAPI.IPlugInAPI.strMultiReturn
-        Return obj_ref?.TriggerProcessPostUI(postData, trigInfoIn)
+        Return If(obj_ref?.TriggerProcessPostUI(postData, trigInfoIn), New HomeSeerAPI.IPlugInAPI.strMultiReturn)
     End Function
 
     Public Overrides Function TriggerFormatUI(trigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As String
@@ -485,7 +485,7 @@ Public Class PluginHolder
     End Function
 
     Public Overrides Function TriggerReferencesDevice(trigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo, devRef As Integer) As Boolean
-        Return obj_ref?.TriggerReferencesDevice(trigInfo, devRef)
+        Return If(obj_ref?.TriggerReferencesDevice(trigInfo, devRef), False)
     End Function
 
     Public Overrides Function TriggerTrue(trigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo, Optional isCondition As Boolean = False) As Boolean
@@ -498,12 +498,12 @@ Public Class PluginHolder
 
     Public Overrides Function LoadCapabilities() As Integer
         ' Caches the result in Capabilities. It is 0 when there is no interface.
-        Capabilities = obj_ref?.Capabilities()
+        Capabilities = If(obj_ref?.Capabilities(), 0)
         Return Capabilities
     End Function
 
     Public Overrides Function RaisesGenericCallbacks() As Boolean
-        Return obj_ref?.RaisesGenericCallbacks()
+        Return If(obj_ref?.RaisesGenericCallbacks(), False)
     End Function
 
     Public Overrides Function InitIO(PortNumber As String) As String
@@ -519,17 +519,17 @@ Public Class PluginHolder
     End Function
 
     Public Overrides Function InterfaceStatus() As HomeSeerAPI.IPlugInAPI.strInterfaceStatus
-        Return obj_ref?.InterfaceStatus()
+        Return If(obj_ref?.InterfaceStatus(), New HomeSeerAPI.IPlugInAPI.strInterfaceStatus)
     End Function
 
 
     Public Overrides Function SupportsMultipleInstances() As Boolean
-        Return obj_ref?.SupportsMultipleInstances()
+        Return If(obj_ref?.SupportsMultipleInstances(), False)
     End Function
 
 
     Public Overrides Function SupportsMultipleInstancesSingleEXE() As Boolean
-        Return obj_ref?.SupportsMultipleInstancesSingleEXE()
+        Return If(obj_ref?.SupportsMultipleInstancesSingleEXE(), False)
     End Function
 
     Public Overrides Function PollDevice(deviceRef As Integer) As HomeSeerAPI.IPlugInAPI.PollResultInfo
@@ -542,15 +542,15 @@ Public Class PluginHolder
 
 
     Public Overrides Function SupportsConfigDeviceAll() As Boolean
-        Return obj_ref?.SupportsConfigDeviceAll()
+        Return If(obj_ref?.SupportsConfigDeviceAll(), False)
     End Function
 
     Public Overrides Function SupportsConfigDevice() As Boolean
-        Return obj_ref?.SupportsConfigDevice()
+        Return If(obj_ref?.SupportsConfigDevice(), False)
     End Function
 
     Public Overrides Function SupportsAddDevice() As Boolean
-        Return obj_ref?.SupportsAddDevice()
+        Return If(obj_ref?.SupportsAddDevice(), False)
     End Function
 
 
@@ -574,7 +574,7 @@ Public Class PluginHolder
     End Function
 
     Public Overrides Function ConfigDevicePost(deviceRef As Integer, data As String, user As String, rights As Integer) As HomeSeerAPI.Enums.ConfigDevicePostReturn
-        Return obj_ref?.ConfigDevicePost(deviceRef, data, user, rights)
+        Return If(obj_ref?.ConfigDevicePost(deviceRef, data, user, rights), HomeSeerAPI.Enums.ConfigDevicePostReturn.DoneAndCancel)
     End Function
 
     Public Overrides Sub HSEvent(eventType As HomeSeerAPI.Enums.HSEvent, params As Object())
