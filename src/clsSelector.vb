@@ -251,10 +251,12 @@ Imports System.Web
         End Function
         Public Function VDDGet(ByVal ref As Integer) As ViewDeviceStateData
             If colViewDevs Is Nothing Then colViewDevs = New SortedList : Return New ViewDeviceStateData
-            If colViewDevs.ContainsKey("K" + ref.ToString()) = False Then Return New ViewDeviceStateData
-            Dim ob As Object = colViewDevs.Item("K" + ref.ToString())
-            Dim VD As ViewDeviceStateData = CType(ob, ViewDeviceStateData)
-            Return VD
+            SyncLock colViewDevs.SyncRoot
+                If colViewDevs.ContainsKey("K" + ref.ToString()) = False Then Return New ViewDeviceStateData
+                Dim ob As Object = colViewDevs.Item("K" + ref.ToString())
+                Dim VD As ViewDeviceStateData = CType(ob, ViewDeviceStateData)
+                Return VD
+            End SyncLock
         End Function
         Public Function VDDGetByIndex(ByVal Index As Integer) As ViewDeviceStateData
             If colViewDevs Is Nothing Then colViewDevs = New SortedList : Return New ViewDeviceStateData
@@ -262,8 +264,10 @@ Imports System.Web
             Dim VD As ViewDeviceStateData = Nothing
             Try
                 ' An index out of range returns an empty structure rather than throwing.
-                ob = colViewDevs.GetByIndex(Index)
-                VD = CType(ob, ViewDeviceStateData)
+                SyncLock colViewDevs.SyncRoot
+                    ob = colViewDevs.GetByIndex(Index)
+                    VD = CType(ob, ViewDeviceStateData)
+                End SyncLock
             Catch ex As Exception
                 Return New ViewDeviceStateData
             End Try
@@ -435,6 +439,7 @@ ResetFor1:
         Dim SD As clsSelectorData = Nothing
 
         If UsersD IsNot Nothing AndAlso UsersD.Count > 0 Then
+            SyncLock UsersD.SyncRoot
             For i As Integer = 0 To UsersD.Count - 1
                 SD = CType(UsersD.GetByIndex(i), clsSelectorData)
                 If SD Is Nothing Then Continue For
@@ -444,8 +449,10 @@ ResetFor1:
                 Catch ex As Exception
                 End Try
             Next
+            End SyncLock
         End If
         If UsersE IsNot Nothing AndAlso UsersE.Count > 0 Then
+            SyncLock UsersE.SyncRoot
             For i As Integer = 0 To UsersE.Count - 1
                 SD = CType(UsersE.GetByIndex(i), clsSelectorData)
                 If SD Is Nothing Then Continue For
@@ -454,6 +461,7 @@ ResetFor1:
                 Catch ex As Exception
                 End Try
             Next
+            End SyncLock
         End If
 
     End Sub
@@ -474,8 +482,8 @@ ResetFor1:
                 SD = Nothing
             End Try
             ' When the user is not cached, a missing file, unreadable data or any exception all
-            ' lead to a fresh selector set to "All". That result is then cached, so the file is
-            ' not read again for this user.
+            ' lead to a fresh selector set to "All". Unless an exception occurred, that result is
+            ' then cached, so the file is not read again for this user.
             If SD Is Nothing Then 'try to load from disk
                 Dim byData() As Byte = Nothing
                 Dim sFilename As String = GetFND(User)
@@ -497,15 +505,19 @@ ResetFor1:
                 Catch ex As Exception
                     SD = New clsSelectorData(User)
                     SD.SetToAll()
+                    Return SD
                 End Try
                 'add to collection
                 If SD IsNot Nothing Then
                     Try
                         SyncLock UsersD.SyncRoot
-                            ' If another caller has already added this user, Add throws and the
-                            ' exception is ignored. This call then returns its own instance, while
-                            ' the cached one stays.
-                            UsersD.Add(User.Trim.ToLower, SD)
+                            ' If another caller has already added this user, the cached instance
+                            ' is returned instead of this one.
+                            If UsersD.ContainsKey(User.Trim.ToLower) Then
+                                SD = CType(UsersD.Item(User.Trim.ToLower), clsSelectorData)
+                            Else
+                                UsersD.Add(User.Trim.ToLower, SD)
+                            End If
                         End SyncLock
                     Catch ex As Exception
                     End Try
@@ -537,12 +549,17 @@ ResetFor1:
                 Catch ex As Exception
                     SD = New clsSelectorData(User)
                     SD.SetToAll()
+                    Return SD
                 End Try
                 'add to collection
                 If SD IsNot Nothing Then
                     Try
                         SyncLock UsersE.SyncRoot
-                            UsersE.Add(User.Trim.ToLower, SD)
+                            If UsersE.ContainsKey(User.Trim.ToLower) Then
+                                SD = CType(UsersE.Item(User.Trim.ToLower), clsSelectorData)
+                            Else
+                                UsersE.Add(User.Trim.ToLower, SD)
+                            End If
                         End SyncLock
                     Catch ex As Exception
                     End Try
@@ -576,15 +593,17 @@ ResetFor1:
                 Try
                     ' Timer is the number of seconds since midnight, rounded to an integer. For
                     ' example, 13:00:05.6 gives 46805.6, which becomes 46806 and the key "K46806".
-                    ' Retries within the same second produce the same value. If all 50 tries hit
+                    ' Each retry adds the number of earlier tries to that value. If all 50 tries hit
                     ' keys already in use, the entry under that key is removed below and replaced.
-                    VD.DataKey = Convert.ToInt32(Timer)
+                    VD.DataKey = Convert.ToInt32(Timer) + cnt
                 Catch ex As Exception
                 End Try
                 cnt += 1
-                If colSelectorData.ContainsKey("K" + VD.DataKey.ToString()) = False Then
-                    Exit Do
-                End If
+                SyncLock colSelectorData.SyncRoot
+                    If colSelectorData.ContainsKey("K" + VD.DataKey.ToString()) = False Then
+                        Exit Do
+                    End If
+                End SyncLock
             Loop While cnt < 50
         End If
         Try
@@ -618,13 +637,15 @@ ResetFor1:
     End Function
     Public Function SDGet(ByVal Key As Integer) As clsViewSortStateData
         If colSelectorData Is Nothing Then colSelectorData = New SortedList : Return Nothing
-        If colSelectorData.ContainsKey("K" + Key.ToString()) = False Then Return Nothing
         Dim VD As clsViewSortStateData = Nothing
-        Try
-            VD = CType(colSelectorData.Item("K" + Key.ToString()), clsViewSortStateData)
-        Catch ex As Exception
-            VD = Nothing
-        End Try
+        SyncLock colSelectorData.SyncRoot
+            If colSelectorData.ContainsKey("K" + Key.ToString()) = False Then Return Nothing
+            Try
+                VD = CType(colSelectorData.Item("K" + Key.ToString()), clsViewSortStateData)
+            Catch ex As Exception
+                VD = Nothing
+            End Try
+        End SyncLock
         If VD Is Nothing Then Return Nothing
         ' Reading an entry refreshes its timestamp before the purge runs, so the entry being
         ' returned is never the one removed.
