@@ -74,6 +74,20 @@ Public Class ActionTests
     End Sub
 
     <Fact>
+    Public Sub RunEventListOffersAnEventOfTheSameNameInAnotherGroupButNotItself()
+        TestServer.EnsureStarted()
+        Dim act As New EvACT_RUN_EVENT
+        Dim own As EventItem = NewEvent("Porch", act)
+        Dim grp As New EventGroup With {.Group = "Other porch group"}
+        EventManager.AddGroup(grp)
+        Dim other As New EventClass With {.Name = "porch", .SetEvGroup = grp.Ref}
+        EventManager.AddEvent(other)
+        Dim refs As String() = act.EventList.Select(Function(p) p.Value).ToArray
+        Assert.Contains(other.evRef.ToString, refs)
+        Assert.DoesNotContain(own.evref.ToString, refs)
+    End Sub
+
+    <Fact>
     Public Sub CounterActionRaisesTheCounter()
         TestServer.EnsureStarted()
         Dim c As clsCOUNTER = NewCounter("Raised counter")
@@ -92,6 +106,17 @@ Public Class ActionTests
 
         ProcessEventItem(ei)
         Assert.Equal(0.0, c.New_Value)
+    End Sub
+
+    <Fact>
+    Public Sub ActionRemovedFromTheMiddleLeavesTheActionsAfterIt()
+        TestServer.EnsureStarted()
+        Dim last As New EvACT_END_EVENT
+        Dim ei As EventItem = NewEvent("Loses its middle action", New EvACT_WAIT, New EvACT_WAIT, last)
+        Dim acts As clsActionsInEvent = EventManager.GetEvent(ei.evref).ConditionalActions(0)
+        acts.Remove(1)
+        Assert.Equal(2, acts.GetAll.Length)
+        Assert.Same(last, acts.GetAll.Last)
     End Sub
 
     <Fact>
@@ -134,6 +159,15 @@ Public Class ActionTests
 
         ProcessEventItem(NewEvent("Runs a script", act))
         Assert.Equal("ran " & outFile.Length, File.ReadAllText(outFile))
+
+        ' A script outside scripts/, chosen by its full path, still runs after the page has shown it.
+        Dim elsewhere As String = Path.Combine(gExePath, "ScriptElsewhere.vb")
+        File.Copy(Path.Combine(gExePath, "scripts", "ActionTest.vb"), elsewhere, True)
+        File.Delete(outFile)
+        Dim shown As New EvACT_SCRIPT With {.ScriptFileOnly = elsewhere, .ScriptParms = outFile, .script_wait = True}
+        Assert.Contains(elsewhere, shown.FormatUI)
+        ProcessEventItem(NewEvent("Runs a script from elsewhere", shown))
+        Assert.True(File.Exists(outFile))
     End Sub
 
     <Fact>

@@ -147,4 +147,12 @@ Public Class DeviceTests
             File.Delete(img)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub RangeAroundAnotherOfTheSameStatusIsRefused()
+        Dim pairs As New Scheduler.Classes.clsVSPairs
+        Assert.True(pairs.SetValue(New VSPair(ePairStatusControl.Status) With {.PairType = VSVGPairType.Range, .RangeStart = 10, .RangeEnd = 20}))
+        Assert.False(pairs.SetValue(New VSPair(ePairStatusControl.Status) With {.PairType = VSVGPairType.Range, .RangeStart = 0, .RangeEnd = 30}))
+        Assert.Equal(1, pairs.Count)
+    End Sub
 End Class

@@ -101,4 +101,15 @@ Public Class PluginTests
             EventManager.DeleteEvent(sdkEv.evRef)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub HolderWhoseInterfaceIsClearedAnswersNoneInsteadOfThrowing()
+        Dim legacy As New PluginHolder, modern As New ModernPluginHolder
+        legacy.ClearInterface()
+        modern.ClearInterface()
+        For Each holder As AbstractPluginHolder In {legacy, modern}
+            Assert.Equal(0, holder.TriggerCount)
+            Assert.False(holder.HandleAction(New HomeSeerAPI.IPlugInAPI.strTrigActInfo))
+        Next
+    End Sub
 End Class

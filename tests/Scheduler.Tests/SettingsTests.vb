@@ -17,6 +17,21 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub SectionWrittenTwiceKeepsTheEntriesAfterItAndAWriteLosesNone()
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "cini" & Guid.NewGuid.ToString("N") & ".ini")
+        File.WriteAllText(path, "[Settings]" & vbCrLf & "a=1" & vbCrLf & "[settings]" & vbCrLf & "b=2" & vbCrLf & "[Last]" & vbCrLf & "c=3" & vbCrLf)
+        Dim ini As New CiniFile
+        ini.INIFile = path
+        Assert.Equal("3", ini.GetFile("Last", "c"))
+        ini.WriteFile("Last", "d", "4")
+        Dim fresh As New CiniFile
+        fresh.INIFile = path
+        Assert.Equal("1", fresh.GetFile("Settings", "a"))
+        Assert.Equal("2", fresh.GetFile("Settings", "b"))
+        Assert.Equal("3", fresh.GetFile("Last", "c"))
+    End Sub
+
+    <Fact>
     Public Sub SavedConfigSettingIsReadBackFromAFreshReadOfTheFile()
         TestServer.EnsureStarted()
         SaveConfigSetting("", "Settings", "TestKey", "42")

@@ -57,6 +57,7 @@ Public Class TriggerTests
         Dim c As New clsCOUNTER("Visitors " & Now.Ticks.ToString)
         EventManager.AddCounter(c)
         Dim ev As EventClass = NewEvent("Second visitor", New EvTrig_COUNTER With {.mvarCounterName = c.CounterName, .TriggerSubType = 1, .Value_Trigger = 2})
+        Dim fiveMore As EventClass = NewEvent("Five more visitors", New EvTrig_COUNTER With {.mvarCounterName = c.CounterName, .TriggerSubType = 8, .Value_Trigger = 5})
         c.Increment()
         SchedulerTick(Now, Now)
         Assert.Equal(Date.MinValue, ev.Last_Trigger_Time)
@@ -64,6 +65,7 @@ Public Class TriggerTests
         SchedulerTick(Now, Now)
         Assert.Equal(2.0, c.Value)
         Assert.NotEqual(Date.MinValue, ev.Last_Trigger_Time)
+        Assert.Equal(Date.MinValue, fiveMore.Last_Trigger_Time)
     End Sub
 
     <Fact>
