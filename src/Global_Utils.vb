@@ -477,7 +477,7 @@ Public Module Global_Utils
             If userlist.ToLower = user Then Return True
         End If
 
-        If CheckUserAccess(2, user) Then Return True
+        If CheckUserAccess(HSPI_HSTOUCH.UserRight.User_Admin, user) Then Return True
         Return False
 
 

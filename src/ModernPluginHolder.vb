@@ -186,7 +186,7 @@ Public Class ModernPluginHolder
     Public Overrides Function LoadCapabilities() As Integer
         ' Stored in the inherited field as well as returned, so later reads of Capabilities see
         ' the same value.
-        Capabilities = 4
+        Capabilities = HSPI_HSTOUCH.CA_IO
         Return Capabilities
     End Function
 

@@ -54,8 +54,8 @@ Public Class EventsPageTests
     <Fact>
     Public Sub PostedTimeIsSetOnTheTriggerThroughItsEditor()
         Dim r As String = NewEvent("Porch", "Porch light").evRef.ToString
-        Post("Trig_" & r & "=1&AddTrigger_" & r & "=Submit")
-        Post("SubTrig_" & r & "_G0_T0=1&id=SubTrig_" & r & "_G0_T0_ID598385")
+        Post("Trig_" & r & "=" & CInt(TRIGGER_TYPE.TYPE_TIME).ToString & "&AddTrigger_" & r & "=Submit")
+        Post("SubTrig_" & r & "_G0_T0=1&id=SubTrig_" & r & "_G0_T0" & clsJQuery.ID_IDENT)
         Dim html As String = Post("evTime_" & r & "_G0_T0=7:30:00%20PM")
 
         Dim trig As EvTrig_TIME = Assert.IsType(Of EvTrig_TIME)(EventManager.GetEvent(CInt(r)).Triggers.GetOne(0, 0))
@@ -67,7 +67,7 @@ Public Class EventsPageTests
     Public Sub CounterIsCreatedAndRenamedFromTheTriggerEditor()
         Dim ev As EventClass = NewEvent("Mailbox", "Mail came")
         Dim u As String = "_" & ev.evRef.ToString & "_G0_T0"
-        Post("Trig_" & ev.evRef.ToString & "=5&AddTrigger_" & ev.evRef.ToString & "=Submit")
+        Post("Trig_" & ev.evRef.ToString & "=" & CInt(TRIGGER_TYPE.TYPE_COUNTER).ToString & "&AddTrigger_" & ev.evRef.ToString & "=Submit")
         Dim html As String = Post("SubTrig" & u & "=1")
         Assert.Contains("name='NewCounter" & u & "'", html)
 
@@ -138,7 +138,7 @@ Public Class EventsPageTests
         Dim g As String = "_L" & ev.mvarGroupRef.ToString
         Post("Act" & g & "=" & CInt(ACTION_TYPE.ACTION_COUNTER).ToString & "&AddAction" & g & "=Submit")
         Post("NewCounter" & g & "_A0=Door openings")
-        Dim html As String = Post("CounterAction" & g & "_A0=1")
+        Dim html As String = Post("CounterAction" & g & "_A0=" & CInt(EvACT_COUNTER.COUNTER_ACTION_TYPE.Increment).ToString)
         Dim l As String = "_" & ev.evRef.ToString & "_L0"
         Post("Act" & l & "=" & CInt(ACTION_TYPE.ACTION_GLOBAL_ACTIONS).ToString & "&AddAction" & l & "=Submit")
 

@@ -38,7 +38,7 @@ Namespace Util.Devices
 
                         ' When this misc flag is set the status text stays empty, but the image is
                         ' still looked up below.
-                        If Not dv.dvMISC_Check(524288) Then
+                        If Not dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_STATUS_DISPLAY) Then
                             Dim sStatus = dv.HSdevString
 
                             ' Precedence: a non-blank HSdevString is used as is. Otherwise the
@@ -186,7 +186,7 @@ Namespace Util.Devices
                 End If
                 ' With this misc flag set no text is produced. StatusHTML becomes "" below, which
                 ' sends the image lookup to the graphic pairs.
-                If dv.dvMISC_Check(524288) Then
+                If dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_STATUS_DISPLAY) Then
 
                 ElseIf Not String.IsNullOrEmpty(status.Trim) Then
                     st.ClassName = "tablecellcustom"
@@ -323,7 +323,7 @@ Namespace Util.Devices
                 ' Sets a missing interface name on the device object itself to "".
                 If dv.HSInterface Is Nothing Then dv.HSInterface = ""
                 ' This misc flag removes the image even when one was found.
-                If dv.dvMISC_Check(262144) Then st.ImageFile = ""
+                If dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_GRAPHICS_DISPLAY) Then st.ImageFile = ""
 
 
             Catch ex As Exception
@@ -366,7 +366,7 @@ Namespace Util.Devices
             If dv.InvalidValue Then
                 Return "Unknown/Invalid"
             End If
-            If dv.dvMISC_Check(524288) Then
+            If dv.dvMISC_Check(HomeSeerAPI.Enums.dvMISC.NO_STATUS_DISPLAY) Then
                 Return ""
             End If
             Dim sStatus As String = dv.HSdevString
