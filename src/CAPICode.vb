@@ -184,7 +184,7 @@ Module CAPICode
                     lStatus.ClassName = "tablecelldim"
             End Select
 
-            '161 Start dv.MISC check, the status is only built if the device does not suppress its status display
+            'Start dv.MISC check, the status is only built if the device does not suppress its status display
             tstring = StringHTML
             If tstring Is Nothing Then tstring = ""
             ' With NO_STATUS_DISPLAY, Status and StatusHTML stay unset here and become empty
@@ -250,12 +250,11 @@ Module CAPICode
                     End If
                 End If
             End If
-            '161: End code to check dv.MISC
+            'End code to check dv.MISC
 
             If lStatus.StatusHTML Is Nothing Then lStatus.StatusHTML = ""
             If lStatus.Status Is Nothing Then lStatus.Status = ""
 
-            '150 Start
             tstring = lStatus.StatusHTML
             If tstring Is Nothing Then tstring = ""
             ' The image search runs only when there is some status text; blank text falls to the
@@ -341,7 +340,6 @@ Module CAPICode
                 If String.IsNullOrEmpty(lStatus.ImageFile.Trim()) Then
                 End If
             End If
-            '150 End
 
 
             If dv.HSInterface Is Nothing Then dv.HSInterface = ""

@@ -100,8 +100,6 @@ Public Class DeviceTests
         Assert.Equal("It is Temp 72.5 F", ReplacementVariables("It is $$DSR:" & dv.HSRef.ToString & ":"))
     End Sub
 
-    ' Faults in the rules these jobs rest on
-
     <Fact>
     Public Sub BatchWithAnEmptyEntryAndAKnownDeviceIsSomeFailed()
         TestServer.EnsureStarted()
