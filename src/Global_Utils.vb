@@ -380,8 +380,7 @@ Public Module Global_Utils
 
     Public Function HexToDec(ByRef sHex As String) As Integer
         Try
-            HexToDec = Convert.ToInt32(sHex, 16)
-            Return HexToDec
+            Return Convert.ToInt32(sHex, 16)
         Catch ex As Exception
             Return 0
         End Try
@@ -1551,20 +1550,20 @@ Public Module Global_Utils
             N = UBound(sPieces)
 
             If N < 2 Then Exit Sub
-            sType = Convert.ToString(sPieces(0))
-            If IsDate(Convert.ToString(sPieces(1))) Then
-                dteDate = CDate(Convert.ToString(sPieces(1)))
+            sType = sPieces(0)
+            If IsDate(sPieces(1)) Then
+                dteDate = CDate(sPieces(1))
             Else
                 dteDate = #1/1/1980#
             End If
 
             If N > 2 Then
                 For i = 2 To N
-                    sName = sName & Convert.ToString(sPieces(i))
+                    sName = sName & sPieces(i)
                     If i < N Then sName = sName & "_"
                 Next
             Else
-                sName = Convert.ToString(sPieces(2))
+                sName = sPieces(2)
             End If
 
         Catch ex As Exception
@@ -2006,12 +2005,7 @@ Public Module Global_Utils
 
     Public Function DaysLeftInMonth_Real() As Short
 
-        Dim days As Short
-
-        days = CType(DateTime.DaysInMonth(Year(Now), Month(Now)) - Now.Day, Short)
-
-
-        Return days
+        Return CType(DateTime.DaysInMonth(Year(Now), Month(Now)) - Now.Day, Short)
 
     End Function
 
@@ -2053,7 +2047,6 @@ Public Module Global_Utils
     End Function
 
     Public Function WeekNumber_Real(ByRef inDate As Date, Optional WeekMode As Integer = 0) As Short
-        Dim weeknum As Short
         Dim gc As Globalization.GregorianCalendar
 
         gc = New Globalization.GregorianCalendar
@@ -2063,18 +2056,15 @@ Public Module Global_Utils
             Select Case WeekMode
 
                 Case 1
-                    weeknum = CType(gc.GetWeekOfYear(inDate, Globalization.CalendarWeekRule.FirstDay, DayOfWeek.Sunday), Short)
-                    Return weeknum
+                    Return CType(gc.GetWeekOfYear(inDate, Globalization.CalendarWeekRule.FirstDay, DayOfWeek.Sunday), Short)
 
 
                 Case 4
-                    weeknum = CType(gc.GetWeekOfYear(inDate, Globalization.CalendarWeekRule.FirstFourDayWeek, DayOfWeek.Sunday), Short)
-                    Return weeknum
+                    Return CType(gc.GetWeekOfYear(inDate, Globalization.CalendarWeekRule.FirstFourDayWeek, DayOfWeek.Sunday), Short)
 
 
                 Case Else
-                    weeknum = CType(gc.GetWeekOfYear(inDate, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Sunday), Short)
-                    Return weeknum
+                    Return CType(gc.GetWeekOfYear(inDate, Globalization.CalendarWeekRule.FirstFullWeek, DayOfWeek.Sunday), Short)
 
             End Select
 
@@ -2087,14 +2077,12 @@ Public Module Global_Utils
 
 
     Public Function DaysInMonth_Real(ByRef inDate As Date) As Short
-        Dim days As Short
         Dim gc As Globalization.GregorianCalendar
 
         gc = New Globalization.GregorianCalendar
 
         Try
-            days = CType(gc.GetDaysInMonth(inDate.Year, inDate.Month), Short)
-            Return days
+            Return CType(gc.GetDaysInMonth(inDate.Year, inDate.Month), Short)
 
         Catch ex As Exception
             WriteMon("Error", "Exception in DaysInMonth: " & ex.Message)
@@ -2717,9 +2705,7 @@ Public Module Global_Utils
 
     Public Function GenerateSecurityOffset() As Integer
         Randomize()
-        Dim offset As Integer = Math.Floor(((gSecurityOffset * 2) + 1) * Rnd()) - gSecurityOffset
-
-        Return offset
+        Return Math.Floor(((gSecurityOffset * 2) + 1) * Rnd()) - gSecurityOffset
     End Function
 
     Friend Function RegExPatternValid(ByRef Pattern As String) As Boolean
@@ -2802,11 +2788,11 @@ Public Module Global_Utils
             ' get number of days from the present
             ' since the anchor dates
             Dim DaysPast As Double
-            DaysPast = 29.5305556 - DateDiff(DateInterval.Day, CType(startDate, Date), CType(AnchorNewMoon, Date), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+            DaysPast = 29.5305556 - DateDiff(DateInterval.Day, startDate, AnchorNewMoon, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
             ' get the number of cycles since the anchor dates
             Dim numCycles As Short
             numCycles = 0
-            Do While Not CType(AnchorNewMoon, Date) > CType(startDate, Date) 'AnchorNewMoon < startDate
+            Do While Not AnchorNewMoon > startDate 'AnchorNewMoon < startDate
                 AnchorNewMoon = Date.FromOADate(AnchorNewMoon.ToOADate + Date.FromOADate(29.5305556).ToOADate)
                 numCycles = CType(numCycles + 1, Short)
             Loop
@@ -3162,8 +3148,7 @@ Public Module Global_Utils
         Private Shared Function GetCommandLine(ByVal pid As Integer) As String()
             Using sr = System.IO.File.OpenText(String.Format("/proc/{0}/cmdline", pid))
                 Dim cmd As String = sr.ReadToEnd
-                Dim pieces() As String = cmd.Split(New Char(0) {}, StringSplitOptions.RemoveEmptyEntries)
-                Return pieces
+                Return cmd.Split(New Char(0) {}, StringSplitOptions.RemoveEmptyEntries)
             End Using
         End Function
 #End Region

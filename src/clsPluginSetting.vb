@@ -256,9 +256,7 @@ Public Module PluginUtil
                 If o.PluginName.ToLower = PluginName.ToLower And o.InstanceName.ToLower = PluginInstance.ToLower Then Return o
             End If
         Next
-        Dim er As AbstractPluginHolder = IOobjsPendingGet(PluginName, PluginInstance)
-        If er IsNot Nothing Then Return er
-        Return Nothing
+        Return IOobjsPendingGet(PluginName, PluginInstance)
     End Function
 
     ''' <summary>

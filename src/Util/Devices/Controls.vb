@@ -67,8 +67,7 @@ Public Module Controls
             ' A stored blob wins over rebuilding from StatusControls. A decode failure is logged
             ' and falls through to the rebuild below.
             If Not String.IsNullOrWhiteSpace(cdi.LegacyClsVsPairBlob) Then
-                Dim legacyStatusControls As Classes.clsVSPairs = HomeSeerUtil.Util.DataEncoding.FromBase64String(Of Classes.clsVSPairs)(cdi.LegacyClsVsPairBlob)
-                Return legacyStatusControls
+                Return HomeSeerUtil.Util.DataEncoding.FromBase64String(Of Classes.clsVSPairs)(cdi.LegacyClsVsPairBlob)
             End If
         Catch ex As Exception
             WriteMon(ELogType.Warning, "HomeSeer", $"Error while converting StatusControls to clsVSPairs for {cdi.Name} ({cdi.Ref}) - {ex.Message}")

@@ -226,9 +226,7 @@ Public Module Graphics
         Try
             ' A stored blob wins over rebuilding. A decode failure is logged and falls through.
             If Not String.IsNullOrWhiteSpace(cdi.LegacyClsVgPairBlob) Then
-                Dim legacyGraphicControls As Classes.clsVGPairs =
-                        HomeSeerUtil.Util.DataEncoding.FromBase64String(Of Classes.clsVGPairs)(cdi.LegacyClsVgPairBlob)
-                Return legacyGraphicControls
+                Return HomeSeerUtil.Util.DataEncoding.FromBase64String(Of Classes.clsVGPairs)(cdi.LegacyClsVgPairBlob)
             End If
 
         Catch ex As Exception
