@@ -1212,9 +1212,9 @@ Public Module Global_Utils
             Else
                 sNAME = di & "\Config\settings.ini"
                 If gSettingsINI Is Nothing Then
-                    Dim iLVCF As New CiniFile
-                    iLVCF.INIFile = sNAME
-                    s = iLVCF.GetFile(strSection, strKey)
+                    Dim ini As New CiniFile
+                    ini.INIFile = sNAME
+                    s = ini.GetFile(strSection, strKey)
                 Else
                     s = gSettingsINI.GetFile(strSection, strKey)
                 End If
@@ -3373,9 +3373,9 @@ Public Class StringLogicalComparer
         ScanNumEnd(s1, i1, end1, nzStart1) 'Find the end of the integer and the first non-zero digit
         ScanNumEnd(s2, i2, end2, nzStart2) 'Find the end of the integer and the first non-zero digit
 
-        Dim startpVar1 As Integer = i1 'Save i1 
+        Dim start1 As Integer = i1 'Save i1 
         i1 = end1 - 1 'Adjust i1 so it points to the last digit of the integer
-        Dim startpVar2 As Integer = i2 'Save i2
+        Dim start2 As Integer = i2 'Save i2
         i2 = end2 - 1 'Adjust i2 so it points to the last digit of the integer
 
         Dim nzLength1 As Integer = end1 - nzStart1 'Get the number of significant digits in number 1 (ignoring leading zeros)
@@ -3396,8 +3396,8 @@ Public Class StringLogicalComparer
         End While
 
         'Significant digits are equal so the number with the longest length (i.e. the number with the most leading zeros) is the smallest
-        Dim fullLen1 As Integer = end1 - startpVar1
-        Dim fullLen2 As Integer = end2 - startpVar2
+        Dim fullLen1 As Integer = end1 - start1
+        Dim fullLen2 As Integer = end2 - start2
         If fullLen1 = fullLen2 Then
             Return 0 'They are the same length so must be equal
         Else

@@ -310,17 +310,17 @@ Public Module PageBuilderAndMenu
             Try
                 ' Each queue is copied before it is cleared, so serialisation works on a fixed
                 ' snapshot while new updates can be queued for the next poll.
-                Dim divs, pgs, pgsamp, props As ArrayList
+                Dim divs, cmdsPre, cmds, props As ArrayList
                 SyncLock divToUpdate.col.SyncRoot
                     divs = New ArrayList(divToUpdate.col)
                     divToUpdate.Clear()
                 End SyncLock
                 SyncLock pageCommandsPre.col.SyncRoot
-                    pgs = New ArrayList(pageCommandsPre.col)
+                    cmdsPre = New ArrayList(pageCommandsPre.col)
                     pageCommandsPre.Clear()
                 End SyncLock
                 SyncLock pageCommands.col.SyncRoot
-                    pgsamp = New ArrayList(pageCommands.col)
+                    cmds = New ArrayList(pageCommands.col)
                     pageCommands.Clear()
                 End SyncLock
                 SyncLock propertySet.col.SyncRoot
@@ -329,7 +329,7 @@ Public Module PageBuilderAndMenu
                 End SyncLock
                 ' Output order is fixed: pre-commands, then div updates, then commands, then
                 ' properties. This order is what puts pageCommandsPre ahead of the div updates.
-                For Each kv In pgs
+                For Each kv In cmdsPre
                     If kv Is Nothing Then Continue For
                     If StringIsNullOrEmpty(kv.Key) Then Continue For
                     If StringIsNullOrEmpty(kv.Value) Then kv.Value = ""
@@ -344,7 +344,7 @@ Public Module PageBuilderAndMenu
                     If StringIsNullOrEmpty(kv.Value) Then kv.Value = ""
                     all.Add(kv)
                 Next
-                For Each kv In pgsamp
+                For Each kv In cmds
                     If kv Is Nothing Then Continue For
                     If StringIsNullOrEmpty(kv.Key) Then Continue For
                     If StringIsNullOrEmpty(kv.Value) Then kv.Value = ""
