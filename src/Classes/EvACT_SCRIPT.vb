@@ -163,7 +163,7 @@ Namespace Classes
             If Me.script_wait Then Me.mvarActionAdvanced = True
 
             stb.Append(PageBuilderAndMenu.clsPageBuilder.FormStart(sUnique, sUnique, "POST"))
-            stb.Append(AddHidden("Act" & sUnique, 10))
+            stb.Append(AddHidden("Act" & sUnique, ACTION_TYPE.ACTION_SCRIPT))
             stb.Append(HTML_StartTable)
             stb.Append(HTML_StartRow)
             If Me.mvarActionAdvanced Then

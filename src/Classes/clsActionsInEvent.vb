@@ -199,8 +199,8 @@ Public Class clsActionsInEvent
 
                     Dim eStatus As clsEventManager.eTrigActRefStatus = clsEventManager.eTrigActRefStatus.Error_Unknown
                     eStatus = Global_Vars2.EventManager.AddActRef(Act)
-                    ' Any status below 2 counts as failure.
-                    If eStatus < 2 Then WriteMon("Error", "Failed to add action reference to event " & EventName(Act.evRef) & ", Plug-In action.  Status is " & eStatus.ToString, "", 0, "HomeSeer", 0, True)
+                    ' Any status below OK counts as failure.
+                    If eStatus < clsEventManager.eTrigActRefStatus.OK Then WriteMon("Error", "Failed to add action reference to event " & EventName(Act.evRef) & ", Plug-In action.  Status is " & eStatus.ToString, "", 0, "HomeSeer", 0, True)
                 End If
 
             End If
@@ -258,7 +258,7 @@ Public Class clsActionsInEvent
                             If p.mvarAI.UID > 0 Then
                                 Dim eStatus As clsEventManager.eTrigActRefStatus = clsEventManager.eTrigActRefStatus.Error_Unknown
                                 eStatus = Global_Vars2.EventManager.RemoveActRef(p.mvarAI.UID)
-                                If eStatus < 2 Then WriteMon("Error", "Failed to remove action reference from event " & EventName(EAct.evRef) & ", Plug-In action.  Status is " & eStatus.ToString, "", 0, "HomeSeer", 0, True)
+                                If eStatus < clsEventManager.eTrigActRefStatus.OK Then WriteMon("Error", "Failed to remove action reference from event " & EventName(EAct.evRef) & ", Plug-In action.  Status is " & eStatus.ToString, "", 0, "HomeSeer", 0, True)
                             End If
                         End If
                     End If
@@ -406,7 +406,7 @@ Public Class clsActionsInEvent
 
                 Dim eStatus As clsEventManager.eTrigActRefStatus
                 eStatus = Global_Vars2.EventManager.AddTrigRef(cond)
-                If eStatus < 2 Then WriteMon("Error", "Failed to add action condition reference to event " & EventName(cond.evRef) & ", Plug-In condition.  Status is " & eStatus.ToString, "", 0, "HomeSeer", 0, True)
+                If eStatus < clsEventManager.eTrigActRefStatus.OK Then WriteMon("Error", "Failed to add action condition reference to event " & EventName(cond.evRef) & ", Plug-In condition.  Status is " & eStatus.ToString, "", 0, "HomeSeer", 0, True)
             End If
         End If
 
@@ -449,7 +449,7 @@ Public Class clsActionsInEvent
                         If p.mvarTI.UID > 0 Then
                             Dim eStatus As clsEventManager.eTrigActRefStatus
                             eStatus = Global_Vars2.EventManager.RemoveTrigRef(p.mvarTI.UID)
-                            If eStatus < 2 Then WriteMon("Error", "Failed to remove action condition reference from event " & EventName(cond.evRef) & ", Plug-In condition.  Status is " & eStatus.ToString, "", 0, "HomeSeer", 0, True)
+                            If eStatus < clsEventManager.eTrigActRefStatus.OK Then WriteMon("Error", "Failed to remove action condition reference from event " & EventName(cond.evRef) & ", Plug-In condition.  Status is " & eStatus.ToString, "", 0, "HomeSeer", 0, True)
                         End If
                     End If
                 End If

@@ -138,9 +138,9 @@ Public Class clsTriggersInEvent
                 If pt.mvarTI.UID < 1 Then pt.mvarTI.UID = EventManager.GenTrigRef()
                 Dim sts As clsEventManager.eTrigActRefStatus = clsEventManager.eTrigActRefStatus.Error_Unknown
                 sts = EventManager.AddTrigRef(Trig)
-                ' Any status below 2 counts as a failure. It is logged, and the trigger is still
+                ' Any status below OK counts as a failure. It is logged, and the trigger is still
                 ' added.
-                If CInt(sts) < 2 Then WriteMon("Error", "Failed to add trigger reference to event " & EventName(Trig.evRef) & ", Plug-In trigger.  Status is " & sts.ToString, "", 0, "HomeSeer", 0, True)
+                If sts < clsEventManager.eTrigActRefStatus.OK Then WriteMon("Error", "Failed to add trigger reference to event " & EventName(Trig.evRef) & ", Plug-In trigger.  Status is " & sts.ToString, "", 0, "HomeSeer", 0, True)
             End If
         End If
         SyncLock trigs
@@ -157,7 +157,7 @@ Public Class clsTriggersInEvent
         If trigs.Count > 0 Then
             Dim t As EvTrig_BASE
             For n As Integer = 0 To trigs.Count - 1
-                t = CType(trigs.Item(n), EvTrig_BASE)
+                t = trigs.Item(n)
                 If t Is Nothing Then
                 Else
                     If n = 0 AndAlso Not Me.IsGlobalConditions Then
@@ -168,7 +168,7 @@ Public Class clsTriggersInEvent
                 End If
             Next
         End If
-        HSCoreEvents.SetConfigChangeEvent(CType(1, EConfigChangeTarget), 0, mvarevRef, CType(3, EConfigChangeAction), "Event Trigger Added")
+        HSCoreEvents.SetConfigChangeEvent(EConfigChangeTarget.Event, 0, mvarevRef, EConfigChangeAction.Change, "Event Trigger Added")
         If Trig.TriggerType = Global.Scheduler.TRIGGER_TYPE.TYPE_VOICE_REC Then 'update voice commands if needed
             CreateVoiceCommands()
         End If
@@ -187,7 +187,7 @@ Public Class clsTriggersInEvent
         ' An index out of range exits before any renumbering.
         If Index < 0 Or Index > trigs.Count - 1 Then Exit Sub
         Try
-            trg = CType(trigs.Item(Index), EvTrig_BASE)
+            trg = trigs.Item(Index)
         Catch ex As Exception
             trg = Nothing
         End Try
@@ -210,7 +210,7 @@ Public Class clsTriggersInEvent
                     If pt.mvarTI.UID > 0 Then
                         Dim sts As clsEventManager.eTrigActRefStatus = clsEventManager.eTrigActRefStatus.Error_Unknown
                         sts = EventManager.RemoveTrigRef(pt.mvarTI.UID)
-                        If CInt(sts) < 2 Then WriteMon("Error", "Failed to remove trigger reference from event " & EventName(trg.evRef) & ", Plug-In trigger.  Status is " & sts.ToString, "", 0, "HomeSeer", 0, True)
+                        If sts < clsEventManager.eTrigActRefStatus.OK Then WriteMon("Error", "Failed to remove trigger reference from event " & EventName(trg.evRef) & ", Plug-In trigger.  Status is " & sts.ToString, "", 0, "HomeSeer", 0, True)
                     End If
                 End If
             End If
@@ -260,7 +260,7 @@ Public Class clsTriggersInEvent
         Catch ex As Exception
             WriteMon("Error", "Triggers.RemoveAt Exception: " & ex.Message, "", 0, "HomeSeer", 0, True)
         End Try
-        HSCoreEvents.SetConfigChangeEvent(CType(1, EConfigChangeTarget), 0, mvarevRef, CType(3, EConfigChangeAction), "Event Trigger Removed")
+        HSCoreEvents.SetConfigChangeEvent(EConfigChangeTarget.Event, 0, mvarevRef, EConfigChangeAction.Change, "Event Trigger Removed")
         Try
             ' Voice commands are rebuilt only when the removed trigger was a voice-recognition
             ' trigger.
@@ -401,7 +401,7 @@ Public Class clsTriggersInEvent
             Dim trigs As List(Of EvTrig_BASE) = Nothing
             trigs = GetTrigGroup(TriggerGroup)
             If trigs Is Nothing Then Return Nothing
-            Return CType(trigs(Index), EvTrig_BASE)
+            Return trigs(Index)
         Catch ex As Exception
             Return Nothing
         End Try
