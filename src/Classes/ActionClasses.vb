@@ -66,12 +66,12 @@ Namespace Classes
         End Function
 
         Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
-            mvar_aMisc = CType((mvar_aMisc Or Misc), UInt32)
+            mvar_aMisc = mvar_aMisc Or Misc
         End Sub
 
         Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
             ' Clears only the bits given and leaves the other flags unchanged.
-            mvar_aMisc = CType(mvar_aMisc And (Not Misc), UInt32)
+            mvar_aMisc = mvar_aMisc And (Not Misc)
         End Sub
 
         Public Property Misc As UInt32 Implements EvAct_BASE.Misc
@@ -415,11 +415,11 @@ Namespace Classes
         End Function
 
         Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
-            mvar_aMisc = CType((mvar_aMisc Or Misc), UInt32)
+            mvar_aMisc = mvar_aMisc Or Misc
         End Sub
 
         Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
-            mvar_aMisc = CType(mvar_aMisc And (Not Misc), UInt32)
+            mvar_aMisc = mvar_aMisc And (Not Misc)
         End Sub
 
         Public Property Misc As UInt32 Implements EvAct_BASE.Misc

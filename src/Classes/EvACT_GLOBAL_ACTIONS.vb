@@ -47,11 +47,11 @@ Namespace Classes
     End Function
     Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
         'This function is provided by every new acction plugin.  Your EvActions will set it's own MISC properties.
-        mvar_aMisc = CUInt(mvar_aMisc Or Misc)
+        mvar_aMisc = mvar_aMisc Or Misc
     End Sub
     Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
         'This function is provided by every new acction plugin.  Your EvActions will set it's own MISC properties.
-        mvar_aMisc = CUInt(mvar_aMisc And Not Misc)
+        mvar_aMisc = mvar_aMisc And Not Misc
     End Sub
     Public Property Misc() As UInt32 Implements EvAct_BASE.Misc
         Get

@@ -70,7 +70,7 @@ Namespace Classes
         End Sub
 
         Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
-            mvar_aMisc = CUInt(mvar_aMisc And Not Misc)
+            mvar_aMisc = mvar_aMisc And Not Misc
         End Sub
 
         Public Property Misc() As UInt32 Implements EvAct_BASE.Misc

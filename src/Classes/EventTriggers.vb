@@ -463,8 +463,7 @@ Namespace Classes
                 ' even. Example: 90.6 seconds becomes 91 seconds. Every assignment, including a
                 ' zero interval, marks the interval as set.
                 If value.Milliseconds > 0 Then
-                    Dim sNew As New TimeSpan(0, 0, Convert.ToInt32(value.TotalSeconds))
-                    value = sNew
+                    value = New TimeSpan(0, 0, Convert.ToInt32(value.TotalSeconds))
                 End If
                 mvarRecurringInterval = value
                 RecurrIntervalSet = True

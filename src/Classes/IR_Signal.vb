@@ -24,9 +24,7 @@ Public Class IR_Signal
             mvarData = Nothing
          Else
 
-            Dim tByte() As Byte
-            tByte = (System.Text.Encoding.ASCII.GetBytes(value))
-            mvarData = tByte
+            mvarData = System.Text.Encoding.ASCII.GetBytes(value)
          End If
       End Set
    End Property

@@ -82,7 +82,7 @@ Namespace Classes
         Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
             ' Clears only the given bits and leaves the rest. For example, flags 5 cleared with 4
             ' leaves 1.
-            mvar_aMisc = CUInt(mvar_aMisc And Not Misc)
+            mvar_aMisc = mvar_aMisc And Not Misc
         End Sub
 
         Public Property Misc() As UInt32 Implements EvAct_BASE.Misc
