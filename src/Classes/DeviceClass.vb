@@ -1695,7 +1695,7 @@ Namespace Classes
     ''' Not_Set is the value that makes FixRootRelationship infer a relationship from the
     ''' associations.
     ''' </summary>
-    Private mvarRelationship As Enums.eRelationship = CType(Enums.eRelationship.Not_Set, Enums.eRelationship)
+    Private mvarRelationship As Enums.eRelationship = Enums.eRelationship.Not_Set
     ''' <summary>
     ''' Left Nothing until first use. The members that read it either create an empty list or treat
     ''' Nothing as empty.
@@ -1989,20 +1989,20 @@ Namespace Classes
                     End If
                 Else
                     'Device marked as StandAlone but has more than one associated features. Might need to fix here
-                    Dim shouldNotBeBecomeDeviceParent As Boolean = True
+                    Dim shouldBecomeDeviceParent As Boolean = True
                     For Each t As Integer In mvarAssDevs
                         Dim asdv As DeviceClass = Global_Utils.GetDeviceByRef(t)
                         If asdv IsNot Nothing AndAlso asdv.HSAssociatedDevices IsNot Nothing AndAlso asdv.HSAssociatedDevices.Count = 1 Then
                             If asdv.HSAssociatedDevices(0) = HSRef Then
                                 'The associated device references this device and this device is in the list of features, HS Desktop may have set this device type as device parent but its actually a feature 
-                                shouldNotBeBecomeDeviceParent = True
+                                shouldBecomeDeviceParent = True
                                 Exit For
                             End If
                         Else
-                            shouldNotBeBecomeDeviceParent = False
+                            shouldBecomeDeviceParent = False
                         End If
                     Next
-                    If shouldNotBeBecomeDeviceParent Then
+                    If shouldBecomeDeviceParent Then
                         WriteMon("DEV-FEA FIX", "Device " & Me.HSName & " is set as standalone legacy device but has multiple associated features that reference this device, so setting as device parent", "", 0, "HomeSeer", 0, True)
                         mvarRelationship = Enums.eRelationship.Parent_Root
                     End If

@@ -65,11 +65,11 @@ Namespace Classes
     End Function
     Public Sub Misc_Set(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Set
         'This function is provided by every new acction plugin.  Your EvActions will set it's own MISC properties.
-        mvar_aMisc = CUInt(mvar_aMisc Or Misc)
+        mvar_aMisc = mvar_aMisc Or Misc
     End Sub
     Public Sub Misc_Clear(ByVal Misc As evActMISC) Implements EvAct_BASE.Misc_Clear
         'This function is provided by every new acction plugin.  Your EvActions will set it's own MISC properties.
-        mvar_aMisc = CUInt(mvar_aMisc And Not Misc)
+        mvar_aMisc = mvar_aMisc And Not Misc
     End Sub
     Public Property Misc() As UInt32 Implements EvAct_BASE.Misc
         Get
@@ -163,7 +163,7 @@ Namespace Classes
     <Newtonsoft.Json.JsonIgnore()> Public Property EventList() As List(Of DVSPair)
         Get
             Dim stb As New System.Text.StringBuilder
-            Dim EventBJ As EventClass = Nothing
+            Dim evt As EventClass = Nothing
             Dim allEvents As List(Of EventClass)
             Dim sSortedEventList As New SortedList
             Dim sEventname As String
@@ -173,27 +173,27 @@ Namespace Classes
                 allEvents = Global_Vars2.EventManager.GetEvents("All Groups", "All Types")                  'Dig up all the events
                 If allEvents IsNot Nothing Then
                     If allEvents.Count > 0 Then
-                        For Each EventBJ In allEvents
-                            If EventBJ Is Nothing Then Continue For
+                        For Each evt In allEvents
+                            If evt Is Nothing Then Continue For
 
                             'Sort the list of events so they are added to the list in alphabetical order.
-                            sEventname = EventName(EventBJ)
+                            sEventname = EventName(evt)
                             ' Checked against the real evRef before any renaming, so a duplicate
                             ' name does not hide the current selection.
-                            If EventBJ.evRef = Cancel_evRef Then itemFound = True
+                            If evt.evRef = Cancel_evRef Then itemFound = True
                             If sSortedEventList.ContainsKey(sEventname) Then
                                 ' Keys only decide the order; the shown text still comes from
                                 ' EventName. Two events named "Lights" with refs 5 and 9 give keys
                                 ' "Lights" and "Lights__9". If that key is also taken, "__9" is
                                 ' appended again until the key is unique.
                                 Do Until sSortedEventList.ContainsKey(sEventname) = False
-                                    sEventname = sEventname & "__" & EventBJ.evRef.ToString
+                                    sEventname = sEventname & "__" & evt.evRef.ToString
                                 Loop
                             End If
                             ' An event whose key still cannot be added is silently left out of the
                             ' list.
                             Try
-                                sSortedEventList.Add(sEventname, EventBJ)
+                                sSortedEventList.Add(sEventname, evt)
                             Catch ex As Exception
 
                             End Try
@@ -216,14 +216,14 @@ Namespace Classes
                         ' SortedList returns entries in key order, which gives the alphabetical
                         ' order of the list.
                         For Ctr As Integer = 0 To sSortedEventList.Count - 1
-                            EventBJ = DirectCast(sSortedEventList.GetByIndex(Ctr), EventClass)
-                            If EventBJ Is Nothing Then
+                            evt = DirectCast(sSortedEventList.GetByIndex(Ctr), EventClass)
+                            If evt Is Nothing Then
                                 Continue For
                             Else
-                                If EventBJ.evRef = Cancel_evRef Then
-                                    eventPairs.Add(New DVSPair(EventName(EventBJ), EventBJ.evRef.ToString, True))
+                                If evt.evRef = Cancel_evRef Then
+                                    eventPairs.Add(New DVSPair(EventName(evt), evt.evRef.ToString, True))
                                 Else
-                                    eventPairs.Add(New DVSPair(EventName(EventBJ), EventBJ.evRef.ToString, False))
+                                    eventPairs.Add(New DVSPair(EventName(evt), evt.evRef.ToString, False))
                                 End If
                             End If
                         Next
@@ -252,7 +252,7 @@ Namespace Classes
         '  This string always starts with a _ (underscore).
 
         Dim stb As New System.Text.StringBuilder
-        Dim EventBJ As EventClass = Nothing
+        Dim evt As EventClass = Nothing
         Dim EventList As List(Of EventClass) = Nothing
         Dim sSortedEventList As New SortedList
         Dim sEventname As String
@@ -261,19 +261,19 @@ Namespace Classes
             EventList = Global_Vars2.EventManager.GetEvents("All Groups", "All Types")                  'Dig up all the events
             If EventList IsNot Nothing Then
                 If EventList.Count > 0 Then
-                    For Each EventBJ In EventList
-                        If EventBJ Is Nothing Then Continue For
+                    For Each evt In EventList
+                        If evt Is Nothing Then Continue For
 
                         'Sort the list of events so they are added to the dropdown list in alphabetical order.
-                        sEventname = EventName(EventBJ)
-                        If EventBJ.evRef = Cancel_evRef Then itemFound = True
+                        sEventname = EventName(evt)
+                        If evt.evRef = Cancel_evRef Then itemFound = True
                         If sSortedEventList.ContainsKey(sEventname) Then
                             Do Until sSortedEventList.ContainsKey(sEventname) = False
-                                sEventname = sEventname & "__" & EventBJ.evRef.ToString
+                                sEventname = sEventname & "__" & evt.evRef.ToString
                             Loop
                         End If
                         Try
-                            sSortedEventList.Add(sEventname, EventBJ)
+                            sSortedEventList.Add(sEventname, evt)
                         Catch ex As Exception
 
                         End Try
@@ -293,14 +293,14 @@ Namespace Classes
                         webEventListDropList.AddItem("(Cancel ANY Currently Running Event)", "-2", False)
                     End If
                     For Ctr As Integer = 0 To sSortedEventList.Count - 1
-                        EventBJ = DirectCast(sSortedEventList.GetByIndex(Ctr), EventClass)
-                        If EventBJ Is Nothing Then
+                        evt = DirectCast(sSortedEventList.GetByIndex(Ctr), EventClass)
+                        If evt Is Nothing Then
                             Continue For
                         Else
-                            If EventBJ.evRef = Cancel_evRef Then
-                                webEventListDropList.AddItem(EventName(EventBJ).ToString, EventBJ.evRef.ToString, True)
+                            If evt.evRef = Cancel_evRef Then
+                                webEventListDropList.AddItem(EventName(evt), evt.evRef.ToString, True)
                             Else
-                                webEventListDropList.AddItem(EventName(EventBJ).ToString, EventBJ.evRef.ToString, False)
+                                webEventListDropList.AddItem(EventName(evt), evt.evRef.ToString, False)
                             End If
                         End If
                     Next

@@ -503,7 +503,7 @@ Public Class EvACT_DEVICE
         If Global_Utils.StringIsNullOrEmpty(Data) Then Return ""
 
         Dim objParams As System.Collections.Specialized.NameValueCollection
-        Dim sSQL As New System.Text.StringBuilder
+        Dim sErrors As New System.Text.StringBuilder
         Dim pKey As String, pVal As String
         Dim eWC As eventsPageBuilder.EventWebControlInfo
         Dim action_dic As New System.Collections.Specialized.OrderedDictionary
@@ -721,10 +721,10 @@ proc_next_get:
 
         Catch ex As Exception
             Global_Utils.WriteMon("Error", "Exception in (Action Name)/Process Post UI: " & ex.Message, "", 0, "HomeSeer", 0, True)
-            sSQL.Append("Exception in (Action Name)/Process Post UI: " & ex.Message)
+            sErrors.Append("Exception in (Action Name)/Process Post UI: " & ex.Message)
         End Try
         ' Only error text is returned. An empty string means the post was applied.
-        Return sSQL.ToString 'return any errors and failures, ONLY!!!!!
+        Return sErrors.ToString 'return any errors and failures, ONLY!!!!!
     End Function
 
     ''' <summary>

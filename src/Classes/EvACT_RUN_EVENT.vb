@@ -398,8 +398,8 @@ Namespace Classes
         Dim sKey As String
         Dim sValue As String
         Dim ctrlInfo As EventWebControlInfo
-        Dim evRef As EventClass
-        Dim tmp_device_ref As Integer = -1
+        Dim ev As EventClass
+        Dim tmp_event_ref As Integer = -1
 
 
         Try
@@ -429,25 +429,25 @@ Namespace Classes
                 ' key is decoded by Util_Get_Control_Info into Name_or_ID and TriggerORActionID.
                 Select Case ctrlInfo.Name_or_ID
                     Case "EventChoice"
-                        evRef = Nothing
+                        ev = Nothing
                         Try
                             ' Val reads the leading number of the text, so non-numeric input gives
                             ' 0. Only a positive ref that resolves to an existing event replaces
                             ' the selection, so the blank "-1" entry or a deleted event leaves
                             ' run_event_ref unchanged.
-                            tmp_device_ref = Convert.ToInt32(Val(sValue.Trim))
+                            tmp_event_ref = Convert.ToInt32(Val(sValue.Trim))
                         Catch ex As Exception
-                            tmp_device_ref = -1
+                            tmp_event_ref = -1
                         End Try
-                        If tmp_device_ref > 0 Then
-                            evRef = Nothing
+                        If tmp_event_ref > 0 Then
+                            ev = Nothing
                             Try
-                                evRef = EventManager.GetEvent(tmp_device_ref)
+                                ev = EventManager.GetEvent(tmp_event_ref)
                             Catch ex As Exception
-                                evRef = Nothing
+                                ev = Nothing
                             End Try
-                            If Not evRef Is Nothing Then
-                                run_event_ref = tmp_device_ref
+                            If Not ev Is Nothing Then
+                                run_event_ref = tmp_event_ref
                             End If
                         End If
                     Case "DelayEvent"
@@ -489,19 +489,19 @@ Namespace Classes
     Friend Function FormatUI() As String Implements EvAct_BASE.FormatUI
         Dim stb As New StringBuilder()
         Try
-            Dim evRef As EventClass = Nothing
+            Dim ev As EventClass = Nothing
             Try
-                If run_event_ref > 0 Then evRef = EventManager.GetEvent(run_event_ref)
+                If run_event_ref > 0 Then ev = EventManager.GetEvent(run_event_ref)
             Catch ex As Exception
-                evRef = Nothing
+                ev = Nothing
             End Try
-            If Not evRef Is Nothing Then
+            If Not ev Is Nothing Then
                 If Check_Conditions = True Then
                     stb.Append("If the Event Conditions are True, Run Event ")
                 Else
                     stb.Append("Run Event ")
                 End If
-                stb.Append(HTML_Font("", "", "event_Txt_Selection") & EventName(evRef) & "</font>")
+                stb.Append(HTML_Font("", "", "event_Txt_Selection") & EventName(ev) & "</font>")
                 ' A zero delay adds no wait clause, so an undelayed action reads only "Run Event"
                 ' plus the name.
                 If Delay_Time.TotalSeconds > 0 Then

@@ -210,7 +210,7 @@ Namespace Classes
         Friend Function BuildTimerNameSelect(sUnique As String) As String
             Dim Timers() As clsTIMER
             Dim tNames As New SortedList
-            Dim bVar1 As Boolean = False
+            Dim bNameFound As Boolean = False
             Dim s As New StringBuilder
             ' The setter stores "" for Nothing, so the Trim calls below cannot fail on a missing
             ' name.
@@ -231,7 +231,7 @@ Namespace Classes
                                     ' compares case-insensitively. A stored name that differs only
                                     ' in case therefore gets the placeholder and is not marked
                                     ' selected.
-                                    If p.TimerName.Trim = TimerName.Trim Then bVar1 = True
+                                    If p.TimerName.Trim = TimerName.Trim Then bNameFound = True
                                 End If
                             Catch ex As Exception
 
@@ -247,12 +247,12 @@ Namespace Classes
                     Dim jlDD As New clsJQuery.jqDropList("TimerNameSelect" & sUnique, "Events", True)
                     ' The placeholder carries an empty value, which ProcessPostUI ignores, so
                     ' posting it leaves TimerName unchanged.
-                    If bVar1 = False Then jlDD.AddItem("(Select A Timer)", "", True)
+                    If bNameFound = False Then jlDD.AddItem("(Select A Timer)", "", True)
                     Dim sName As String = ""
                     For i As Integer = 0 To tNames.Count - 1
                         sName = CType(tNames.GetByIndex(i), String)
                         If StringIsNullOrEmpty(sName) Then Continue For
-                        If (bVar1 And sName.Trim.ToLower = TimerName.Trim.ToLower) Then
+                        If (bNameFound And sName.Trim.ToLower = TimerName.Trim.ToLower) Then
                             jlDD.AddItem(sName, sName, True)
                         Else
                             jlDD.AddItem(sName, sName, False)
