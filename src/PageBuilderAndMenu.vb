@@ -82,6 +82,18 @@ Public Module PageBuilderAndMenu
             End Sub
 
             ''' <summary>
+            ''' Copies the entries and clears them under one lock, so an entry added meanwhile is
+            ''' either in the copy or left for the next call.
+            ''' </summary>
+            Public Function TakeAll() As ArrayList
+                SyncLock col.SyncRoot
+                    Dim items As New ArrayList(col)
+                    col.Clear()
+                    Return items
+                End SyncLock
+            End Function
+
+            ''' <summary>
             ''' Null, empty and whitespace-only keys are dropped silently, and a null value is
             ''' stored as an empty string. Duplicate keys are all kept, in the order they were
             ''' added.
@@ -310,23 +322,10 @@ Public Module PageBuilderAndMenu
             Try
                 ' Each queue is copied before it is cleared, so serialisation works on a fixed
                 ' snapshot while new updates can be queued for the next poll.
-                Dim divs, cmdsPre, cmds, props As ArrayList
-                SyncLock divToUpdate.col.SyncRoot
-                    divs = New ArrayList(divToUpdate.col)
-                    divToUpdate.Clear()
-                End SyncLock
-                SyncLock pageCommandsPre.col.SyncRoot
-                    cmdsPre = New ArrayList(pageCommandsPre.col)
-                    pageCommandsPre.Clear()
-                End SyncLock
-                SyncLock pageCommands.col.SyncRoot
-                    cmds = New ArrayList(pageCommands.col)
-                    pageCommands.Clear()
-                End SyncLock
-                SyncLock propertySet.col.SyncRoot
-                    props = New ArrayList(propertySet.col)
-                    propertySet.Clear()
-                End SyncLock
+                Dim divs As ArrayList = divToUpdate.TakeAll()
+                Dim cmdsPre As ArrayList = pageCommandsPre.TakeAll()
+                Dim cmds As ArrayList = pageCommands.TakeAll()
+                Dim props As ArrayList = propertySet.TakeAll()
                 ' Output order is fixed: pre-commands, then div updates, then commands, then
                 ' properties. This order is what puts pageCommandsPre ahead of the div updates.
                 For Each kv In cmdsPre
