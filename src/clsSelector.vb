@@ -440,27 +440,27 @@ ResetFor1:
 
         If UsersD IsNot Nothing AndAlso UsersD.Count > 0 Then
             SyncLock UsersD.SyncRoot
-            For i As Integer = 0 To UsersD.Count - 1
-                SD = CType(UsersD.GetByIndex(i), clsSelectorData)
-                If SD Is Nothing Then Continue For
-                ' Each save is wrapped on its own, so one failing user does not stop the rest.
-                Try
-                    Save(SD, D_or_E._Device)
-                Catch ex As Exception
-                End Try
-            Next
+                For i As Integer = 0 To UsersD.Count - 1
+                    SD = CType(UsersD.GetByIndex(i), clsSelectorData)
+                    If SD Is Nothing Then Continue For
+                    ' Each save is wrapped on its own, so one failing user does not stop the rest.
+                    Try
+                        Save(SD, D_or_E._Device)
+                    Catch ex As Exception
+                    End Try
+                Next
             End SyncLock
         End If
         If UsersE IsNot Nothing AndAlso UsersE.Count > 0 Then
             SyncLock UsersE.SyncRoot
-            For i As Integer = 0 To UsersE.Count - 1
-                SD = CType(UsersE.GetByIndex(i), clsSelectorData)
-                If SD Is Nothing Then Continue For
-                Try
-                    Save(SD, D_or_E._Event)
-                Catch ex As Exception
-                End Try
-            Next
+                For i As Integer = 0 To UsersE.Count - 1
+                    SD = CType(UsersE.GetByIndex(i), clsSelectorData)
+                    If SD Is Nothing Then Continue For
+                    Try
+                        Save(SD, D_or_E._Event)
+                    Catch ex As Exception
+                    End Try
+                Next
             End SyncLock
         End If
 
