@@ -761,6 +761,9 @@ Namespace Classes
                                                     If EventManager.AddCounter(tmpCounter) Then
                                                         Me.mvarCName = tmpCounter.CounterName
                                                         bNewCounterDefined = True
+                                                        ' A choice posted before the new name must not replace it either.
+                                                        mySavedCounterName = ""
+                                                        myNewCounterName = ""
                                                     Else
                                                         stb.Append("Failed to add the new counter to the system.  Please try again.")
                                                     End If

@@ -381,6 +381,9 @@ Namespace Classes
                                                     ' success
                                                     Me.TimerName = newt.TimerName
                                                     bNewTimerAdded = True
+                                                    ' A choice posted before the new name must not replace it either.
+                                                    sTimerNameSel1 = ""
+                                                    sTimerNameSel2 = ""
                                                 Else
                                                     em.Append("Failed to add the new timer to the system.  Please try again.")
                                                 End If

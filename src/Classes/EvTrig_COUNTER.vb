@@ -468,6 +468,9 @@ Namespace Classes
                                             If (Global_Vars2.EventManager.AddCounter(newC)) Then
                                                 mvarCounterName = newC.CounterName
                                                 bNewCtrNameProcessed = True
+                                                ' A choice posted before the new name must not replace it either.
+                                                sSelCtrName = ""
+                                                sRenameCtr = ""
                                             Else
                                                 stb.Append("Failed to add the new counter to the system.  Please try again.")
                                             End If

@@ -402,6 +402,9 @@ Namespace Classes
                                                         If EventManager.AddTimer(newT) = True Then
                                                             mvarTIMERName = newT.TimerName
                                                             AddNewTimer = True
+                                                            ' A choice posted before the new name must not replace it either.
+                                                            sFrom = ""
+                                                            sTo = ""
                                                         Else
                                                             sb.Append("Failed to add the new timer to the system.  Please try again.")
                                                         End If

@@ -83,6 +83,30 @@ Public Class EventsPageTests
     End Sub
 
     <Fact>
+    Public Sub NewCounterOrTimerWinsOverANameChosenBeforeItInTheSamePost()
+        Dim ev As EventClass = NewEvent("Garage", "Door left open")
+        Dim r As String = ev.evRef.ToString
+        EventManager.AddCounter(New clsCOUNTER("Garage openings"))
+        EventManager.AddTimer(New clsTIMER("Garage open time"))
+        Post("Trig_" & r & "=" & CInt(TRIGGER_TYPE.TYPE_COUNTER).ToString & "&AddTrigger_" & r & "=Submit")
+        Post("SubTrig_" & r & "_G0_T0=1")
+        Post("CounterNameSelect_" & r & "_G0_T0=Garage%20openings&NewCounter_" & r & "_G0_T0=Garage%20closings")
+        Post("Trig_" & r & "=" & CInt(TRIGGER_TYPE.TYPE_TIMER).ToString & "&AddTrigger_" & r & "=Submit")
+        Post("SubTrig_" & r & "_G0_T1=1")
+        Post("TimerNameSelect_" & r & "_G0_T1=Garage%20open%20time&NewTimer_" & r & "_G0_T1=Garage%20shut%20time")
+        Dim l As String = "_" & r & "_L0"
+        Post("Act" & l & "=" & CInt(ACTION_TYPE.ACTION_COUNTER).ToString & "&AddAction" & l & "=Submit")
+        Post("CounterNameSelect" & l & "_A0=Garage%20openings&NewCounter" & l & "_A0=Garage%20warnings")
+        Post("Act" & l & "=" & CInt(ACTION_TYPE.ACTION_TIMER).ToString & "&AddAction" & l & "=Submit")
+        Post("TimerNameSelect" & l & "_A1=Garage%20open%20time&NewTimer" & l & "_A1=Garage%20warning%20time")
+
+        Assert.Equal("Garage closings", CType(ev.Triggers.GetOne(0, 0), EvTrig_COUNTER).CounterName)
+        Assert.Equal("Garage shut time", CType(ev.Triggers.GetOne(1, 0), EvTrig_TIMER).TimerName)
+        Assert.Equal("Garage warnings", CType(ev.GetEventActions(0), EvACT_COUNTER).CounterName)
+        Assert.Equal("Garage warning time", CType(ev.GetEventActions(1), EvACT_TIMER).TimerName)
+    End Sub
+
+    <Fact>
     Public Sub ActionsAreAddedMovedAndRemovedWithoutLosingAny()
         Dim ev As EventClass = NewEvent("Bath", "Fan")
         Dim l As String = "_" & ev.evRef.ToString & "_L0"
