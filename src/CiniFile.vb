@@ -282,8 +282,20 @@ Public Class CiniFile
         SaveSettings()
     End Sub
 
+    ' An existing setting keeps its value; a missing one is added with an empty value, which
+    ' WriteFile would drop.
     Public Sub AddSetting(ByVal sectionName As String, ByVal settingName As String)
-        WriteFile(sectionName, settingName, Nothing)
+        Try
+            SyncLock SettingsLock
+                If Not AllSections.Contains(sectionName.ToLower.Trim) Then AllSections.Add(sectionName.ToLower.Trim, sectionName.Trim)
+                If Not AllSectionsKeyPairs.Contains(sectionName.ToLower.Trim) Then AllSectionsKeyPairs.Add(sectionName.ToLower.Trim, New Collections.Specialized.OrderedDictionary)
+                Dim OD As Collections.Specialized.OrderedDictionary = DirectCast(AllSectionsKeyPairs.Item(sectionName.ToLower.Trim), Collections.Specialized.OrderedDictionary)
+                If OD.Contains(settingName.ToLower.Trim) Then Exit Sub
+                OD.Add(settingName.ToLower.Trim, settingName & Chr(2))
+            End SyncLock
+        Catch ex As Exception
+        End Try
+        SaveSettings()
     End Sub
 
     Public Sub DeleteSetting(ByVal sectionName As String, ByVal settingName As String)

@@ -7,9 +7,12 @@ Public Class SettingsTests
         Dim ini As New CiniFile
         ini.INIFile = path
         ini.WriteFile("Settings", "Colour", "blue")
+        ini.AddSetting("Settings", "Colour")
+        ini.AddSetting("Settings", "Size")
         Dim fresh As New CiniFile
         fresh.INIFile = path
         Assert.Equal("blue", fresh.GetFile("Settings", "Colour"))
+        Assert.Contains("Size=", fresh.GetSection("Settings"))
         fresh.DeleteSetting("Settings", "Colour")
         Dim again As New CiniFile
         again.INIFile = path
