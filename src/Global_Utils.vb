@@ -3199,7 +3199,7 @@ Public Module Global_Utils
             Try
                 Dim pieces() As String = procLine.Split(New Char() {" "c}, StringSplitOptions.None)
 
-                PID = Convert.ToInt16(pieces(0))
+                PID = Convert.ToInt32(pieces(0))
                 FileName = pieces(1)
                 Select Case pieces(2)(0)
                     Case CChar("R")
